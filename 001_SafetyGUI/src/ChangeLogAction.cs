@@ -1,0 +1,9 @@
+namespace SafetyGUI
+{
+    using SafetyGUI.Properties;
+
+    /// <summary>
+    /// Kind of entry recorded in the project change log.
+    /// </summary>
+    internal enum ChangeLogAction { Upload, Download, Change }
+}

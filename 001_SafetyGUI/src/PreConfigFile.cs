@@ -1,0 +1,247 @@
+namespace SafetyGUI {
+    using System;
+    using System.Xml.Serialization;
+    using System.IO;
+
+
+    /// <remarks/>
+    [System.SerializableAttribute()]
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "4.6.1055.0")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    [System.Xml.Serialization.XmlRootAttribute("preConfigFile", Namespace="", IsNullable=false)]
+    public class PreConfigFile {
+        
+        private string _filename;
+        private string _fullFilename;
+
+        private uint _crc;
+        private int _crcObjectOffset;
+
+        private uint _safeFileSize;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlArrayAttribute(Form=System.Xml.Schema.XmlSchemaForm.Unqualified)]
+        [System.Xml.Serialization.XmlArrayItemAttribute("safetyFunction", Form=System.Xml.Schema.XmlSchemaForm.Unqualified, IsNullable=false)]
+        public SafetyFunction[] safetyFunctions;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlArrayAttribute(Form=System.Xml.Schema.XmlSchemaForm.Unqualified)]
+        [System.Xml.Serialization.XmlArrayItemAttribute("par", Form=System.Xml.Schema.XmlSchemaForm.Unqualified, IsNullable=false)]
+        public ParamDefinition[] parameters;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlArrayAttribute(Form=System.Xml.Schema.XmlSchemaForm.Unqualified)]
+        [System.Xml.Serialization.XmlArrayItemAttribute("enum", Form=System.Xml.Schema.XmlSchemaForm.Unqualified, IsNullable=false)]
+        public ParamEnum[] enums;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public string name;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public string version;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public string descr;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public string group;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public uint code;
+
+        public const uint OBJINDEX_CRC = 0x3EFF;
+        public const uint OBJINDEX_PASSWORD = 0x3E27;
+
+        public static PreConfigFile Load (string catalogBasedir, string filename) {
+            PreConfigFile preConfigFile;
+            string fullFilename = System.IO.Path.Combine(catalogBasedir, filename);
+            XmlSerializer xmlSerializer = new XmlSerializer(typeof(PreConfigFile));
+            if (IsValidXMLExtension(filename)) {
+                System.Xml.XmlReaderSettings xmlSettings = new System.Xml.XmlReaderSettings();
+                xmlSettings.Schemas.Add("", System.IO.Path.Combine (catalogBasedir, "PreConfigFile.xsd"));
+                xmlSettings.ValidationType = System.Xml.ValidationType.Schema;
+                using(System.Xml.XmlReader reader = System.Xml.XmlReader.Create(fullFilename, xmlSettings)) {
+                    preConfigFile = (PreConfigFile) xmlSerializer.Deserialize(reader);
+                }
+            }
+            else if (IsValidPCFExtension(filename)) {
+                using (MemoryStream memoryStream = new MemoryStream(FileHandling.FileSystem.ReadCryptedFile (fullFilename))) {
+                    preConfigFile = (PreConfigFile) xmlSerializer.Deserialize(memoryStream);
+                }
+            } else {
+                throw new ArgumentException("Invalid file specified", "filename");
+            }
+            preConfigFile.OnDeserialized();
+            preConfigFile._filename = filename;
+            preConfigFile._fullFilename = fullFilename;
+            return preConfigFile;
+        }
+
+        public static bool IsValidExtension(string filename) {
+            return IsValidXMLExtension (filename) || IsValidPCFExtension (filename);
+        }
+
+        public static bool IsValidXMLExtension(string filename) {
+            return filename.EndsWith (Properties.Resources.strPreConfigFileExtensionXml, StringComparison.OrdinalIgnoreCase);
+        }
+
+        public static bool IsValidPCFExtension(string filename) {
+            return filename.EndsWith (Properties.Resources.strPreConfigFileExtension, StringComparison.OrdinalIgnoreCase);
+        }
+        
+        public string Filename {
+            get {
+                return _filename;
+            }
+        }
+
+        public string FullFilename {
+            get {
+                return _fullFilename;
+            }
+        }
+
+        void OnDeserialized() {
+            /****************************
+             *  Create dictionary for quick lookup of ParamEnum objects
+             */
+            System.Collections.Generic.Dictionary<int, ParamEnum> enumDict = System.Linq.Enumerable.ToDictionary(enums, item => item.id);
+            System.Collections.Generic.Dictionary<int, SafetyFunction> functionDict = System.Linq.Enumerable.ToDictionary(safetyFunctions, item => item.id);
+
+            _safeFileSize = 0;
+            _crcObjectOffset = -1;
+            foreach (ParamDefinition paramDef in parameters) {
+                if (paramDef.enumIDSpecified) {
+                    paramDef.ParamEnumElems = enumDict[paramDef.enumID].elem;
+                }
+                else if (paramDef.type == ParamType.bool_t) {
+                    paramDef.ParamEnumElems = ParamEnumElem.s_boolEnumElems;
+                }
+
+                if (paramDef.functionIDSpecified) {
+                    paramDef.ParentSafetyFunction = functionDict[paramDef.functionID];
+                }
+
+                /* If an array parameter has no subindices specified then set the subindex to 1. This makes it easier
+                   to handle array parameters generically */
+                if (paramDef.subindexes == 0 && paramDef.subindexesSpecified) {
+                    paramDef.subindexesSpecified = false;
+                }
+
+                if (paramDef.subindexes == 0) {
+                    paramDef.subindexes = 1;
+                }
+
+                /* Size of the SAFE64k file in bytes */
+                _safeFileSize = Math.Max (_safeFileSize, paramDef.offsetInverted + paramDef.subindexes);
+                
+                /* Store the offset in the SAFE64k file where the CRC is placed */
+                if (paramDef.index == OBJINDEX_CRC) {
+                    _crcObjectOffset = (int) paramDef.offset;
+                }
+
+            }
+
+            System.Diagnostics.Trace.Assert(_crcObjectOffset != -1, "CRCObject not found in PreConfigFile");
+
+            _crc = CalcCRC();
+        }
+
+        public System.Collections.Generic.IReadOnlyList<ParamDefinition> AllParams {
+            get { return parameters; }
+        }
+
+        uint CalcCRC() {
+            uint crc = 0;
+            foreach (ParamDefinition paramDef in parameters) {
+                System.Diagnostics.Trace.Assert(paramDef.offset + _safeFileSize / 2 == paramDef.offsetInverted);
+                if (paramDef.index != OBJINDEX_CRC) {
+                    crc = Crypter.Crypter.crc32_e(paramDef.index, crc);
+                    crc = Crypter.Crypter.crc32_e(paramDef.subindexes, crc);
+                    crc = Crypter.Crypter.crc32_e((uint)paramDef.type, crc);
+                    crc = Crypter.Crypter.crc32_e((uint)paramDef.access, crc);
+                    crc = Crypter.Crypter.crc32_e(paramDef.min, crc);
+                    crc = Crypter.Crypter.crc32_e(paramDef.max, crc);
+                    crc = Crypter.Crypter.crc32_e(paramDef.defval, crc);
+                    crc = Crypter.Crypter.crc32_e(paramDef.offset, crc);
+                    crc = Crypter.Crypter.crc32_e(paramDef.offsetInverted, crc);
+                }
+            }
+            return crc;
+        }
+
+        public uint CRC {
+            get {
+                return _crc;
+            }            
+        }
+
+        public int CRCObjectOffset {
+            get {
+                return _crcObjectOffset;
+            }
+        }
+
+        public uint SafeFileSize {
+            get {
+                return _safeFileSize;
+            }
+        }
+
+        public bool CheckIdentity(uint hwCode, uint fwVersion) {
+            /* DriveCode und code aus der Preconfig müssen auf jeden fall übereinstimmen */
+            var fwVersionArray = BitConverter.GetBytes(fwVersion);
+            byte fwMajor = fwVersionArray [3];
+            byte fwMinor = fwVersionArray [2];
+
+            string[] versionFragments = version.Split('.');
+            System.Diagnostics.Trace.Assert (versionFragments.Length == 2, "version attribute in PreConfigFile must be \"major.minor\"");
+
+            byte preConfigFileMajor = Byte.Parse(versionFragments [0]);
+            byte preConfigFileMinor = Byte.Parse(versionFragments [1]);
+
+            return hwCode == code && (fwMajor == preConfigFileMajor) && (fwMinor == preConfigFileMinor);
+        }
+    }
+    
+    /// <remarks/>
+    [System.SerializableAttribute()]
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "4.6.1055.0")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public class SafetyFunction {
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public int id;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public string name;
+        
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public string image;
+    }
+    
+    /// <remarks/>
+    [System.SerializableAttribute()]
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "4.6.1055.0")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public class ParamEnum {
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlElementAttribute("elem", Form=System.Xml.Schema.XmlSchemaForm.Unqualified)]
+        public ParamEnumElem[] elem;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public int id;
+    }
+}

@@ -1,0 +1,18 @@
+using System;
+using System.Resources;
+using Version = System.Version;
+using HelperFunctions;
+using HelperFunctions.Conversion;
+
+
+namespace ODLibrary.My
+{
+    [System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)]
+    [System.CodeDom.Compiler.GeneratedCode("MyTemplate", "10.0.0.0")]
+    internal class MyApplication : Microsoft.VisualBasic.ApplicationServices.ApplicationBase
+    {
+        public MyApplication() : base()
+        {
+        }
+    }
+}

@@ -1,0 +1,22 @@
+using System;
+using System.Diagnostics;
+using System.Resources;
+using Version = System.Version;
+using HelperFunctions;
+using HelperFunctions.Conversion;
+
+
+namespace ODLibrary.My
+{
+    [System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)]
+    [System.CodeDom.Compiler.GeneratedCode("MyTemplate", "10.0.0.0")]
+    internal class MyComputer : Microsoft.VisualBasic.Devices.Computer
+    {
+
+        [System.Diagnostics.DebuggerHidden()]
+        [System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)]
+        public MyComputer() : base()
+        {
+        }
+    }
+}

@@ -1,0 +1,14 @@
+using System;
+
+namespace FileHandling
+{
+    public class UABusException : Exception
+    {
+        public UABusException(string msg, UABusErrCode errCode) : base(msg)
+        {
+            ErrCode = errCode;
+        }
+
+        private UABusErrCode ErrCode { get; }
+    }
+}
