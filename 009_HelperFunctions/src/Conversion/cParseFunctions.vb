@@ -231,7 +231,9 @@ Public Class cParseFunctions
         str = str.Trim
 
         If str.StartsWith("0x") Then
-            bSuccess = Decimal.TryParse(str.Substring(2), Globalization.NumberStyles.AllowHexSpecifier, tCultureEN, bRet)
+            Dim ui64Hex As UInt64
+            bSuccess = UInt64.TryParse(str.Substring(2), Globalization.NumberStyles.AllowHexSpecifier, tCultureEN, ui64Hex)
+            bRet = ui64Hex
 
         Else
             ' The Number style allows fractions and thousands separators but no exponent, so "1e3"

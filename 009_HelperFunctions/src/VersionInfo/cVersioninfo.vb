@@ -21,7 +21,7 @@ Public Class cVersioninfo
     Public strPartNo As String = ""
 
     ''' <summary>Individuell für Software-Typ-Spezifisch</summary>
-    Public aui32SwTypeSpecific(5) As UInt32
+    Public aui32SwTypeSpecific(4) As UInt32
 
     ''' <summary>Firmens-Buildnummer</summary>
     Public ui16BuildNr As UInt16
@@ -54,7 +54,7 @@ Public Class cVersioninfo
         ret.tCustomerVersion = cVersioninfo.cVersion.Parse(aui8Temp, 8)
 
         ' Teilenummer
-        ret.strPartNo = cConvert.strBytesToAscii(aui8Temp, 12, 0)
+        ret.strPartNo = cConvert.strBytesToAscii(aui8Temp, 12, 20)
 
 
         ' Software Typ
@@ -124,13 +124,16 @@ Public Class cVersioninfo
         ' pattern.
         Array.Copy(aui8Temp, 0, aui8Array, 32, 4)
 
-        For i = 0 To 5
-            aui8Temp = cConvert.aui8Int32ToByteArray(CInt(aui32SwTypeSpecific(i)))
+        For i = 0 To 4
+            aui8Temp = cConvert.aui8UInt32ToByteArray(aui32SwTypeSpecific(i))
             Array.Copy(aui8Temp, 0, aui8Array, 36 + 4 * i, 4)
         Next
 
+        Array.Copy(cConvert.aui8UInt16ToByteArray(ui16BuildNr), 0, aui8Array, 56, 2)
+        Array.Copy(cConvert.aui8UInt16ToByteArray(ui16Revision), 0, aui8Array, 58, 2)
+
         ' CRC
-        aui8Temp = cConvert.aui8Int32ToByteArray(CInt(ui32ProgramCrc))
+        aui8Temp = cConvert.aui8UInt32ToByteArray(ui32ProgramCrc)
         Array.Copy(aui8Temp, 0, aui8Array, 60, 4)
 
         Return aui8Array
