@@ -29,7 +29,7 @@ Public Class mainForm
         Dim speed_mb As Double = speed / 1024 / 1024
         Label3.Text = "File size: " & Math.Round(length / 1024.0 / 1024.0, 2).ToString("####0.00") & " MB"
         Label5.Text = "Downloading: " & component
-        Label4.Text = "Downloaded " & Math.Round(position / 1024.0 / 1024.0, 2).ToString("####0.00") & " MB of " & Math.Round(length / 1024.0 / 1024.0, 2).ToString("####0.00") & " MB (" & ProgressBar1.Value & "%)"
+        Label4.Text = "Downloaded " & Math.Round(position / 1024.0 / 1024.0, 2).ToString("####0.00") & " MB of " & Math.Round(length / 1024.0 / 1024.0, 2).ToString("####0.00") & " MB (" & percent & "%)"
         ' -1 means no speed has been measured yet.
         If speed = -1 Then
             Label2.Text = "Download speed: calculating..."
@@ -64,7 +64,7 @@ Public Class mainForm
             End If
         End If
 
-        btnCancel.Enabled = True
+        Me.Invoke(New MethodInvoker(Sub() btnCancel.Enabled = True))
 
         ' Controls are updated only through Invoke, which runs ChangeTexts on the UI thread.
         Dim cs2 As New ChangeTextsSafe(AddressOf Me.ChangeTexts)
