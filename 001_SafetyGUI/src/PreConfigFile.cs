@@ -138,7 +138,7 @@ namespace SafetyGUI {
                     paramDef.subindexes = 1;
                 }
 
-                /* Size of the SAFE64k file in bytes */
+                /* Size of the SAFE64k file in uint words */
                 _safeFileSize = Math.Max (_safeFileSize, paramDef.offsetInverted + paramDef.subindexes);
                 
                 /* Store the offset in the SAFE64k file where the CRC is placed */
@@ -243,5 +243,141 @@ namespace SafetyGUI {
         /// <remarks/>
         [System.Xml.Serialization.XmlAttributeAttribute()]
         public int id;
+    }
+    
+    /// <remarks/>
+    [System.SerializableAttribute()]
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "4.6.1055.0")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public class ParamDefinition : Crypter.IParamValidator {
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public string name;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public string descr;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public string um;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public uint index;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public uint subindexes;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlIgnoreAttribute()]
+        public bool subindexesSpecified;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public ParamType type;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public ParamAccess access;
+        
+        /// <summary>
+        /// min, max and defval of the signed types hold the value's 32-bit two's complement.
+        /// </summary>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public uint min;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public uint max;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public uint defval;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public uint offset;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public uint offsetInverted;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public int enumID;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlIgnoreAttribute()]
+        public bool enumIDSpecified;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public int functionID;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlIgnoreAttribute()]
+        public bool functionIDSpecified;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        [System.ComponentModel.DefaultValueAttribute(CustomValidationType.none)]
+        public CustomValidationType customValidation = CustomValidationType.none;
+
+        [System.Xml.Serialization.XmlIgnoreAttribute()]
+        public ParamEnumElem[] ParamEnumElems { get; set; }
+
+        [System.Xml.Serialization.XmlIgnoreAttribute()]
+        public SafetyFunction ParentSafetyFunction { get; set; }
+
+        public bool IsSigned {
+            get { return type == ParamType.int32_t || type == ParamType.int16_t || type == ParamType.int8_t; }
+        }
+
+        public Crypter.ValidateResult ValidateValue(uint val) {
+            if (ParamEnumElems != null) {
+                if (!Array.Exists(ParamEnumElems, elem => elem.value == val)) {
+                    return Crypter.ValidateResult.invalidEnumElem;
+                }
+            }
+            else if (IsSigned ? ((int)val < (int)min || (int)val > (int)max) : (val < min || val > max)) {
+                return Crypter.ValidateResult.outOfRange;
+            }
+
+            if (customValidation == CustomValidationType.onlyEven && val % 2 != 0) {
+                return Crypter.ValidateResult.mustBeEven;
+            }
+            if (customValidation == CustomValidationType.onlyOdd && val % 2 == 0) {
+                return Crypter.ValidateResult.mustBeOdd;
+            }
+            return Crypter.ValidateResult.ok;
+        }
+    }
+    
+    /// <remarks/>
+    [System.SerializableAttribute()]
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "4.6.1055.0")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public class ParamEnumElem {
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public uint value;
+        
+        /// <remarks/>
+        [System.Xml.Serialization.XmlAttributeAttribute()]
+        public string name;
+
+        /// <summary>
+        /// The elements of every bool_t parameter.
+        /// </summary>
+        public static ParamEnumElem[] s_boolEnumElems = new ParamEnumElem[] {
+            new ParamEnumElem { value = 0, name = "False" },
+            new ParamEnumElem { value = 1, name = "True" },
+        };
     }
 }

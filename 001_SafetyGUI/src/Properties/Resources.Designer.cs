@@ -54,7 +54,7 @@ namespace SafetyGUI.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Are you sure ?.
+        ///   Looks up a localized string similar to Do you really want to update the nonvolatile memory of safety module?.
         /// </summary>
         public static string msgConfirmWrite {
             get {
@@ -108,7 +108,7 @@ namespace SafetyGUI.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Safetytester-SM GUI.
+        ///   Looks up a localized string similar to Dratarel Safety Manager.
         /// </summary>
         public static string strAppName {
             get {
@@ -296,7 +296,7 @@ namespace SafetyGUI.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string used when the session with the target device cannot be initiated.
+        ///   Looks up a localized string similar to Failed to inizialize the session..
         /// </summary>
         public static string msgInitSessionError {
             get {
@@ -794,9 +794,8 @@ namespace SafetyGUI.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Print report already saved.
-        ///Cannot download other project files.
-        ///Please create a new project..
+        ///   Looks up a localized string similar to Report file saved correctly in the following location:
+        ///{0}.
         /// </summary>
         public static string msgPrintReportSaved {
             get {
@@ -846,6 +845,249 @@ namespace SafetyGUI.Properties {
         public static string msgThousSep {
             get {
                 return ResourceManager.GetString("msgThousSep", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to All values confirmed.
+        /// </summary>
+        public static string msgAllValuesConfirmed {
+            get {
+                return ResourceManager.GetString("msgAllValuesConfirmed", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Another instance already running..
+        /// </summary>
+        public static string msgAppAlreadyRunning {
+            get {
+                return ResourceManager.GetString("msgAppAlreadyRunning", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to The document has been modified.
+        ///Do you want to save the changes?.
+        /// </summary>
+        public static string msgDocSaveChanges {
+            get {
+                return ResourceManager.GetString("msgDocSaveChanges", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Enter the new session passord:.
+        /// </summary>
+        public static string msgEnterNewPassword {
+            get {
+                return ResourceManager.GetString("msgEnterNewPassword", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Could not print the report file:{0}
+        ///The file will be saved instead..
+        /// </summary>
+        public static string msgErrorOpenPrintReport {
+            get {
+                return ResourceManager.GetString("msgErrorOpenPrintReport", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to {0} error: invalid communication configuration..
+        /// </summary>
+        public static string msgInvalidCommConfig {
+            get {
+                return ResourceManager.GetString("msgInvalidCommConfig", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Invalid value for parameter &apos;{0}&apos;..
+        /// </summary>
+        public static string msgInvalidValue {
+            get {
+                return ResourceManager.GetString("msgInvalidValue", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Invalid value for parameter &apos;{0}&apos;
+        ///Current value:{1}. Suggested value: {2}.        
+        ///Do you want to use the suggested value?.
+        /// </summary>
+        public static string msgInvalidValueFull {
+            get {
+                return ResourceManager.GetString("msgInvalidValueFull", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Since the default password was used for this module, you will have to enter a new password
+        ///in order to enter Config mode. Do you want to enter a new password?.
+        /// </summary>
+        public static string msgMustChangePassword {
+            get {
+                return ResourceManager.GetString("msgMustChangePassword", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Failed to load pre-configuration file &apos;{0}&apos;: {1}.
+        /// </summary>
+        public static string msgPreConfigFileLoadError {
+            get {
+                return ResourceManager.GetString("msgPreConfigFileLoadError", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to {0} error: failed to find pre-configuration file &apos;{1}&apos;..
+        /// </summary>
+        public static string msgPreConfigFileNotFound {
+            get {
+                return ResourceManager.GetString("msgPreConfigFileNotFound", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to The project file is not the one used for the last download..
+        /// </summary>
+        public static string msgPrjNotValidated {
+            get {
+                return ResourceManager.GetString("msgPrjNotValidated", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to The password provided does not match.
+        ///The safety module may be already in use with another password..
+        /// </summary>
+        public static string msgSerialPasswordError {
+            get {
+                return ResourceManager.GetString("msgSerialPasswordError", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Safety parameter %1 is not confirmed. The software may not work correctly..
+        /// </summary>
+        public static string msgValueUnconfirmed {
+            get {
+                return ResourceManager.GetString("msgValueUnconfirmed", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Disconnected.
+        /// </summary>
+        public static string strDisconnected {
+            get {
+                return ResourceManager.GetString("strDisconnected", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to .scf.
+        /// </summary>
+        public static string strDocExtension {
+            get {
+                return ResourceManager.GetString("strDocExtension", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Dratarel SCF Files [*.scf]|*.scf|XML Files [*.xml]|*.xml|All Files|*.*.
+        /// </summary>
+        public static string strDocFilenameFilter {
+            get {
+                return ResourceManager.GetString("strDocFilenameFilter", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Invalid element value in parameter %1 (%2). Expected value: %4. Current value: %3..
+        /// </summary>
+        public static string strInvalidEnumElem {
+            get {
+                return ResourceManager.GetString("strInvalidEnumElem", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Only even values are accepted..
+        /// </summary>
+        public static string strMustBeEven {
+            get {
+                return ResourceManager.GetString("strMustBeEven", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Only odd values are accepted..
+        /// </summary>
+        public static string strMustBeOdd {
+            get {
+                return ResourceManager.GetString("strMustBeOdd", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to This software will not work with the project file you are opening, since it has been saved with a newer version.
+        ///
+        ///Do you want to use an updated software version?
+        ///.
+        /// </summary>
+        public static string strNewProjectVersion {
+            get {
+                return ResourceManager.GetString("strNewProjectVersion", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Parameter %1 (%2) is out of range. Current value: %4. Allowed values: from %3 to %5..
+        /// </summary>
+        public static string strOutOfRange {
+            get {
+                return ResourceManager.GetString("strOutOfRange", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to .smpc.
+        /// </summary>
+        public static string strPreConfigFileExtension {
+            get {
+                return ResourceManager.GetString("strPreConfigFileExtension", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to .pcf.xml.
+        /// </summary>
+        public static string strPreConfigFileExtensionXml {
+            get {
+                return ResourceManager.GetString("strPreConfigFileExtensionXml", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Software\Galrotec Transporation\Dratarel Safety Manager.
+        /// </summary>
+        public static string strRegistryRootKey {
+            get {
+                return ResourceManager.GetString("strRegistryRootKey", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Looks up a localized string similar to Ungrouped.
+        /// </summary>
+        public static string strUngrouped {
+            get {
+                return ResourceManager.GetString("strUngrouped", resourceCulture);
             }
         }
     }
