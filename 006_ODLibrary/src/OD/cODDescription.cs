@@ -244,7 +244,7 @@ namespace ODLibrary.OD
                         // passed when encoding VisibleString in FvStringToValue, so the two
                         // methods must be changed together.
                         string str = cConvert.strBytesToAscii(aui8Value, 0, 0);
-                        return str.Substring(1);
+                        return str.Substring(Math.Min(1, str.Length));
                     }
 
                 default:
