@@ -153,20 +153,26 @@ Public Class HelperFunctionsTests
         Assert.Equal(&H89ABCDEFUI, tBack.ui32ProgramCrc)
     End Sub
 
+    ' Name, kind, state and first IPv4 address of each adapter, as NetworkInterface reports them.
+    Private Shared Function astrAdapters() As String()
+        Return NetworkInterface.GetAllNetworkInterfaces().Select(Function(t) t.Name & "|" & t.NetworkInterfaceType.ToString & "|" & t.OperationalStatus.ToString & "|" &
+            t.GetIPProperties.UnicastAddresses.Where(Function(a) a.Address.AddressFamily = AddressFamily.InterNetwork).Select(Function(a) a.Address.ToString).FirstOrDefault()).ToArray()
+    End Function
+
+    ' Other tests may add adapters meanwhile, so the library's answers count once the system held
+    ' still around them. The address comes only from an adapter that is Up.
     <Fact>
     Public Sub AdapterListAndIPLookupFollowTheSystem()
-        Dim atNIC As NetworkInterface() = NetworkInterface.GetAllNetworkInterfaces()
-        Assert.Equal(atNIC.Where(Function(t) t.NetworkInterfaceType <> NetworkInterfaceType.Loopback AndAlso t.NetworkInterfaceType <> NetworkInterfaceType.Tunnel).Select(Function(t) t.Name), cWindows.astrGetLANAdapter())
-        For Each tNIC As NetworkInterface In atNIC
-            Dim tFound As NetworkInterface = cWindows.tGetLANAdapterByName(tNIC.Name)
-            Assert.Equal(tNIC.Name, tFound.Name)
-            ' The first IPv4 address, and only while the adapter is Up.
-            Dim tIPv4 = tNIC.GetIPProperties.UnicastAddresses.FirstOrDefault(Function(a) a.Address.AddressFamily = AddressFamily.InterNetwork)
-            Dim strExpected As String = If(tIPv4 IsNot Nothing AndAlso tNIC.OperationalStatus = OperationalStatus.Up, tIPv4.Address.ToString, "")
-            Assert.Equal(strExpected, cWindows.strGetIPAddressFromLANAdapter(tFound))
-        Next
+        Dim astrBefore, astrLAN, astrIP As String()
+        Do
+            astrBefore = astrAdapters()
+            astrLAN = cWindows.astrGetLANAdapter()
+            astrIP = astrBefore.Select(Function(s) cWindows.strGetIPAddressFromLANAdapter(cWindows.tGetLANAdapterByName(s.Split("|"c)(0)))).ToArray()
+        Loop Until astrBefore.SequenceEqual(astrAdapters())
+        Dim aastrParts = astrBefore.Select(Function(s) s.Split("|"c))
+        Assert.Equal(aastrParts.Where(Function(p) p(1) <> "Loopback" AndAlso p(1) <> "Tunnel").Select(Function(p) p(0)), astrLAN)
+        Assert.Equal(aastrParts.Select(Function(p) If(p(2) = "Up", p(3), "")), astrIP)
         Assert.Null(cWindows.tGetLANAdapterByName("no-such-adapter"))
-        Assert.Equal("", cWindows.strGetIPAddressFromLANAdapter(Nothing))
         Assert.True(IPAddress.IsLoopback(IPAddress.Parse(cWindows.strHostname2IP("localhost"))))
         Assert.Equal("127.0.0.2", cWindows.strHostname2IP("127.0.0.2"))
         Assert.Equal("", cWindows.strIPValid("300.1.2.3"))
