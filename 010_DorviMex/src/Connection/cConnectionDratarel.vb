@@ -279,6 +279,7 @@ Namespace Connection
             ' The link goes both ways: the protocol sends through the port, and the port passes
             ' received bytes to the protocol.
             Me._tPort.tProtokoll = Me._tProtokoll
+            vInitUABus()
         End Sub
 
 
@@ -319,12 +320,16 @@ Namespace Connection
                 tPortRS.tPort.DataBits = 8
                 tPortRS.tPort.Parity = IO.Ports.Parity.Even
                 tPortRS.tPort.StopBits = IO.Ports.StopBits.One
-                ' A threshold of 1 raises DataReceived for every incoming byte, so the protocol
-                ' sees frames without delay.
-                tPortRS.tPort.ReceivedBytesThreshold = 1
-                ' A ParityReplace of 0 turns off replacement of bytes with parity errors, so
-                ' received data reaches the protocol unchanged.
-                tPortRS.tPort.ParityReplace = 0
+                Try
+                    ' A threshold of 1 raises DataReceived for every incoming byte, so the protocol
+                    ' sees frames without delay.
+                    tPortRS.tPort.ReceivedBytesThreshold = 1
+                    ' A ParityReplace of 0 turns off replacement of bytes with parity errors, so
+                    ' received data reaches the protocol unchanged.
+                    tPortRS.tPort.ParityReplace = 0
+                Catch ex As NotImplementedException
+                    ' Mono implements neither; its port is read by cPort_RS485's reader thread.
+                End Try
                 tPortRS.tPort.Encoding = System.Text.Encoding.UTF8
 
                 If (_tProtokoll.tProtokollConnectionType = EProtokollConnectionType.LocalServer) Then
@@ -371,7 +376,7 @@ Namespace Connection
 
             Dim strRemoteName As String = fInfo.Name
             If strFilename.ToUpper().EndsWith(".COD") Then
-                strRemoteName = strRemoteName.Substring(strRemoteName.Length - 3) & ".PLC"
+                strRemoteName = strRemoteName.Substring(0, strRemoteName.Length - 4) & ".PLC"
             End If
 
             ' Open file on device
@@ -809,7 +814,13 @@ Namespace Connection
             Dim tPara As cFunctionParameters_Object = DirectCast(tParameters, cFunctionParameters_Object)
             Dim aui8Data() As Byte = CType(_tProtokoll, cProtokollUABus).b1UABusSingleObjectWriteAllSubIndex(tPara.ui8Address, tPara.ui16Index, tPara.aui8Values, tPara.ui8SysbusAddress, tPara.bPermanent)
 
-            Return tCheckResponse(tPara.ui8Address, aui8Data, 672, tPara.i32Timeout)
+            ' As in tWriteSingleObject: &H2A0 for a permanent write, &H3A0 for a RAM write.
+            Dim ui16ACK As UInt16 = 672
+            If tPara.bPermanent = False Then
+                ui16ACK = &H3A0
+            End If
+
+            Return tCheckResponse(tPara.ui8Address, aui8Data, ui16ACK, tPara.i32Timeout)
         End Function
 
         Public Function tReset(ByVal ui8Address As Byte, ui8SysbusAddress As Byte, Optional ByVal i32ReTry As Integer = 5, Optional ByVal i32Timeout As Integer = 1000) As cDratarelMessage

@@ -378,8 +378,10 @@ Namespace Protokoll
                     Me.vUABusGetKey_Answer(aui8Telegramm)
                 Case &HC0   'resetAdminPW ACK
                     Me.vUABusResetAdminPW_Answer(aui8Telegramm)
+                Case &H80   'WhoAmI ACK
+                    Me.vUABusWhoAmI_Answer(aui8Telegramm)
 
-                Case &H11, &H91, &HB1, &HC1 'NAK
+                Case &H11, &H81, &H91, &HB1, &HC1 'NAK
                     Me.vUABusGeneral_NAK(aui8Telegramm)
 
                 Case Else '(&H12, &H13, &H14, &H15, &H16, &H17, &H18, &H19, &H1A, &H1B, &H1C, &H1D, &H1E, &H1F)
@@ -407,7 +409,7 @@ Namespace Protokoll
                     Case &H80   'SendExtBlock_ACK
                         Me.vUABusBlockSend_ACK(aui8Telegramm)
 
-                    Case &H31, &H11, &H21   ' NAK
+                    Case &H31, &H11, &H21, &H81   ' NAK
                         Me.vUABusGeneral_NAK(aui8Telegramm)
 
                     Case Else    ' Invalid function requested
