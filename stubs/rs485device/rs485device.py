@@ -374,7 +374,7 @@ class Device:
 
 
 def main():
-    p = argparse.ArgumentParser(description=__doc__.split('\n')[0])
+    p = argparse.ArgumentParser(description='RS485 UABus device stand-in; see the top of this file.')
     p.add_argument('--link', required=True, help='symlink to create for the pty slave, e.g. /tmp/x/COM5')
     p.add_argument('--time-limit', type=float, default=600, help='seconds until it ends by itself')
     p.add_argument('--address', type=lambda s: int(s, 0), default=1, help='bus address (it also answers 0xFF)')

@@ -142,6 +142,10 @@ Public Class DorviMexTests
                 Assert.Equal(aui8File, File.ReadAllBytes(tDevice.strFolder & "/tmp.bdm"))
                 File.Delete(tDevice.strFolder & "/tmp.bdm")
             Next
+            ' A .COD file goes up as <name>.PLC, without its first 334 bytes.
+            File.WriteAllBytes(tDevice.strFolder & "/src/drive.cod", aui8File)
+            Assert.True(tClient.tDownloadFile(tDevice.strFolder & "/src/drive.cod").b1Success)
+            Assert.Equal(aui8File.Skip(334), File.ReadAllBytes(tDevice.strFolder & "/drive.PLC"))
         End Using
     End Sub
 
