@@ -173,7 +173,7 @@ Public Class DorviMexTests
     Public Sub BootloaderStartMessageStartOrderAndEraseIndication()
         Using tDevice As New cDeviceStandIn("--bootloader --version 0x40=1.02.3:0:BL-1")
             Dim tClient = tDevice.tConnect()
-            Dim tMessage = tClient.tLogin(&HFF, ADMIN, "admin", 0, 1, 100)
+            Dim tMessage = tClient.tLogin(&HFF, ADMIN, "admin", 0, 1)
             Assert.Equal(&HFFFF, tMessage.ui16FrameType)
             Assert.Equal(cDratarelMessage.EErrorTypes.eODOperationPending, tMessage.tError)
             tClient.tPort.vDisconnect()
