@@ -12,11 +12,14 @@ builds and parses them:
 A reply echoes the request's frame count; its function is the request's shifted up a nibble
 (ACK), plus 1 for a NAK with payload [4][error code u32 LE] (OD NAKs: [index][sub][4][code]);
 a request it does not serve gets the generic NAK, frame type 0xFFFF.
-State: users and login, object dictionary (RAM and permanent values, defaults), a version
-record per device type, ping blocks, a file store, a flash image per device id. Bootloader
-mode (--bootloader): after a login attempt it sends the start message (0x0706, 75 bytes:
-[0][0][64-byte record of type 0x40]) every 0.5 s until the start order (fn 0x60, group 7)
-arrives; until then every request, and after it every one outside group 7, gets the generic
+State: users and login, object dictionary (RAM and permanent values, defaults; 0x3908.0x13 =
+u32 0x1000 and 0x3908.0x14 = 0 always exist), a version record per device type, ping blocks,
+a file store, a flash image per device id. Object writes, commands, files and programming need
+a login (else NAK 0x15000002); a reset (also programming command 3) logs out and brings the
+RAM values back to the permanent ones.
+Bootloader mode (--bootloader): after a login attempt it sends the start message (0x0706,
+75 bytes: [0][0][64-byte record of type 0x40]) every 0.5 s until the start order (fn 0x60,
+group 7) arrives; until then every request, and after it every one outside group 7, gets the generic
 NAK with the pending code 0x08000022; programming needs no login there.
 After a programming start for a device in --erase-dev it sends flash-erased (0x0707) every
 0.5 s until the next request. Uploaded files and flash images (Intel HEX, flash<dev>.hex) are
@@ -24,7 +27,7 @@ written to --store. It ends by itself after --time-limit seconds.
 """
 import argparse, os, select, signal, sys, time, tty
 
-E_POWERCYCLE, E_PENDING, E_GENERAL = 0x01000001, 0x08000022, 0x7FFFFFFF
+E_PENDING, E_GENERAL = 0x08000022, 0x7FFFFFFF
 E_WRONGLOGIN, E_LOGINFIRST, E_OBJUNKNOWN = 0x15000001, 0x15000002, 0x06020000
 
 
