@@ -8,7 +8,7 @@ Public Class PriviZa
     ''' IP suggestion.
     ''' </summary>
     Private tIPAddressInformation As UnicastIPAddressInformation
-    Private tPriviZa As New CPriviZa_t
+    Private tPriviZa As New CPriviZa_t(My.Settings.strTargetAddress)
     Private Sub PriviZa_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         cboLANAdapter.Items.Clear()
 
@@ -113,6 +113,7 @@ Public Class PriviZa
 
     Private Sub cmdWink_Click(sender As System.Object, e As System.EventArgs) Handles cmdWink.Click
         Dim tDratarelDevice As CPriviZa_t.CDratarelDevice_t = lstAxias.SelectedItem
+        If tDratarelDevice Is Nothing Then Exit Sub
         Dim bOK As Boolean = tPriviZa.Wink(cboLANAdapter.Text, tDratarelDevice, 500)
 
         If bOK Then

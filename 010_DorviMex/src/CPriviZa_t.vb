@@ -17,8 +17,8 @@ Public Class CPriviZa_t
     ''' </summary>
     Private ui32TransactionID_Send As UInteger
 
-    Public Sub New()
-        IP = New IPEndPoint(IPAddress.Broadcast, 17220)
+    Public Sub New(ByVal strTargetAddress As String)
+        IP = New IPEndPoint(IPAddress.Parse(strTargetAddress), 17220)
     End Sub
 
     ''' <summary>

@@ -37,9 +37,11 @@ Public Class DownloadCalvodorUpdateTests
         Directory.Delete(strDir, True)
     End Sub
 
-    ' Starts the program under Mono with the given arguments and returns its exit code.
+    ' Starts the program under Mono with the given arguments and returns its exit code. It starts
+    ' from the build folder (CodeBase), not from xunit's shadow copy, which lacks its config and
+    ' package assemblies.
     Private Function RunExe(ParamArray astrArgs() As String) As Integer
-        Dim strArgs As String = """" & GetType(mainForm).Assembly.Location & """"
+        Dim strArgs As String = """" & New Uri(GetType(mainForm).Assembly.CodeBase).LocalPath & """"
         For Each strArg In astrArgs
             strArgs &= " """ & strArg & """"
         Next
