@@ -18,7 +18,12 @@ namespace CsTests
         private readonly Process _process;
         private readonly string _folder;
 
-        public KFlashDevice()
+        public KFlashDevice() : this($"--serial-number {SerialNo} --hw-code {HwCode} --fw-version 1.2 --password 1234")
+        {
+        }
+
+        /// <summary>options: kflash.py's device options (serial number, identity, password).</summary>
+        internal KFlashDevice(string options)
         {
             string dir = AppDomain.CurrentDomain.BaseDirectory;
             while (!File.Exists(Path.Combine(dir, "stubs/kflash/kflash.py")))
@@ -30,8 +35,7 @@ namespace CsTests
                 lock (s_random)
                     Host = $"127.{s_random.Next(1, 255)}.{s_random.Next(1, 255)}.{s_random.Next(1, 255)}";
                 var p = Process.Start(new ProcessStartInfo("python3",
-                    $"{dir}/stubs/kflash/kflash.py --host {Host} --serial {_folder}/COM1 --serial-number {SerialNo} " +
-                    $"--hw-code {HwCode} --fw-version 1.2 --password 1234 --time-limit 300")
+                    $"{dir}/stubs/kflash/kflash.py --host {Host} --serial {_folder}/COM1 {options} --time-limit 300")
                 { UseShellExecute = false, RedirectStandardOutput = true });
                 if (p.StandardOutput.ReadLine() == "kflash ready " + Host)
                     _process = p;
