@@ -131,10 +131,13 @@ namespace SafetyGUI {
         }
 
         private void SetProject(Project prj) {
+            // The first project keeps what was logged before it, from the command line and the catalog.
+            if (_prj != null) {
+                outputWin.Items.Clear();
+            }
             _prj = prj;
             LoadFunctionsTree();
             ResetUIControls();
-            outputWin.Items.Clear();
 
             // The connection's identity was checked against the previous project's module, so it
             // is dropped when the project changes. UpdateUI then shows the disconnected state.
@@ -811,7 +814,14 @@ namespace SafetyGUI {
             // extension lets Process.Start open it with the associated viewer.
             var filename= Path.GetTempFileName() + ".htm";
             File.WriteAllText(filename, html);
-            System.Diagnostics.Process.Start(filename);
+            try {
+                System.Diagnostics.Process.Start(filename);
+            }
+            catch (System.ComponentModel.Win32Exception) {
+                // No viewer could be started (Mono hands no document to one); the report stays in
+                // the file named in the message.
+                MessageBox.Show(string.Format(Resources.msgErrorOpenPrintReport, filename), null, MessageBoxButtons.OK, MessageBoxIcon.Warning);
+            }
         }
 
         /// <summary>

@@ -17,7 +17,7 @@ namespace SafetyGUI {
 
             int row = valueToPosition != null ? values.IndexOf(valueToPosition) : -1;
             if (row >= 0) {
-                CurrentCell = Rows[row].Cells[Columns.GetFirstColumn(DataGridViewElementStates.Visible).Index];
+                CurrentCell = Rows[row].Cells[0];
                 Rows[row].Selected = true;
             }
         }

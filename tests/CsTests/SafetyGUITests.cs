@@ -7,6 +7,8 @@ using System.Reflection;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using CsTests;
+using Microsoft.Win32;
+using SafetyGUI.Properties;
 using SafetyGUI;
 using Xunit;
 
@@ -57,13 +59,19 @@ public class SafetyGUITests : IDisposable
 
     void AnswerDialog()
     {
-        Form dlg = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Modal && f.Visible && !(f is ProgressForm) && !_answered.Contains(f));
-        if (dlg == null)
+        Form dlg = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Modal && f.Visible && !(f is ProgressForm));
+        bool late = _clock.Elapsed.TotalSeconds > 60;
+        if (dlg == null || (_answered.Contains(dlg) && !late))
             return;
         _answered.Add(dlg);
         string type = dlg.GetType().Name;
-        if (_answers.Count > 0 && (_answers.Peek().Type ?? type) == type && _clock.Elapsed.TotalSeconds < 60)
-            _answers.Dequeue().Act(dlg);
+        if (_answers.Count > 0 && _answers.Peek().Type == type && !late)
+        {
+            // Run after this tick: Mono does not tick a timer again while its handler runs, and
+            // the answer may open another dialog.
+            Action<Form> act = _answers.Dequeue().Act;
+            dlg.BeginInvoke((Action)(() => act(dlg)));
+        }
         else
         {
             _unexpected.Add(type + " " + dlg.Text);
@@ -76,12 +84,25 @@ public class SafetyGUITests : IDisposable
     /// <summary>Answers a MessageBox (Mono's MessageBoxForm) with the given button.</summary>
     void AnswerBox(DialogResult result) => _answers.Enqueue(("MessageBoxForm", f => f.DialogResult = result));
 
-    /// <summary>Types the path into a file dialog and presses its Open/Save button.</summary>
-    void AnswerFile(string path) => _answers.Enqueue((null, f =>
+    /// <summary>Types the path into Mono's file dialog and presses its Save or Open button.</summary>
+    void AnswerFile(string path) => _answers.Enqueue(("DialogForm", f =>
     {
-        Controls<ComboBox>(f).First(c => c.Name == "fileNameComboBox").Text = path;
-        Controls<Button>(f).First(b => b.Text == "Save" || b.Text == "Open" || b.Text == "&Save" || b.Text == "&Open").PerformClick();
+        Controls<ComboBox>(f).First(c => c.DropDownStyle == ComboBoxStyle.DropDown).Text = path;
+        Controls<Button>(f).First(b => b.Text == "Save" || b.Text == "Open").PerformClick();
     }));
+
+    void Choose(ChooserForm f, string module)
+    {
+        var list = Get<ListBox>(f, "modulesListBox");
+        list.SelectedIndex = list.Items.Cast<string>().ToList().FindIndex(t => t.Contains(module));
+        Get<Button>(f, "okButton").PerformClick();
+    }
+
+    void AnswerPassword(string password) => Answer<PasswordForm>(f =>
+    {
+        Get<TextBox>(f, "passwordTextBox").Text = password;
+        Get<Button>(f, "okButton").PerformClick();
+    });
 
     static IEnumerable<T> Controls<T>(Control parent) where T : Control =>
         parent.Controls.Cast<Control>().SelectMany(c => (c is T t ? new[] { t } : new T[0]).Concat(Controls<T>(c)));
@@ -99,12 +120,16 @@ public class SafetyGUITests : IDisposable
         Assert.Empty(_answers);
     }
 
+    /// <summary>Pumps messages until the condition holds, for 20 s at most.</summary>
     void Pump(Func<bool> until)
     {
         var clock = Stopwatch.StartNew();
         while (!until() && clock.ElapsedMilliseconds < 20000)
             Application.DoEvents();
     }
+
+    /// <summary>An argument that starts with "/" is a switch, so the file is named by a relative path.</summary>
+    void StartWith(string file) => Start(Utils.GetRelativePath(Environment.CurrentDirectory, file));
 
     MainForm Start(params string[] args)
     {
@@ -126,11 +151,39 @@ public class SafetyGUITests : IDisposable
     }
 
     Project Prj => Get<Project>(_form, "_prj");
+    ParamsGrid Grid => Get<ParamsGrid>(_form, "paramsGrid");
     ToolStripItem Item(string name) => Get<ToolStripItem>(_form, name);
     List<string> Log => Get<OutputWindow>(_form, "outputWin").Items.Cast<OutputWindow.OutputItem>().Select(i => i.Text).ToList();
     string Status(string label) => Get<ToolStripStatusLabel>(_form, label).Text;
+    bool Shows(string label) => Get<ToolStripStatusLabel>(_form, label).Visible;
     IEnumerable<ParamValue> Values => Prj.preConfigFile.safetyFunctions.SelectMany(f => Prj.GetAllValuesInFunction(f, true));
     ParamValue Value(string name) => Values.First(v => v.Name == name);
+
+    string SaveAs(string name)
+    {
+        string file = Path.Combine(_tmp, name);
+        AnswerFile(file);
+        Item("saveAsToolStripMenuItem").PerformClick();
+        return file;
+    }
+
+    /// <summary>Clicks the function in the tree, as the tree's NodeMouseClick hands it on.</summary>
+    void ShowFunction(string name)
+    {
+        var tree = Get<TreeView>(_form, "functionsTree");
+        TreeNode node = tree.Nodes.Cast<TreeNode>().First(n => n.Text == name);
+        Call(_form, "functionsTree_NodeMouseClick", tree, new TreeNodeMouseClickEventArgs(node, MouseButtons.Left, 1, 0, 0));
+    }
+
+    /// <summary>Confirms every value and downloads them: password, then the store confirmation.</summary>
+    void Download()
+    {
+        foreach (ParamValue v in Values)
+            v.IsConfirmed = true;
+        AnswerPassword(Password);
+        AnswerBox(DialogResult.OK);
+        Item("downloadToTargetToolStripMenuItem").PerformClick();
+    }
 
     [Fact]
     public void StartsWithModuleCommStringAndConnect()
@@ -141,6 +194,370 @@ public class SafetyGUITests : IDisposable
         Assert.Equal(Comm, Prj.CommString);
         Assert.True(Get<ControlData.ControlData>(_form, "_ctrlData").IsConnected);
         Assert.Equal("SM100 1.2", Status("deviceTypeTgtLabel"));
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void StartsWithAFile()
+    {
+        Start("/module:1001,1.2");
+        string file = SaveAs("start.scf");
+        _form.Dispose();
+
+        StartWith(file);
+
+        Assert.Equal(file, Path.GetFullPath(Prj.Filename));
+        Assert.Contains($"Project {Prj.Filename} loaded", Log);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void StartsWithTheChooser()
+    {
+        Answer<ChooserForm>(f => Choose(f, "SM200 2.0"));
+
+        Start();
+
+        Assert.Equal("SM200", Prj.preConfigFile.name);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void UnknownModuleVersionOffersOnlyThatModuleAndKeepsTheMessage()
+    {
+        string[] offered = null;
+        Answer<ChooserForm>(f =>
+        {
+            offered = Get<ListBox>(f, "modulesListBox").Items.Cast<string>().ToArray();
+            Choose(f, "SM200");
+        });
+
+        Start("/module:1002,9.9");
+
+        Assert.All(offered, t => Assert.Contains("SM200", t));
+        Assert.Contains("Module not found: code = 3EA  version = 9.9", Log);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void NewCreatesAProjectFromTheChosenModule()
+    {
+        Answer<ChooserForm>(f => Choose(f, "SM100"));
+        Start();
+        Answer<ChooserForm>(f => Choose(f, "SM200"));
+
+        Item("newToolStripMenuItem").PerformClick();
+
+        Assert.Equal("SM200", Prj.preConfigFile.name);
+        Assert.Null(Prj.Filename);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void OpenLoadsTheChosenFile()
+    {
+        Answer<ChooserForm>(f => Choose(f, "SM100"));
+        Start();
+        string file = SaveAs("open.scf");
+        Answer<ChooserForm>(f => Choose(f, "SM200"));
+        Item("newToolStripMenuItem").PerformClick();
+        AnswerFile(file);
+
+        Item("openToolStripMenuItem").PerformClick();
+
+        Assert.Equal(file, Prj.Filename);
+        Assert.Equal("SM100", Prj.preConfigFile.name);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void SaveAsWritesTheFileUnderTheNewName()
+    {
+        Start("/module:1001,1.2");
+
+        string file = SaveAs("saveas.scf");
+
+        Assert.True(File.Exists(file));
+        Assert.Equal(file, Prj.Filename);
+        Assert.Contains(file, _form.Text);
+        Assert.Contains("Project saved to " + file, Log);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void SaveWritesTheChangesToTheSameFile()
+    {
+        Start("/module:1001,1.2");
+        string file = SaveAs("save.scf");
+        Value("STO delay").Value = "200";
+
+        Item("saveToolStripMenuItem").PerformClick();
+
+        Assert.False(Prj.ModifiedFlag);
+        _form.Dispose();
+        StartWith(file);
+        Assert.Equal("200", Value("STO delay").Value);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void PrintWritesTheReportAndNamesItWhenNoViewerStarts()
+    {
+        Start("/module:1001,1.2");
+        var before = new HashSet<string>(Directory.GetFiles(Path.GetTempPath(), "*.htm"));
+        AnswerBox(DialogResult.OK);
+
+        Item("printToolStripMenuItem").PerformClick();
+
+        string report = Directory.GetFiles(Path.GetTempPath(), "*.htm").Single(f => !before.Contains(f));
+        string html = File.ReadAllText(report);
+        File.Delete(report);
+        File.Delete(report.Substring(0, report.Length - 4));
+        Assert.Contains("Safe Torque Off", html);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void PropertiesShowTheProject()
+    {
+        Start("/module:1001,1.2", "/commstring:3000,1,admin,admin,COM,/dev/ttyS0");
+        string info = null;
+        Answer<PrjProperties>(f =>
+        {
+            info = Get<TextBox>(f, "infoTextBox").Text;
+            f.DialogResult = DialogResult.Cancel;
+        });
+
+        Item("propertiesToolStripMenuItem").PerformClick();
+
+        Assert.Contains("SM100 1.2 (code 1001)", info);
+        Assert.Contains("3000,1,admin,admin,COM,/dev/ttyS0", info);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void ChangeLanguageKeepsTheChoiceForTheNextStart()
+    {
+        Start("/module:1001,1.2");
+        object old = Registry.CurrentUser.OpenSubKey(Resources.strRegistryRootKey)?.GetValue(LanguageForm.LANGUAGE_VALUE) ?? "";
+        Answer<LanguageForm>(f =>
+        {
+            Get<ComboBox>(f, "languageComboBox").SelectedIndex = 2;
+            Get<Button>(f, "okButton").PerformClick();
+        });
+
+        Item("changeLanguageToolStripMenuItem").PerformClick();
+
+        using (RegistryKey key = Registry.CurrentUser.CreateSubKey(Resources.strRegistryRootKey))
+        {
+            Assert.Equal("it", key.GetValue(LanguageForm.LANGUAGE_VALUE));
+            key.SetValue(LanguageForm.LANGUAGE_VALUE, old);
+        }
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void ExitAsksToSaveAndCancelKeepsTheProgramOpen()
+    {
+        Start("/module:1001,1.2");
+        Value("STO delay").Value = "200";
+        AnswerBox(DialogResult.Cancel);
+
+        Item("exitToolStripMenuItem").PerformClick();
+
+        Assert.False(_form.IsDisposed);
+        AnswerBox(DialogResult.No);
+        Item("exitToolStripMenuItem").PerformClick();
+        Assert.True(_form.IsDisposed);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void ValidateShowsTheCrcOrLogsTheInvalidValue()
+    {
+        Start("/module:1001,1.2");
+        Value("STO delay").Value = "101";
+
+        Item("validateToolStripMenuItem").PerformClick();
+
+        Assert.Contains(Log, l => l.EndsWith("Only even values are accepted."));
+        Value("STO delay").Value = "100";
+        Item("validateToolStripMenuItem").PerformClick();
+        Assert.NotEqual(0u, Prj.GetCRC());
+        Assert.Equal(Prj.GetCRC().ToString("X8"), Status("crcPrjLabel"));
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void SetSelectedValuesToDefault()
+    {
+        Start("/module:1001,1.2");
+        ShowFunction("Safe Torque Off");
+        Value("STO delay").Value = "200";
+        Value("STO restart").Value = "Automatic";
+        Grid.ClearSelection();
+        Grid.Rows[1].Selected = true;
+
+        Item("setSelectedValuesToDefaultToolStripMenuItem").PerformClick();
+
+        Assert.Equal("100", Value("STO delay").Value);
+        Assert.Equal("Automatic", Value("STO restart").Value);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void ShowsASafetyFunctionWithItsPicture()
+    {
+        Start("/module:1001,1.2");
+
+        ShowFunction("Safe Torque Off");
+
+        Assert.Equal(new[] { "STO enable", "STO delay", "STO restart" }, Grid.Rows.Cast<DataGridViewRow>().Select(r => ((ParamValue)r.DataBoundItem).Name));
+        Assert.Equal("Safe Torque Off", Get<Label>(_form, "titleLabel").Text);
+        Assert.NotNull(Get<PictureBox>(_form, "functionPicture").Image);
+        Assert.False(Get<SplitContainer>(_form, "gridPicureSplitContainer").Panel2Collapsed);
+        ShowFunction("Safe Brake Control");
+        Assert.True(Get<SplitContainer>(_form, "gridPicureSplitContainer").Panel2Collapsed);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void EditsAndConfirmsValuesInTheGrid()
+    {
+        Start("/module:1001,1.2");
+        ShowFunction("Safe Torque Off");
+
+        Grid.CurrentCell = Grid.Rows[2].Cells["colValue"];
+        Grid.BeginEdit(true);
+        Grid.EditingControl.Text = "Disabled";
+        Grid.EndEdit();
+        Grid.CurrentCell = Grid.Rows[2].Cells["colIsConfirmed"];
+        ((DataGridViewCheckBoxCell)Grid.CurrentCell).EditingCellFormattedValue = true;
+        Grid.NotifyCurrentCellDirty(true);
+        Grid.EndEdit();
+
+        Assert.Equal("Disabled", Value("STO restart").Value);
+        Assert.True(Value("STO restart").IsConfirmed);
+        Assert.Equal("Disabled", Value("STO restart").ConfirmedValue);
+        Assert.True(Prj.ModifiedFlag);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void DoubleClickOnALogLineShowsItsParameter()
+    {
+        Start("/module:1001,1.2");
+        Value("SLS filter").Value = "4";
+        Item("validateToolStripMenuItem").PerformClick();
+        var output = Get<OutputWindow>(_form, "outputWin");
+        output.SelectedIndex = output.Items.Cast<OutputWindow.OutputItem>().ToList().FindIndex(i => i.Data != null);
+
+        typeof(Control).GetMethod("OnDoubleClick", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(output, new object[] { EventArgs.Empty });
+
+        Assert.Equal("Safely Limited Speed", Get<Label>(_form, "titleLabel").Text);
+        Assert.Same(Value("SLS filter"), Grid.CurrentRow.DataBoundItem);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void ConfiguresTheConnection()
+    {
+        Start("/module:1001,1.2");
+        Answer<ConnConfigForm>(f =>
+        {
+            Get<TextBox>(f, "userTextBox").Text = "admin";
+            Get<TextBox>(f, "passwordTextBox").Text = "secret";
+            Get<TextBox>(f, "hostTextBox").Text = "127.0.0.5";
+            Get<NumericUpDown>(f, "connTimeoutUpDown").Value = 2000;
+            Get<CheckBox>(f, "sslCheckBox").Checked = true;
+            Get<Button>(f, "okButton").PerformClick();
+        });
+        Item("configureCommunicationToolStripMenuItem").PerformClick();
+        Assert.Equal("3000,1,admin,secret,TCPIP,127.0.0.5,2000,SSL", Prj.CommString);
+
+        string shown = null;
+        Answer<ConnConfigForm>(f =>
+        {
+            shown = f.ConfString;
+            Get<RadioButton>(f, "comRadioButton").Checked = true;
+            Get<ComboBox>(f, "portComboBox").Text = "/dev/ttyUSB0";
+            Get<Button>(f, "okButton").PerformClick();
+        });
+        Item("configureCommunicationToolStripMenuItem").PerformClick();
+
+        Assert.Equal("3000,1,admin,secret,TCPIP,127.0.0.5,2000,SSL", shown);
+        Assert.Equal("3000,1,admin,secret,COM,/dev/ttyUSB0", Prj.CommString);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void ConnectsAndDisconnectsWithStatusBarAndPingIndicator()
+    {
+        StartConnected();
+        Assert.True(Shows("connectedLabel"));
+
+        Item("connectToolStripMenuItem").PerformClick();
+        Assert.True(Shows("disconnectedLabel"));
+        Assert.Equal("???", Status("deviceTypeTgtLabel"));
+        Assert.False(Item("uploadFromTargetToolStripMenuItem").Enabled);
+
+        Item("connectToolStripMenuItem").PerformClick();
+        Assert.True(Shows("connectedLabel"));
+        _device.Kill();
+        Pump(() => Shows("errorLabel"));
+        Assert.True(Shows("errorLabel"));
+        Assert.False(Shows("connectedLabel"));
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void DownloadStoresTheValidatedValuesAndWritesTheReport()
+    {
+        StartConnected();
+        SaveAs("download.scf");
+
+        Download();
+
+        Assert.Contains("SafeFileStore OK", Log);
+        Assert.Equal(1u, Prj.Version);
+        Assert.Equal(ChangeLogAction.Download, Prj.ChangeLog.Last().Action);
+        Assert.True(File.Exists(Path.Combine(_tmp, "download_v1.htm")));
+        Assert.Equal(Prj.GetCRC().ToString("X8"), Status("crcTgtLabel"));
+        Assert.NotEqual("???", Status("timestampTgtLabel"));
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void UploadLoadsTheValuesOfTheTarget()
+    {
+        StartConnected();
+        Download();
+        Value("STO delay").Value = "300";
+        AnswerPassword(Password);
+
+        Item("uploadFromTargetToolStripMenuItem").PerformClick();
+
+        Assert.Equal("100", Value("STO delay").Value);
+        Assert.Contains("UploadSafeFile OK", Log);
+        Assert.Equal(ChangeLogAction.Upload, Prj.ChangeLog.Last().Action);
+        Assert.Equal(Prj.GetCRC().ToString("X8"), Status("crcTgtLabel"));
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void AboutShowsTheProduct()
+    {
+        Start("/module:1001,1.2");
+        string product = null;
+        Answer<AboutBox1>(f =>
+        {
+            product = Get<Label>(f, "productLabel").Text;
+            f.DialogResult = DialogResult.Cancel;
+        });
+
+        Item("aboutToolStripMenuItem").PerformClick();
+
+        Assert.Equal("Dratarel Safety Manager", product);
         AssertDialogs();
     }
 }
