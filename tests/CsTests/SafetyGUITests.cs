@@ -5,6 +5,7 @@ using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Runtime.InteropServices;
+using System.Threading.Tasks;
 using System.Windows.Forms;
 using CsTests;
 using Microsoft.Win32;
@@ -32,6 +33,7 @@ public class SafetyGUITests : IDisposable
     MainForm _form;
 
     readonly string[] _args = Environment.GetCommandLineArgs();
+    readonly string _exe;
 
     [DllImport("__Internal")]
     static extern int mono_runtime_set_main_args(int argc, string[] argv);
@@ -42,7 +44,8 @@ public class SafetyGUITests : IDisposable
         string config = Path.GetFileName(Path.GetDirectoryName(dir));
         while (!File.Exists(Path.Combine(dir, "DriveTools.slnx")))
             dir = Path.GetDirectoryName(dir);
-        mono_runtime_set_main_args(_args.Length, new[] { Path.Combine(dir, "001_SafetyGUI/src/bin", config, "net48/SafetyGUI.exe") }.Concat(_args.Skip(1)).ToArray());
+        _exe = Path.Combine(dir, "001_SafetyGUI/src/bin", config, "net48/SafetyGUI.exe");
+        mono_runtime_set_main_args(_args.Length, new[] { _exe }.Concat(_args.Skip(1)).ToArray());
         Directory.CreateDirectory(_tmp);
         _timer.Tick += (s, e) => AnswerDialog();
         _timer.Start();
@@ -81,8 +84,14 @@ public class SafetyGUITests : IDisposable
 
     void Answer<T>(Action<T> act) where T : Form => _answers.Enqueue((typeof(T).Name, f => act((T)f)));
 
-    /// <summary>Answers a MessageBox (Mono's MessageBoxForm) with the given button.</summary>
-    void AnswerBox(DialogResult result) => _answers.Enqueue(("MessageBoxForm", f => f.DialogResult = result));
+    /// <summary>Answers a MessageBox (Mono's MessageBoxForm) with the given button and keeps its text in Boxes.</summary>
+    void AnswerBox(DialogResult result) => _answers.Enqueue(("MessageBoxForm", f =>
+    {
+        Boxes.Add((string)f.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f));
+        f.DialogResult = result;
+    }));
+
+    readonly List<string> Boxes = new List<string>();
 
     /// <summary>Types the path into Mono's file dialog and presses its Save or Open button.</summary>
     void AnswerFile(string path) => _answers.Enqueue(("DialogForm", f =>
@@ -98,9 +107,10 @@ public class SafetyGUITests : IDisposable
         Get<Button>(f, "okButton").PerformClick();
     }
 
-    void AnswerPassword(string password) => Answer<PasswordForm>(f =>
+    void AnswerPassword(string password, string newPassword = "") => Answer<PasswordForm>(f =>
     {
         Get<TextBox>(f, "passwordTextBox").Text = password;
+        Get<TextBox>(f, "newPasswordTextBox").Text = newPassword;
         Get<Button>(f, "okButton").PerformClick();
     });
 
@@ -176,11 +186,11 @@ public class SafetyGUITests : IDisposable
     }
 
     /// <summary>Confirms every value and downloads them: password, then the store confirmation.</summary>
-    void Download()
+    void Download(string newPassword = "")
     {
         foreach (ParamValue v in Values)
             v.IsConfirmed = true;
-        AnswerPassword(Password);
+        AnswerPassword(Password, newPassword);
         AnswerBox(DialogResult.OK);
         Item("downloadToTargetToolStripMenuItem").PerformClick();
     }
@@ -558,6 +568,141 @@ public class SafetyGUITests : IDisposable
         Item("aboutToolStripMenuItem").PerformClick();
 
         Assert.Equal("Dratarel Safety Manager", product);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void ProgramStartsConnectedFromItsCommandLine()
+    {
+        _device = new KFlashDevice($"--hw-code 1001 --fw-version 1.2");
+        var start = new ProcessStartInfo("mono", $"\"{_exe}\" /module:1001,1.2 /commstring:{Comm} /connect")
+        { UseShellExecute = false, RedirectStandardOutput = true };
+        start.EnvironmentVariables["MONO_TRACE_LISTENER"] = "Console.Out";
+        var lines = new List<string>();
+        using (Process program = Process.Start(start))
+        {
+            Task read = Task.Run(() =>
+            {
+                for (string line = ""; line != null && !line.StartsWith("FW Version"); lines.Add(line))
+                    line = program.StandardOutput.ReadLine();
+            });
+            bool ended = read.Wait(60000);
+            program.Kill();
+            program.WaitForExit();
+            Assert.True(ended);
+        }
+        Assert.Contains("Project SM100/SM100_1.2.pcf.xml created", lines);
+        Assert.Contains("Connection OK", lines);
+        Assert.Contains("FW Version: 01020000", lines);
+    }
+
+    [Fact]
+    public void StartWithAnUnreadableFileReportsItAndEnds()
+    {
+        string file = Path.Combine(_tmp, "broken.scf");
+        File.WriteAllText(file, "no project");
+        AnswerBox(DialogResult.OK);
+
+        StartWith(file);
+
+        Assert.Equal(Resources.msgOpenError, Boxes.Single());
+        Assert.True(_form.IsDisposed);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void ConnectWithoutADeviceReportsTheError()
+    {
+        AnswerBox(DialogResult.OK);
+
+        Start("/module:1001,1.2", "/commstring:3000,1,admin,admin,TCPIP,127.0.0.2,3000", "/connect");
+
+        Assert.Equal(Resources.msgConnectError, Boxes.Single());
+        Assert.True(Shows("disconnectedLabel"));
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void ConnectToADeviceOfAnotherModuleDisconnects()
+    {
+        _device = new KFlashDevice("--hw-code 1002 --fw-version 2.0");
+        AnswerBox(DialogResult.OK);
+
+        Start("/module:1001,1.2", "/commstring:" + Comm, "/connect");
+
+        Assert.Equal(Resources.msgIdentityError, Boxes.Single());
+        Assert.Contains("Found module: SM200 2.0", Log);
+        Assert.False(Get<ControlData.ControlData>(_form, "_ctrlData").IsConnected);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void ConfigurationWithASeparatorInAFieldIsRefused()
+    {
+        Start("/module:1001,1.2");
+        Answer<ConnConfigForm>(f =>
+        {
+            Get<TextBox>(f, "userTextBox").Text = "ad,min";
+            Get<TextBox>(f, "passwordTextBox").Text = "admin";
+            Get<TextBox>(f, "hostTextBox").Text = "127.0.0.5";
+            Get<Button>(f, "okButton").PerformClick();
+            f.DialogResult = DialogResult.Cancel;
+        });
+        AnswerBox(DialogResult.OK);
+
+        Item("configureCommunicationToolStripMenuItem").PerformClick();
+
+        Assert.Equal(string.Format(Resources.msgInvalidCommConfig, Resources.strAppName), Boxes.Single());
+        Assert.Null(Prj.CommString);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void DownloadRefusesUnconfirmedValues()
+    {
+        StartConnected();
+
+        Item("downloadToTargetToolStripMenuItem").PerformClick();
+
+        Assert.Contains("Safety parameter STO enable is not confirmed. The software may not work correctly.", Log);
+        Assert.DoesNotContain("SafeFileStore OK", Log);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void DownloadWithANewPasswordStoresItAsTheSessionPassword()
+    {
+        StartConnected();
+        Download("4321");
+        Assert.Equal("4321", Prj.LastPassword);
+        AnswerPassword(Password);
+        AnswerBox(DialogResult.OK);
+
+        Item("uploadFromTargetToolStripMenuItem").PerformClick();
+
+        Assert.Equal(Resources.msgInitSessionError, Boxes.Last());
+        AnswerPassword("4321");
+        Item("uploadFromTargetToolStripMenuItem").PerformClick();
+        Assert.Contains("UploadSafeFile OK", Log);
+        AssertDialogs();
+    }
+
+    [Fact]
+    public void PasswordMustBeANumber()
+    {
+        StartConnected();
+        Answer<PasswordForm>(f =>
+        {
+            Get<TextBox>(f, "passwordTextBox").Text = "secret";
+            Get<Button>(f, "okButton").PerformClick();
+            f.DialogResult = DialogResult.Cancel;
+        });
+        AnswerBox(DialogResult.OK);
+
+        Item("uploadFromTargetToolStripMenuItem").PerformClick();
+
+        Assert.Equal(Resources.msgWrongPassword, Boxes.Single());
+        Assert.DoesNotContain("InitiateSession OK", Log);
         AssertDialogs();
     }
 }
