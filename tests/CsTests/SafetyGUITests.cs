@@ -27,6 +27,7 @@ public class SafetyGUITests : IDisposable
     readonly Queue<(string Type, Action<Form> Act)> _answers = new Queue<(string, Action<Form>)>();
     readonly List<string> _unexpected = new List<string>();
     readonly HashSet<Form> _answered = new HashSet<Form>();
+    readonly List<string> _boxes = new List<string>();
     readonly Stopwatch _clock = Stopwatch.StartNew();
     readonly Timer _timer = new Timer { Interval = 50 };
     KFlashDevice _device;
@@ -84,14 +85,12 @@ public class SafetyGUITests : IDisposable
 
     void Answer<T>(Action<T> act) where T : Form => _answers.Enqueue((typeof(T).Name, f => act((T)f)));
 
-    /// <summary>Answers a MessageBox (Mono's MessageBoxForm) with the given button and keeps its text in Boxes.</summary>
+    /// <summary>Answers a MessageBox (Mono's MessageBoxForm) with the given button and keeps its text in _boxes.</summary>
     void AnswerBox(DialogResult result) => _answers.Enqueue(("MessageBoxForm", f =>
     {
-        Boxes.Add((string)f.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f));
+        _boxes.Add((string)f.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f));
         f.DialogResult = result;
     }));
-
-    readonly List<string> Boxes = new List<string>();
 
     /// <summary>Types the path into Mono's file dialog and presses its Save or Open button.</summary>
     void AnswerFile(string path) => _answers.Enqueue(("DialogForm", f =>
@@ -141,23 +140,22 @@ public class SafetyGUITests : IDisposable
     /// <summary>An argument that starts with "/" is a switch, so the file is named by a relative path.</summary>
     void StartWith(string file) => Start(Utils.GetRelativePath(Environment.CurrentDirectory, file));
 
-    MainForm Start(params string[] args)
+    void Start(params string[] args)
     {
         _form = new MainForm(args);
         bool shown = false;
         _form.Shown += (s, e) => shown = true;
         _form.Show();
         Pump(() => shown);
-        return _form;
     }
 
     string Comm => $"3000,1,admin,admin,TCPIP,{_device.Host},3000";
 
     /// <summary>A device with SM100's identity; its password word sits in the stored image at SM100's offset.</summary>
-    MainForm StartConnected()
+    void StartConnected()
     {
         _device = new KFlashDevice($"--serial-number {KFlashDevice.SerialNo} --hw-code 1001 --fw-version 1.2 --password {Password} --password-offset 10");
-        return Start("/module:1001,1.2", "/commstring:" + Comm, "/connect");
+        Start("/module:1001,1.2", "/commstring:" + Comm, "/connect");
     }
 
     Project Prj => Get<Project>(_form, "_prj");
@@ -605,7 +603,7 @@ public class SafetyGUITests : IDisposable
 
         StartWith(file);
 
-        Assert.Equal(Resources.msgOpenError, Boxes.Single());
+        Assert.Equal(Resources.msgOpenError, _boxes.Single());
         Assert.True(_form.IsDisposed);
         AssertDialogs();
     }
@@ -617,7 +615,7 @@ public class SafetyGUITests : IDisposable
 
         Start("/module:1001,1.2", "/commstring:3000,1,admin,admin,TCPIP,127.0.0.2,3000", "/connect");
 
-        Assert.Equal(Resources.msgConnectError, Boxes.Single());
+        Assert.Equal(Resources.msgConnectError, _boxes.Single());
         Assert.True(Shows("disconnectedLabel"));
         AssertDialogs();
     }
@@ -630,7 +628,7 @@ public class SafetyGUITests : IDisposable
 
         Start("/module:1001,1.2", "/commstring:" + Comm, "/connect");
 
-        Assert.Equal(Resources.msgIdentityError, Boxes.Single());
+        Assert.Equal(Resources.msgIdentityError, _boxes.Single());
         Assert.Contains("Found module: SM200 2.0", Log);
         Assert.False(Get<ControlData.ControlData>(_form, "_ctrlData").IsConnected);
         AssertDialogs();
@@ -652,7 +650,7 @@ public class SafetyGUITests : IDisposable
 
         Item("configureCommunicationToolStripMenuItem").PerformClick();
 
-        Assert.Equal(string.Format(Resources.msgInvalidCommConfig, Resources.strAppName), Boxes.Single());
+        Assert.Equal(string.Format(Resources.msgInvalidCommConfig, Resources.strAppName), _boxes.Single());
         Assert.Null(Prj.CommString);
         AssertDialogs();
     }
@@ -680,7 +678,7 @@ public class SafetyGUITests : IDisposable
 
         Item("uploadFromTargetToolStripMenuItem").PerformClick();
 
-        Assert.Equal(Resources.msgInitSessionError, Boxes.Last());
+        Assert.Equal(Resources.msgInitSessionError, _boxes.Last());
         AnswerPassword("4321");
         Item("uploadFromTargetToolStripMenuItem").PerformClick();
         Assert.Contains("UploadSafeFile OK", Log);
@@ -701,7 +699,7 @@ public class SafetyGUITests : IDisposable
 
         Item("uploadFromTargetToolStripMenuItem").PerformClick();
 
-        Assert.Equal(Resources.msgWrongPassword, Boxes.Single());
+        Assert.Equal(Resources.msgWrongPassword, _boxes.Single());
         Assert.DoesNotContain("InitiateSession OK", Log);
         AssertDialogs();
     }
