@@ -225,8 +225,8 @@ namespace DratarelUpdate
             tCommandLineEvent = new EventWaitHandle(false, EventResetMode.AutoReset);
             // Two connections share the same UART. The client sends requests, and the server
             // receives bootloader indications through FvFrameReceivedAsync.
-            tConnectionUABusServer = new cConnectionDratarel(EPortType.eUart, EProtokollType.eUABus, EProtokollConnectionType.eServer);
-            tConnectionUABusClient = new cConnectionDratarel(EPortType.eUart, EProtokollType.eUABus, EProtokollConnectionType.eClient);
+            tConnectionUABusServer = new cConnectionDratarel(EPortType.RS485, EProtokollType.UABus, EProtokollConnectionType.LocalServer);
+            tConnectionUABusClient = new cConnectionDratarel(EPortType.RS485, EProtokollType.UABus, EProtokollConnectionType.Client);
             tConnectionUABusServer.DataIncoming += FvFrameReceivedAsync;
             tBGWDirect = new BackgroundWorker();
             tBGWDirect.DoWork += FvBGWDirect_DoWork;
@@ -241,12 +241,11 @@ namespace DratarelUpdate
             tBGWIndirect.ProgressChanged += FvBGWDirect_Progress;
             tBGWIndirect.WorkerReportsProgress = true;
 
+            string port = "";
+            string device = "";
+            string filename = "";
             if (Environment.GetCommandLineArgs().Count() > 1)
             {
-                string port = "";
-                string device = "";
-                string filename = "";
-
                 for (int i32 = 1; i32 < Environment.GetCommandLineArgs().Count(); i32++)
                 {
                     switch (Environment.GetCommandLineArgs()[i32])
@@ -287,7 +286,7 @@ namespace DratarelUpdate
                             // program folder. That path is not checked again here.
                             if (!File.Exists(filename))
                             {
-                                filename = Application.StartupPath + "\\" + filename;
+                                filename = Path.Combine(Application.StartupPath, filename);
                             }
                             break;
                         case "--networkadapter":
@@ -356,6 +355,43 @@ namespace DratarelUpdate
             lblDevAct.Visible = true;
             lblDev2Act.Text = "";
             lblDev2Act.Visible = true;
+
+            if (bCommandLine)
+            {
+                FvRunCommandLine(port, device, filename);
+            }
+        }
+
+        /// <summary>
+        /// Does what the window's steps do: the device whose name starts with --device (CBO, BDM
+        /// or CBO/BDM), the file version, the connect, for a bootloader the wait for its READY
+        /// indication, then the first update type offered, without the confirmation box. An error
+        /// ends the process with code 1 in AddInfoText; the worker's completion ends it.
+        /// </summary>
+        private void FvRunCommandLine(string port, string device, string filename)
+        {
+            cDeviceChoosed = lcDeviceInfos.Find(x => x.strName.StartsWith(device + " ", StringComparison.OrdinalIgnoreCase));
+            if (cDeviceChoosed == null)
+            {
+                AddInfoText(cErrors.GetErrorText(cErrors.EErrors.InvalidDeviceType), true);
+            }
+            cboDevice.SelectedItem = cDeviceChoosed;
+
+            cErrors.EErrors eError = FeReadFileVersion(filename, cDeviceChoosed.eDevice);
+            if (eError == cErrors.EErrors.NoError)
+            {
+                cboComPorts.Text = port;
+                eError = FeConnect(cDeviceChoosed);
+            }
+            if (eError == cErrors.EErrors.NoError && !bConnectedCBO && !tCommandLineEvent.WaitOne(30000))
+            {
+                eError = cErrors.EErrors.CannotConnect;
+            }
+            if (eError != cErrors.EErrors.NoError)
+            {
+                AddInfoText(cErrors.GetErrorText(eError), true);
+            }
+            FvStartUpdate();
         }
 
         
@@ -453,22 +489,31 @@ namespace DratarelUpdate
 
             if (result == DialogResult.Yes)
             {
-                FvUpdateControl(cmdConnect, false);
-                FvUpdateControl(cboComPorts, false);
-                FvUpdateControl(cmdUpdateDirect, false);
-                FvUpdateControl(cboTypeOfUpdate, false);
+                FvStartUpdate();
+            }
+        }
 
-                if (cboTypeOfUpdate.Text == "Indirect")
-                {
-                    tBGWIndirect.RunWorkerAsync();
-                }
-                else
-                {
-                    // False only for an entry containing "(Fast)", which gives 8192-byte CBO
-                    // blocks.
-                    bKeypadCompatible = !cboTypeOfUpdate.Text.Contains("(Fast)"); //if Not FastBoot, then KeypadCompatible
-                    tBGWDirect.RunWorkerAsync();
-                }
+        /// <summary>
+        /// Starts the worker of the chosen update type; the command line comes here without the
+        /// confirmation box.
+        /// </summary>
+        private void FvStartUpdate()
+        {
+            FvUpdateControl(cmdConnect, false);
+            FvUpdateControl(cboComPorts, false);
+            FvUpdateControl(cmdUpdateDirect, false);
+            FvUpdateControl(cboTypeOfUpdate, false);
+
+            if (cboTypeOfUpdate.Text == "Indirect")
+            {
+                tBGWIndirect.RunWorkerAsync();
+            }
+            else
+            {
+                // False only for an entry containing "(Fast)", which gives 8192-byte CBO
+                // blocks.
+                bKeypadCompatible = !cboTypeOfUpdate.Text.Contains("(Fast)"); //if Not FastBoot, then KeypadCompatible
+                tBGWDirect.RunWorkerAsync();
             }
         }
 
@@ -489,7 +534,7 @@ namespace DratarelUpdate
                 // The client is recreated on every connect. The server object from load is reused
                 // and only gets the new port and baud rate. Both point at the same COM port, so
                 // only one of them may be open at a time.
-                tConnectionUABusClient = new cConnectionDratarel(EPortType.eUart, EProtokollType.eUABus, EProtokollConnectionType.eClient);
+                tConnectionUABusClient = new cConnectionDratarel(EPortType.RS485, EProtokollType.UABus, EProtokollConnectionType.Client);
                 tPort485 = (cPort_RS485)tConnectionUABusClient.tPort;
                 tPort485.strCOMPort = cboComPorts.Text;
                 tPort485.i32Baudrate = 921600;
@@ -510,7 +555,7 @@ namespace DratarelUpdate
             bool b1USBDevice = tConnectionUABusClient.tPort.GetType() == typeof(cPort_RS485);
 
             bool bConnected = tConnectionUABusClient.tPort.b1Connect();
-            if ((tConnectionUABusClient.tPort.tPortType == EPortType.eUart) && (!bConnected))
+            if ((tConnectionUABusClient.tPort.tPortType == EPortType.RS485) && (!bConnected))
             {
                 // Wegen komischem Verhalten wird zuerst Geschwindigkeit 921600baud geprüft, da sonst das Port-Object in den Close-Status gesetzt wird.
                 tPort485 = (cPort_RS485)tConnectionUABusClient.tPort;
@@ -797,7 +842,7 @@ namespace DratarelUpdate
             tBGWIndirect.ReportProgress(0, "Exporting File to upload!");
             // The same temporary name is reused for each ending. FeExport deletes an old file
             // first.
-            strExportedFilename = Application.StartupPath + "\\tmp." + cDevice.strExportEnding;
+            strExportedFilename = Path.Combine(Application.StartupPath, "tmp." + cDevice.strExportEnding);
 
             tBGWIndirect.ReportProgress(0, "Exporting " + cDevice.strName + " - File!");
 
@@ -823,7 +868,7 @@ namespace DratarelUpdate
 
             if (bRestart)
             {
-                tMessage = tConnectionUABusClient.tProgrammingCmd(0xFF, cDevice.ui8FlashFileNumber, cDevice.ui8FlashFileArrayIndex, cProtokollUABus.EProgrammDeviceCommand.eRestart);
+                tMessage = tConnectionUABusClient.tProgrammingCmd(0xFF, cDevice.ui8FlashFileNumber, cDevice.ui8FlashFileArrayIndex, cProtokollUABus.EProgrammDeviceCommand.StartIndirect, 0);
                 if (tMessage.tError == cDratarelMessage.EErrorTypes.eErrorInfoLine) //CCA-BL Error 
                 {
                     tBGWIndirect.ReportProgress(100, "Powercycle is required!");
@@ -1008,7 +1053,7 @@ namespace DratarelUpdate
 
             tBGWDirect.ReportProgress(0, "Starting Flash operation for " + cDevice.strName);
 
-            cDratarelMessage tMessage = tConnectionUABusClient.tProgrammingCmd(0xFF, cDevice.ui8FlashFileNumber, 0x00, cProtokollUABus.EProgrammDeviceCommand.eStart);
+            cDratarelMessage tMessage = tConnectionUABusClient.tProgrammingCmd(0xFF, cDevice.ui8FlashFileNumber, 0x00, cProtokollUABus.EProgrammDeviceCommand.StartDirect, 0);
             // eErrorInfoLine is checked before b1Success, so it yields PowerCycleRequired instead
             // of ProgrammingStartFailed.
             if (tMessage.tError == cDratarelMessage.EErrorTypes.eErrorInfoLine) //CCA-BL Error 
@@ -1049,7 +1094,7 @@ namespace DratarelUpdate
             {
                 switch (tBlock.eBlocktype)
                 {
-                    case cHex.EBlockType.DataBlock:
+                    case cHex.EBlockType.eProgram:
                         // One buffer serves all sends of a record and is completely overwritten
                         // before each send.
                         byte[] ui8Block = new byte[ui32BlockLength];
@@ -1065,7 +1110,7 @@ namespace DratarelUpdate
                             {
                                 ui8Block[i] = tBlock.aui8Data[block * ui32BlockLength + i];
                             }
-                            tMessage = tConnectionUABusClient.tBlockSend(0xFF, cDevice.ui8FlashFileNumber, ui32Address, ui8Block);
+                            tMessage = tConnectionUABusClient.tBlockSend(0xFF, cDevice.ui8FlashFileNumber, ui32Address, ui8Block, 0);
                             if (!tMessage.b1Success)
                             {
                                 eError = cErrors.EErrors.SendBlockFailed;
@@ -1122,7 +1167,7 @@ namespace DratarelUpdate
             {
                 switch (tBlock.eBlocktype)
                 {
-                    case cHex.EBlockType.DataBlock:
+                    case cHex.EBlockType.eProgram:
                         uint u32DataBlockSize = (uint)tBlock.aui8Data.Count();
 
                         // A new block starts with the first record, or when a record begins at or
@@ -1135,7 +1180,7 @@ namespace DratarelUpdate
                             {
                                 // The held block is sent only now, because earlier records in its
                                 // address range could still have added bytes to it.
-                                tMessage = tConnectionUABusClient.tBlockSendExt(0xFF, cDevice.ui8FlashFileNumber, ui32LastAddress, ui8BlockTotal); //block senden
+                                tMessage = tConnectionUABusClient.tBlockSendExt(0xFF, cDevice.ui8FlashFileNumber, ui32LastAddress, ui8BlockTotal, 0); //block senden
 
                                 if (!tMessage.b1Success)
                                 {
@@ -1187,7 +1232,7 @@ namespace DratarelUpdate
 
             // After the loop the last block is still held, so it is sent here and then added to
             // the CRC.
-            tMessage = tConnectionUABusClient.tBlockSendExt(0xFF, cDevice.ui8FlashFileNumber, ui32LastAddress, ui8BlockTotal);
+            tMessage = tConnectionUABusClient.tBlockSendExt(0xFF, cDevice.ui8FlashFileNumber, ui32LastAddress, ui8BlockTotal, 0);
             if (!tMessage.b1Success)
             {
                 eError = cErrors.EErrors.SendBlockFailed;
@@ -1243,7 +1288,7 @@ namespace DratarelUpdate
 
             tBGWDirect.ReportProgress(-1, "Checking CRC");
 
-            tMessage = tConnectionUABusClient.tFinishProgramming(0xFF, cDevice.ui8FlashFileNumber, u16_CRC);
+            tMessage = tConnectionUABusClient.tFinishProgramming(0xFF, cDevice.ui8FlashFileNumber, u16_CRC, 0);
             if (!tMessage.b1Success)
             {
                 eError = cErrors.EErrors.ProgrammingFinishFailed;
@@ -1252,7 +1297,7 @@ namespace DratarelUpdate
             {
                 tBGWDirect.ReportProgress(-1, "Rebooting Device ...");
 
-                tMessage = tConnectionUABusClient.tProgrammingCmd(0xFF, cDevice.ui8FlashFileNumber, 0x00, cProtokollUABus.EProgrammDeviceCommand.eReset);
+                tMessage = tConnectionUABusClient.tProgrammingCmd(0xFF, cDevice.ui8FlashFileNumber, 0x00, cProtokollUABus.EProgrammDeviceCommand.EndProgrammAndReset, 0);
                 if (!tMessage.b1Success)
                 {
                     tBGWDirect.ReportProgress(-1, " ... CBO Error: 0x" + tMessage.tError.ToString("X"));
@@ -1291,7 +1336,7 @@ namespace DratarelUpdate
                 else
                 {
                     //SetToDefault
-                    tMessage = tConnectionUABusClient.tSetDefault(0xFF, cConnectionDratarel.OD_EDefaultValues_t.eAll);
+                    tMessage = tConnectionUABusClient.tSetDefault(0xFF, cConnectionDratarel.OD_EDefaultValues_t.OD_EDefaultValues_All, 0);
                     if (!tMessage.b1Success)
                     {
                         eError = cErrors.EErrors.SetDefault;
@@ -1354,7 +1399,7 @@ namespace DratarelUpdate
                             // comparing, so a bootloader matches a file whose type differs only in
                             // those bits. With no file version loaded the check is skipped and the
                             // update is offered.
-                            if (sVI_FileVersion != null && (tVI.eSWType & ~(cVersioninfo.ESWType.eUA_CBO_Bootloader18 | cVersioninfo.ESWType.eUA_CBO_Bootloader28)) != (sVI_FileVersion.eSWType & ~(cVersioninfo.ESWType.eUA_CBO_Bootloader18 | cVersioninfo.ESWType.eUA_CBO_Bootloader28)))
+                            if (sVI_FileVersion != null && (tVI.eSWType & ~(cVersioninfo.Prog_ESwType_t.eUA_CBO_Bootloader18 | cVersioninfo.Prog_ESwType_t.eUA_CBO_Bootloader28)) != (sVI_FileVersion.eSWType & ~(cVersioninfo.Prog_ESwType_t.eUA_CBO_Bootloader18 | cVersioninfo.Prog_ESwType_t.eUA_CBO_Bootloader28)))
                             {
                                 AddInfoText("Bootloader detected, but CBO incompatible!", true);
                                 bConnectedCBO = true;
@@ -1660,11 +1705,16 @@ namespace DratarelUpdate
                 case EFile_t.EFileCBO_BDM_Package:
                     {
                         cHex tHex = new cHex(strFilename);
+                        if (tHex.GetBlocks == null)
+                        {
+                            sVI_FileVersion = null;
+                            return cErrors.EErrors.InvalidFileFormat;
+                        }
                         // The CBO version is read at offset 192 of the record at 0xA000_0100. The
                         // BDM version is read at offset 192 of the last data record below
                         // 0x1000_0000.
                         cHex.cHexBlock tBlock1 = tHex.GetBlocks.Find(tOrder => tOrder.ui32Address == 0xA000_0100);
-                        cHex.cHexBlock tBlock2 = tHex.GetBlocks.FindAll(tOrder => tOrder.ui32Address < 0x1000_0000).FindLast(tOrder => tOrder.eBlocktype == cHex.EBlockType.DataBlock);
+                        cHex.cHexBlock tBlock2 = tHex.GetBlocks.FindAll(tOrder => tOrder.ui32Address < 0x1000_0000).FindLast(tOrder => tOrder.eBlocktype == cHex.EBlockType.eProgram);
                         cHex.cHexBlock tBlocktmp = tHex.GetBlocks.Find(tOrder => tOrder.ui32Address == 0xA000_0000);
 
                         if ((tBlock1 != null) && (tBlock2 != null))
@@ -1709,6 +1759,11 @@ namespace DratarelUpdate
                 default:
                     {
                         cHex tHex = new cHex(strFilename);
+                        if (tHex.GetBlocks == null)
+                        {
+                            sVI_FileVersion = null;
+                            return cErrors.EErrors.InvalidFileFormat;
+                        }
                         string strDevices = "???";
                         cHex.cHexBlock tBlock;
 
@@ -1737,7 +1792,7 @@ namespace DratarelUpdate
                                 break;
                             case EFile_t.EFileBDM:
                                 strDevices = "BDM";
-                                tBlock = tHex.GetBlocks.FindAll(tOrder => tOrder.ui32Address < 0x1000_0000).FindLast(tOrder => tOrder.eBlocktype == cHex.EBlockType.DataBlock);
+                                tBlock = tHex.GetBlocks.FindAll(tOrder => tOrder.ui32Address < 0x1000_0000).FindLast(tOrder => tOrder.eBlocktype == cHex.EBlockType.eProgram);
                                 break;
                             default:
                                 tBlock = null;
@@ -1961,7 +2016,7 @@ namespace DratarelUpdate
         private void LogText(string strText)
         {
             DateTime tNow = DateTime.Now;
-            using (StreamWriter file = new StreamWriter(Application.StartupPath + "\\DratarelUpdate.log", true))
+            using (StreamWriter file = new StreamWriter(Path.Combine(Application.StartupPath, "DratarelUpdate.log"), true))
             {
                 string strTimeWithMs = tNow.ToString("yyyy-MM-dd HH:mmm:ss.fff");
                 string strPrint = strTimeWithMs + " " + strText;

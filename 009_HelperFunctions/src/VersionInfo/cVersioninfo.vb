@@ -286,6 +286,14 @@ Public Class cVersioninfo
 
         ''' <summary>default</summary>
         None = 0
+
+        ''' <summary>
+        ''' The two bootloader type bits, bit 18 and bit 28 as the names say: set in the boot codes
+        ''' above, clear in the application they start. DratarelUpdate masks both before comparing
+        ''' a bootloader's type with a file's.
+        ''' </summary>
+        eUA_CBO_Bootloader18 = &H40000
+        eUA_CBO_Bootloader28 = &H10000000
     End Enum
 
 End Class

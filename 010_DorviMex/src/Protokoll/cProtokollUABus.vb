@@ -2071,6 +2071,16 @@ Namespace Protokoll
             ' End programming of the device and reset it afterwards
             EndProgrammAndReset = 3
         End Enum
+
+        ''' <summary>
+        ''' Frame types (function | group &lt;&lt; 8) of the bootloader's own messages to a
+        ''' LocalServer: the start message and flash erased. Constants, not an Enum, so C# can use
+        ''' them as case labels on cDratarelMessage.ui16FrameType.
+        ''' </summary>
+        Public Class EAPIServiceIndication
+            Public Const BL_INDBL_READY As UInt16 = &H706
+            Public Const BL_ERASE_FINISHED As UInt16 = &H707
+        End Class
         ' Programmingcommands:
         ' Request: &H110
         ' Reply: &H20
