@@ -1,0 +1,462 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Runtime.InteropServices;
+using System.Text;
+using System.Threading;
+using System.Windows.Forms;
+using DorviMex.Connection;
+using DorviMex.Port;
+using DorviMex.Protokoll;
+using DratarelUpdate;
+using HelperFunctions.Hex;
+using Xunit;
+using static CsTests.DratarelUpdateTests;
+
+namespace CsTests
+{
+    /// <summary>
+    /// Runs stubs/rs485device/rs485device.py with its store in a folder of its own and its pty
+    /// linked as COM&lt;n&gt; in the working folder, where DratarelUpdate opens a port named COM...
+    /// </summary>
+    public sealed class DratarelDevice : IDisposable
+    {
+        public readonly string Folder = Path.Combine(Path.GetTempPath(), "dratarel" + Guid.NewGuid().ToString("N"));
+        public readonly string Port = "COM" + Guid.NewGuid().ToString("N").Substring(0, 8);
+        private readonly Process _process;
+
+        public DratarelDevice(string options)
+        {
+            Directory.CreateDirectory(Folder);
+            string dir = AppDomain.CurrentDomain.BaseDirectory;
+            while (!File.Exists(Path.Combine(dir, "stubs/rs485device/rs485device.py")))
+                dir = Path.GetDirectoryName(dir.TrimEnd('/'));
+            _process = Process.Start(new ProcessStartInfo("python3",
+                $"{dir}/stubs/rs485device/rs485device.py --link {Path.GetFullPath(Port)} --store {Folder} --time-limit 300 {options}")
+            { UseShellExecute = false, RedirectStandardOutput = true });
+            _process.StandardOutput.ReadLine();
+        }
+
+        /// <summary>Flash image of a device id as pages, read back with cHex.</summary>
+        public Dictionary<uint, byte[]> Flash(int dev) => DratarelUpdateTests.Pages(Path.Combine(Folder, $"flash{dev}.hex"));
+
+        /// <summary>Object 0x2000.1 through DorviMex, written permanently when a value is given.</summary>
+        public byte[] Object2000(byte[] value = null)
+        {
+            var connection = new cConnectionDratarel(EPortType.RS485, EProtokollType.UABus, EProtokollConnectionType.Client);
+            ((cPort_RS485)connection.tPort).strCOMPort = Port;
+            Assert.True(connection.tPort.b1Connect());
+            try
+            {
+                Assert.True(connection.tLogin(0xFF, "Admin", "admin", 0).b1Success);
+                if (value != null)
+                    Assert.True(connection.tWriteSingleObject(0xFF, 0x2000, 1, value, 0, true).b1Success);
+                return connection.tReadSingleObject(0xFF, 0x2000, 1, 0).aui8Values;
+            }
+            finally
+            {
+                connection.tPort.vDisconnect();
+            }
+        }
+
+        public void Dispose()
+        {
+            if (!_process.HasExited)
+                _process.Kill();
+            _process.WaitForExit();
+            File.Delete(Port);
+            Directory.Delete(Folder, true);
+        }
+    }
+
+    /// <summary>
+    /// frmMain in-process on a UI thread of its own. A timer on that thread answers the dialogs as
+    /// a user would: the login with Admin/admin, the file dialog with BrowseFile, message boxes
+    /// with Yes (also the one the direct worker shows on its own thread).
+    /// </summary>
+    public sealed class DratarelWindow : IDisposable
+    {
+        public string BrowseFile;
+        private frmMain _form;
+        private readonly Thread _thread;
+        private static readonly HashSet<Form> s_answered = new HashSet<Form>();
+        private readonly string[] _args = Environment.GetCommandLineArgs();
+
+        [DllImport("__Internal")]
+        private static extern int mono_runtime_set_main_args(int argc, string[] argv);
+
+        public DratarelWindow()
+        {
+            // frmMain takes its folder (log, tmp.cbo) and its command line from the process's
+            // arguments: here the program alone, as when started without any.
+            mono_runtime_set_main_args(1, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DratarelUpdate.exe") });
+            var shown = new ManualResetEvent(false);
+            _thread = new Thread(() =>
+            {
+                // Mono's WindowsFormsSynchronizationContext posts through one static control,
+                // made on the first thread that used it; the workers' progress and completion
+                // must come to this one.
+                var control = new Control();
+                control.CreateControl();
+                typeof(WindowsFormsSynchronizationContext).GetField("invoke_control", BindingFlags.NonPublic | BindingFlags.Static)?.SetValue(null, control);
+                _form = new frmMain();
+                var timer = new System.Windows.Forms.Timer { Interval = 100 };
+                timer.Tick += (s, e) => Answer();
+                _form.Shown += (s, e) => { timer.Start(); shown.Set(); };
+                Application.Run(_form);
+            });
+            _thread.SetApartmentState(ApartmentState.STA);
+            _thread.IsBackground = true;
+            _thread.Start();
+            Assert.True(shown.WaitOne(30000), "window not shown");
+        }
+
+        private void Answer()
+        {
+            try
+            {
+                foreach (Form f in Application.OpenForms.Cast<Form>().Where(x => x.Modal && x.Visible && !x.IsDisposed).ToArray())
+                    lock (s_answered)
+                        if (s_answered.Add(f))
+                            f.BeginInvoke((Action)(() => Press(f)));
+            }
+            catch (InvalidOperationException)
+            {
+                // The list changed meanwhile; the next tick looks again.
+            }
+        }
+
+        /// <summary>Runs on the dialog's thread; a dialog it cannot answer stays open and fails the test.</summary>
+        private void Press(Form f)
+        {
+            try
+            {
+                Button[] buttons = f.Controls.OfType<Button>().ToArray();
+                if (f is frmLogin)
+                {
+                    f.Controls.OfType<TextBox>().First().Text = "Admin";
+                    f.Controls.OfType<TextBox>().Last().Text = "admin";
+                }
+                else if (f.Text == "Open")
+                    f.Controls.OfType<ComboBox>().First(c => c.GetType() == typeof(ComboBox) && c.DropDownStyle == ComboBoxStyle.DropDown).Text = BrowseFile;
+                buttons.First(b => new[] { "OK", "Open", "Yes" }.Contains(b.Text)).PerformClick();
+            }
+            catch (InvalidOperationException)
+            {
+            }
+        }
+
+        public T Get<T>(string field) => (T)typeof(frmMain).GetField(field, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(_form);
+
+        /// <summary>Runs f on the UI thread; fails after 60 s, e.g. on a dialog left open.</summary>
+        public T Ui<T>(Func<T> f)
+        {
+            IAsyncResult result = _form.BeginInvoke(f);
+            Assert.True(result.AsyncWaitHandle.WaitOne(60000), "UI thread blocked");
+            return (T)_form.EndInvoke(result);
+        }
+
+        public string Text(string control) => Ui(() => Get<Control>(control).Text);
+
+        /// <summary>Clicks as a user does, so a disabled button does nothing.</summary>
+        public void Click(string button) => Ui(() => { Get<Button>(button).PerformClick(); return 0; });
+
+        public void Choose(string combo, string item) => Ui(() => Get<ComboBox>(combo).SelectedItem =
+            Get<ComboBox>(combo).Items.Cast<object>().First(x => x.ToString() == item));
+
+        /// <summary>Waits until the info box holds the text, at most 60 s.</summary>
+        public void WaitForInfo(string text)
+        {
+            for (int i = 0; i < 600 && !Text("txtInfo").Contains(text); i++)
+                Thread.Sleep(100);
+            Assert.Contains(text, Text("txtInfo"));
+        }
+
+        public void Dispose()
+        {
+            Ui(() => { _form.Close(); return 0; });
+            _thread.Join(10000);
+            mono_runtime_set_main_args(_args.Length, _args);
+        }
+    }
+
+    public class DratarelUpdateTests
+    {
+        // The file's application type has the two bootloader bits (18 and 28) clear; the
+        // bootloader's boot code has them set.
+        internal const string SwApp = "0xCEA933B0", SwBoot = "0xDEAD33B0";
+        private static readonly string s_folder = Path.Combine(Path.GetTempPath(), "dratarelhex" + Guid.NewGuid().ToString("N"));
+
+        /// <summary>
+        /// Intel HEX test files: CBO pages 0xA000_0000 (nonzero data) and 0xA000_0100 (version
+        /// 2.05.13 at offset 192, 04 record 0x8000 as the tool maps it), BDM pages 0x0001_0000 and
+        /// 0x0001_0100 (version 3.01.7 on the last), or both.
+        /// </summary>
+        internal static string HexFile(bool cbo, bool bdm, string sw = SwApp)
+        {
+            var lines = new List<string>();
+            void Page(uint address, byte[] data)
+            {
+                lines.Add(Record(4, 0, new[] { (byte)(address >> 24), (byte)(address >> 16) }));
+                for (int i = 0; i < 256; i += 32)
+                    lines.Add(Record(0, (ushort)(address + i), data.Skip(i).Take(32).ToArray()));
+            }
+            byte[] Versioned(byte fill, byte major, byte minor, ushort build, uint swType)
+            {
+                var data = Enumerable.Repeat(fill, 256).ToArray();
+                BitConverter.GetBytes(build).CopyTo(data, 192);
+                data[194] = minor;
+                data[195] = major;
+                BitConverter.GetBytes(swType).CopyTo(data, 224);
+                return data;
+            }
+            if (bdm)
+            {
+                Page(0x0001_0000, Enumerable.Range(0, 256).Select(i => (byte)(i * 3)).ToArray());
+                Page(0x0001_0100, Versioned(0x22, 3, 1, 7, 0));
+            }
+            if (cbo)
+            {
+                Page(0x8000_0000, Enumerable.Range(0, 256).Select(i => (byte)(i * 7 + 1)).ToArray());
+                Page(0x8000_0100, Versioned(0x11, 2, 5, 13, Convert.ToUInt32(sw, 16)));
+            }
+            lines.Add(":00000001FF");
+            Directory.CreateDirectory(s_folder);
+            string file = Path.Combine(s_folder, Guid.NewGuid().ToString("N") + ".hex");
+            File.WriteAllLines(file, lines);
+            return file;
+        }
+
+        private static string Record(byte type, ushort address, byte[] data)
+        {
+            byte[] b = new[] { (byte)data.Length, (byte)(address >> 8), (byte)address, type }.Concat(data).ToArray();
+            return ":" + BitConverter.ToString(b.Concat(new[] { (byte)-b.Sum(x => x) }).ToArray()).Replace("-", "");
+        }
+
+        internal static Dictionary<uint, byte[]> Pages(string hexFile, uint min = 0, uint max = uint.MaxValue) =>
+            new cHex(hexFile).GetBlocks.Where(b => b.ui32Address >= min && b.ui32Address <= max).ToDictionary(b => b.ui32Address, b => b.aui8Data);
+
+        internal static Dictionary<uint, byte[]> CboPages(string file) => Pages(file, 0x8000_0000, 0xAF67_0FFF);
+
+        internal static Dictionary<uint, byte[]> BdmPages(string file) => Pages(file, 0, 0x0FFF_FFFF);
+
+        internal static void Same(Dictionary<uint, byte[]> expected, Dictionary<uint, byte[]> actual)
+        {
+            Assert.Equal(expected.Keys.OrderBy(k => k), actual.Keys.OrderBy(k => k));
+            foreach (var page in expected)
+                Assert.Equal(page.Value, actual[page.Key]);
+        }
+
+        /// <summary>Runs DratarelUpdate.exe under Mono with the arguments; gives exit code and output.</summary>
+        private static (int code, string output) Run(string arguments)
+        {
+            var p = Process.Start(new ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DratarelUpdate.exe") + " " + arguments)
+            { UseShellExecute = false, RedirectStandardOutput = true });
+            var output = p.StandardOutput.ReadToEndAsync();
+            if (!p.WaitForExit(90000))
+                p.Kill();
+            p.WaitForExit();
+            return (p.ExitCode, output.Result);
+        }
+
+        private static string LogFile => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DratarelUpdate.log");
+
+        [Fact]
+        public void CommandLineFlashesCboDirectly()
+        {
+            string file = HexFile(true, false);
+            using (var device = new DratarelDevice($"--version 0=1.00.1:{SwApp}"))
+            {
+                File.Delete(LogFile);
+                var (code, output) = Run($"--com {device.Port} --device CBO --file {file}");
+                Assert.Equal(0, code);
+                Same(CboPages(file), device.Flash(0));
+                // File and device versions, the erase wait, the progress up to 100 %.
+                Assert.Contains("File: 2.05.0013", output);
+                Assert.Contains("Device: 1.00.0001", output);
+                Assert.Contains("Erase Complete", output);
+                Assert.Contains("100\n", output);
+                Assert.Contains("Operation Complete", File.ReadAllText(LogFile));
+            }
+        }
+
+        [Fact]
+        public void CommandLineFlashesBdmDirectly()
+        {
+            string file = HexFile(false, true);
+            using (var device = new DratarelDevice(""))
+            {
+                Assert.Equal(0, Run($"--com {device.Port} --device BDM --file {file}").code);
+                Same(BdmPages(file), device.Flash(1));
+                Assert.False(File.Exists(Path.Combine(device.Folder, "flash0.hex")));
+            }
+        }
+
+        [Fact]
+        public void CommandLineFlashesThePackageBdmFirst()
+        {
+            string file = HexFile(true, true);
+            using (var device = new DratarelDevice($"--version 0=1.00.1:{SwApp}"))
+            {
+                Assert.Equal(0, Run($"--com {device.Port} --device CBO/BDM --file {file}").code);
+                Same(BdmPages(file), device.Flash(1));
+                Same(CboPages(file), device.Flash(0));
+            }
+        }
+
+        [Fact]
+        public void CommandLineWaitsForTheBootloaderAndFlashesCbo()
+        {
+            string file = HexFile(true, false);
+            using (var device = new DratarelDevice($"--bootloader --version 0x40=1.00.1:{SwBoot}"))
+            {
+                var (code, output) = Run($"--com {device.Port} --device CBO --file {file}");
+                Assert.Equal(0, code);
+                Assert.Contains("Bootloader detected. Ready for Update!", output);
+                Same(CboPages(file), device.Flash(0));
+            }
+        }
+
+        [Fact]
+        public void CommandLineSetsDefaultValuesAfterCboFlash()
+        {
+            string file = HexFile(true, false);
+            using (var device = new DratarelDevice($"--version 0=1.00.1:{SwApp} --od 0x2000.1=0A00"))
+            {
+                device.Object2000(new byte[] { 0x0B, 0 });
+                Assert.Equal(0, Run($"--com {device.Port} --device CBO --file {file} --set-default --username Admin --password admin").code);
+                Assert.Equal(new byte[] { 0x0A, 0 }, device.Object2000());
+            }
+        }
+
+        [Fact]
+        public void CommandLineErrorsEndWithCodeOne()
+        {
+            string file = HexFile(true, false), bad = Path.Combine(s_folder, "bad.hex");
+            File.WriteAllText(bad, ":00000001FE\n");
+            foreach (var (arguments, error) in new[] {
+                ($"--com COM1 --device XYZ --file {file}", "Invalid Device Type!"),
+                ($"--com COM1 --device CBO --file {s_folder}/missing.hex", "File does not exist!"),
+                ($"--com COM1 --device CBO --file {bad}", "Invalid file format!"),
+                ($"--com COMNONE --device CBO --file {file}", "Cannot connect to target!") })
+            {
+                var (code, output) = Run(arguments);
+                Assert.Equal(1, code);
+                Assert.Contains(error, output);
+            }
+        }
+
+        [Fact]
+        public void CommandLineRefusesAnIncompatibleDevice()
+        {
+            string file = HexFile(true, false);
+            using (var device = new DratarelDevice("--version 0=1.00.1:0x1234"))
+                Assert.Contains("Device Incompatible!", Run($"--com {device.Port} --device CBO --file {file}").output);
+            // A bootloader whose type differs from the file's beyond the two bootloader bits.
+            using (var device = new DratarelDevice("--bootloader --version 0x40=1.00.1:0xDEAD3300"))
+            {
+                var (code, output) = Run($"--com {device.Port} --device CBO --file {file}");
+                Assert.Equal(1, code);
+                Assert.Contains("Bootloader detected, but CBO incompatible!", output);
+                Assert.False(File.Exists(Path.Combine(device.Folder, "flash0.hex")));
+            }
+        }
+    }
+
+    [CollectionDefinition("DratarelWindow", DisableParallelization = true)]
+    public class DratarelWindowCollection
+    {
+    }
+
+    /// <summary>
+    /// The window's jobs. They run alone, as each sets the process's arguments and Mono's
+    /// synchronization context for its window.
+    /// </summary>
+    [Collection("DratarelWindow")]
+    public class DratarelWindowTests
+    {
+        /// <summary>What the indirect update uploads: per page two records of address and 128 bytes.</summary>
+        private static byte[] Export(Dictionary<uint, byte[]> pages) =>
+            pages.OrderBy(p => p.Key).SelectMany(p => BitConverter.GetBytes(p.Key).Concat(p.Value.Take(128))
+                .Concat(BitConverter.GetBytes(p.Key + 128)).Concat(p.Value.Skip(128))).ToArray();
+
+        [Fact]
+        public void WindowBrowsesConnectsAndDisconnects()
+        {
+            using (var device = new DratarelDevice($"--version 0=1.00.1:{SwApp}"))
+            using (var window = new DratarelWindow { BrowseFile = HexFile(true, false) })
+            {
+                window.Choose("cboDevice", "CBO Update");
+                window.Click("cmdSelect");
+                Assert.Equal("2.05.0013", window.Text("lblVersion"));
+                Assert.Equal(window.BrowseFile, window.Text("txtFileName"));
+                window.Ui(() => window.Get<ComboBox>("cboComPorts").Text = device.Port);
+                window.Click("cmdConnect");
+                Assert.Equal("1.00.0001", window.Text("lblVersionAct"));
+                Assert.Equal(new[] { "Direct", "Indirect" }, window.Ui(() => window.Get<ComboBox>("cboTypeOfUpdate").Items.Cast<string>().ToArray()));
+                Assert.Equal("Disconnect", window.Text("cmdConnect"));
+                window.Click("cmdConnect");
+                Assert.Equal("(N/A)", window.Text("lblVersionAct"));
+                Assert.Equal("Connect", window.Text("cmdConnect"));
+                // Another component drops the file; Connect waits for the next browse.
+                window.Choose("cboDevice", "BDM Update");
+                Assert.Equal("", window.Text("txtFileName"));
+                Assert.False(window.Ui(() => window.Get<Button>("cmdConnect").Enabled));
+            }
+        }
+
+        private static void UpdateInWindow(DratarelDevice device, DratarelWindow window, string component, string type)
+        {
+            window.Choose("cboDevice", component);
+            window.Click("cmdSelect");
+            window.Ui(() => window.Get<ComboBox>("cboComPorts").Text = device.Port);
+            window.Click("cmdConnect");
+            window.Choose("cboTypeOfUpdate", type);
+            window.Click("cmdUpdateDirect");
+            window.WaitForInfo("Operation Complete");
+        }
+
+        [Fact]
+        public void WindowUpdatesCboIndirectly()
+        {
+            using (var device = new DratarelDevice($"--version 0=1.00.1:{SwApp}"))
+            using (var window = new DratarelWindow { BrowseFile = HexFile(true, false) })
+            {
+                UpdateInWindow(device, window, "CBO Update", "Indirect");
+                Assert.Equal(Export(CboPages(window.BrowseFile)), File.ReadAllBytes(Path.Combine(device.Folder, "tmp.cbo")));
+                Same(CboPages(window.BrowseFile), device.Flash(0));
+            }
+        }
+
+        [Fact]
+        public void WindowUpdatesThePackageIndirectly()
+        {
+            using (var device = new DratarelDevice($"--version 0=1.00.1:{SwApp}"))
+            using (var window = new DratarelWindow { BrowseFile = HexFile(true, true) })
+            {
+                UpdateInWindow(device, window, "CBO/BDM Package", "Indirect");
+                Assert.Equal(Export(BdmPages(window.BrowseFile)), File.ReadAllBytes(Path.Combine(device.Folder, "tmp.bdm")));
+                Assert.Equal(Export(CboPages(window.BrowseFile)), File.ReadAllBytes(Path.Combine(device.Folder, "tmp.cbo")));
+                // The restart after the CBO part flashes the file uploaded last.
+                Same(CboPages(window.BrowseFile), device.Flash(0));
+            }
+        }
+
+        [Fact]
+        public void WindowFlashesCboDirectlyAndSetsDefaultValues()
+        {
+            using (var device = new DratarelDevice($"--version 0=1.00.1:{SwApp} --od 0x2000.1=0A00"))
+            using (var window = new DratarelWindow { BrowseFile = HexFile(true, false) })
+            {
+                device.Object2000(new byte[] { 0x0B, 0 });
+                UpdateInWindow(device, window, "CBO Update", "Direct");
+                Same(CboPages(window.BrowseFile), device.Flash(0));
+                Assert.Contains("Setting Default Values ...", window.Text("txtInfo"));
+                Assert.Equal(new byte[] { 0x0A, 0 }, device.Object2000());
+            }
+        }
+    }
+}
