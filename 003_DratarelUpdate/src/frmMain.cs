@@ -1316,7 +1316,9 @@ namespace DratarelUpdate
             // --set-default decides. Defaults are only ever set after a CBO flash.
             if (!bCommandLine && cDevice.eDevice == EFile_t.EFileCBO)
             {
-                DialogResult dialogResult = MessageBox.Show("Set Default Values?", "Default Values", MessageBoxButtons.YesNo);
+                // Asked on the UI thread: under Mono a box on this worker thread can hang both
+                // threads' X11 message loops while the UI thread redraws the info text.
+                DialogResult dialogResult = (DialogResult)Invoke(new Func<DialogResult>(() => MessageBox.Show("Set Default Values?", "Default Values", MessageBoxButtons.YesNo)));
                 bSetDefault = (dialogResult == DialogResult.Yes);
             }
 

@@ -75,7 +75,7 @@ namespace CsTests
     /// <summary>
     /// frmMain in-process on a UI thread of its own. A timer on that thread answers the dialogs as
     /// a user would: the login with Admin/admin, the file dialog with BrowseFile, message boxes
-    /// with Yes (also the one the direct worker shows on its own thread).
+    /// with Yes.
     /// </summary>
     public sealed class DratarelWindow : IDisposable
     {
