@@ -94,7 +94,10 @@ class Device:
         self.a, self.address, self.bootloader = a, a.address, a.bootloader
         self.users = dict(u.split(':', 1) for u in a.user or ['Admin:admin'])
         self.user = None
-        self.versions = {0: record('1.00.0001:0:CBO'), 1: record('1.00.0001:0:BDM'), 0x40: record('1.00.0001:0:BL')}
+        # The bootloader's software type is a boot code (0xDEAD33B0); the CBO application's is
+        # the same without the two bootloader bits 18 and 28 (cVersioninfo eUA_CBO_Bootloader18/28).
+        self.versions = {0: record('1.00.0001:0xCEA933B0:CBO'), 1: record('1.00.0001:0:BDM'),
+                         0x40: record('1.00.0001:0xDEAD33B0:BL')}
         for v in a.version:
             t, _, spec = v.partition('=')
             self.versions[int(t, 0)] = record(spec)

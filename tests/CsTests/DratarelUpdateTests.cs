@@ -183,19 +183,19 @@ namespace CsTests
         }
     }
 
-    public class DratarelUpdateTests
+    public class DratarelUpdateTests : IDisposable
     {
-        // The file's application type has the two bootloader bits (18 and 28) clear; the
-        // bootloader's boot code has them set.
-        internal const string SwApp = "0xCEA933B0", SwBoot = "0xDEAD33B0";
-        private static readonly string s_folder = Path.Combine(Path.GetTempPath(), "dratarelhex" + Guid.NewGuid().ToString("N"));
+        // The stand-in's CBO application type: its bootloader's boot code 0xDEAD33B0 with the two
+        // bootloader bits (18 and 28) clear.
+        private const uint SwApp = 0xCEA933B0;
+        internal static readonly string s_folder = Path.Combine(Path.GetTempPath(), "dratarelhex" + Guid.NewGuid().ToString("N"));
 
         /// <summary>
         /// Intel HEX test files: CBO pages 0xA000_0000 (nonzero data) and 0xA000_0100 (version
         /// 2.05.13 at offset 192, 04 record 0x8000 as the tool maps it), BDM pages 0x0001_0000 and
         /// 0x0001_0100 (version 3.01.7 on the last), or both.
         /// </summary>
-        internal static string HexFile(bool cbo, bool bdm, string sw = SwApp)
+        internal static string HexFile(bool cbo, bool bdm)
         {
             var lines = new List<string>();
             void Page(uint address, byte[] data)
@@ -221,7 +221,7 @@ namespace CsTests
             if (cbo)
             {
                 Page(0x8000_0000, Enumerable.Range(0, 256).Select(i => (byte)(i * 7 + 1)).ToArray());
-                Page(0x8000_0100, Versioned(0x11, 2, 5, 13, Convert.ToUInt32(sw, 16)));
+                Page(0x8000_0100, Versioned(0x11, 2, 5, 13, SwApp));
             }
             lines.Add(":00000001FF");
             Directory.CreateDirectory(s_folder);
@@ -262,13 +262,16 @@ namespace CsTests
             return (p.ExitCode, output.Result);
         }
 
+        /// <summary>The hex files of a test go with it; no two tests here run at once.</summary>
+        public void Dispose() => Directory.Delete(s_folder, true);
+
         private static string LogFile => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DratarelUpdate.log");
 
         [Fact]
         public void CommandLineFlashesCboDirectly()
         {
             string file = HexFile(true, false);
-            using (var device = new DratarelDevice($"--version 0=1.00.1:{SwApp}"))
+            using (var device = new DratarelDevice(""))
             {
                 File.Delete(LogFile);
                 var (code, output) = Run($"--com {device.Port} --device CBO --file {file}");
@@ -299,7 +302,7 @@ namespace CsTests
         public void CommandLineFlashesThePackageBdmFirst()
         {
             string file = HexFile(true, true);
-            using (var device = new DratarelDevice($"--version 0=1.00.1:{SwApp}"))
+            using (var device = new DratarelDevice(""))
             {
                 Assert.Equal(0, Run($"--com {device.Port} --device CBO/BDM --file {file}").code);
                 Same(BdmPages(file), device.Flash(1));
@@ -311,7 +314,7 @@ namespace CsTests
         public void CommandLineWaitsForTheBootloaderAndFlashesCbo()
         {
             string file = HexFile(true, false);
-            using (var device = new DratarelDevice($"--bootloader --version 0x40=1.00.1:{SwBoot}"))
+            using (var device = new DratarelDevice("--bootloader"))
             {
                 var (code, output) = Run($"--com {device.Port} --device CBO --file {file}");
                 Assert.Equal(0, code);
@@ -324,7 +327,7 @@ namespace CsTests
         public void CommandLineSetsDefaultValuesAfterCboFlash()
         {
             string file = HexFile(true, false);
-            using (var device = new DratarelDevice($"--version 0=1.00.1:{SwApp} --od 0x2000.1=0A00"))
+            using (var device = new DratarelDevice("--od 0x2000.1=0A00"))
             {
                 device.Object2000(new byte[] { 0x0B, 0 });
                 Assert.Equal(0, Run($"--com {device.Port} --device CBO --file {file} --set-default --username Admin --password admin").code);
@@ -376,8 +379,10 @@ namespace CsTests
     /// synchronization context for its window.
     /// </summary>
     [Collection("DratarelWindow")]
-    public class DratarelWindowTests
+    public class DratarelWindowTests : IDisposable
     {
+        public void Dispose() => Directory.Delete(s_folder, true);
+
         /// <summary>What the indirect update uploads: per page two records of address and 128 bytes.</summary>
         private static byte[] Export(Dictionary<uint, byte[]> pages) =>
             pages.OrderBy(p => p.Key).SelectMany(p => BitConverter.GetBytes(p.Key).Concat(p.Value.Take(128))
@@ -386,7 +391,7 @@ namespace CsTests
         [Fact]
         public void WindowBrowsesConnectsAndDisconnects()
         {
-            using (var device = new DratarelDevice($"--version 0=1.00.1:{SwApp}"))
+            using (var device = new DratarelDevice(""))
             using (var window = new DratarelWindow { BrowseFile = HexFile(true, false) })
             {
                 window.Choose("cboDevice", "CBO Update");
@@ -422,7 +427,7 @@ namespace CsTests
         [Fact]
         public void WindowUpdatesCboIndirectly()
         {
-            using (var device = new DratarelDevice($"--version 0=1.00.1:{SwApp}"))
+            using (var device = new DratarelDevice(""))
             using (var window = new DratarelWindow { BrowseFile = HexFile(true, false) })
             {
                 UpdateInWindow(device, window, "CBO Update", "Indirect");
@@ -434,7 +439,7 @@ namespace CsTests
         [Fact]
         public void WindowUpdatesThePackageIndirectly()
         {
-            using (var device = new DratarelDevice($"--version 0=1.00.1:{SwApp}"))
+            using (var device = new DratarelDevice(""))
             using (var window = new DratarelWindow { BrowseFile = HexFile(true, true) })
             {
                 UpdateInWindow(device, window, "CBO/BDM Package", "Indirect");
@@ -448,7 +453,7 @@ namespace CsTests
         [Fact]
         public void WindowFlashesCboDirectlyAndSetsDefaultValues()
         {
-            using (var device = new DratarelDevice($"--version 0=1.00.1:{SwApp} --od 0x2000.1=0A00"))
+            using (var device = new DratarelDevice("--od 0x2000.1=0A00"))
             using (var window = new DratarelWindow { BrowseFile = HexFile(true, false) })
             {
                 device.Object2000(new byte[] { 0x0B, 0 });
