@@ -2081,6 +2081,7 @@ Namespace Protokoll
             Public Const BL_INDBL_READY As UInt16 = &H706
             Public Const BL_ERASE_FINISHED As UInt16 = &H707
         End Class
+
         ' Programmingcommands:
         ' Request: &H110
         ' Reply: &H20
