@@ -4,7 +4,6 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Reflection;
-using System.Runtime.InteropServices;
 using System.Text;
 using System.Threading;
 using System.Windows.Forms;
@@ -73,98 +72,48 @@ namespace CsTests
     }
 
     /// <summary>
-    /// frmMain in-process on a UI thread of its own. A timer on that thread answers the dialogs as
-    /// a user would: the login with Admin/admin, the file dialog with BrowseFile, message boxes
-    /// with Yes.
+    /// frmMain in-process on the UI thread. The dialogs are answered as a user would: the login
+    /// with Admin/admin, the file dialog with BrowseFile, message boxes with Yes.
     /// </summary>
     public sealed class DratarelWindow : IDisposable
     {
         public string BrowseFile;
-        private frmMain _form;
-        private readonly Thread _thread;
-        private static readonly HashSet<Form> s_answered = new HashSet<Form>();
-        private readonly string[] _args = Environment.GetCommandLineArgs();
-
-        [DllImport("__Internal")]
-        private static extern int mono_runtime_set_main_args(int argc, string[] argv);
+        private readonly frmMain _form;
 
         public DratarelWindow()
         {
             // frmMain takes its folder (log, tmp.cbo) and its command line from the process's
             // arguments: here the program alone, as when started without any.
-            mono_runtime_set_main_args(1, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DratarelUpdate.exe") });
-            var shown = new ManualResetEvent(false);
-            _thread = new Thread(() =>
+            UiThread.SetProgram(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DratarelUpdate.exe"));
+            UiThread.Answer = Press;
+            _form = UiThread.Run(() =>
             {
-                // Mono's WindowsFormsSynchronizationContext posts through one static control,
-                // made on the first thread that used it; the workers' progress and completion
-                // must come to this one.
-                var control = new Control();
-                control.CreateControl();
-                typeof(WindowsFormsSynchronizationContext).GetField("invoke_control", BindingFlags.NonPublic | BindingFlags.Static)?.SetValue(null, control);
-                _form = new frmMain();
-                var timer = new System.Windows.Forms.Timer { Interval = 100 };
-                timer.Tick += (s, e) => Answer();
-                _form.Shown += (s, e) => { timer.Start(); shown.Set(); };
-                Application.Run(_form);
+                var form = new frmMain();
+                form.Show();
+                return form;
             });
-            _thread.SetApartmentState(ApartmentState.STA);
-            _thread.IsBackground = true;
-            _thread.Start();
-            Assert.True(shown.WaitOne(30000), "window not shown");
         }
 
-        private void Answer()
-        {
-            try
-            {
-                foreach (Form f in Application.OpenForms.Cast<Form>().Where(x => x.Modal && x.Visible && !x.IsDisposed).ToArray())
-                    lock (s_answered)
-                        if (s_answered.Add(f))
-                            f.BeginInvoke((Action)(() => Press(f)));
-            }
-            catch (InvalidOperationException)
-            {
-                // The list changed meanwhile; the next tick looks again.
-            }
-        }
-
-        /// <summary>Runs on the dialog's thread; a dialog it cannot answer stays open and fails the test.</summary>
         private void Press(Form f)
         {
-            try
+            if (f is frmLogin)
             {
-                Button[] buttons = f.Controls.OfType<Button>().ToArray();
-                if (f is frmLogin)
-                {
-                    f.Controls.OfType<TextBox>().First().Text = "Admin";
-                    f.Controls.OfType<TextBox>().Last().Text = "admin";
-                }
-                else if (f.Text == "Open")
-                    f.Controls.OfType<ComboBox>().First(c => c.GetType() == typeof(ComboBox) && c.DropDownStyle == ComboBoxStyle.DropDown).Text = BrowseFile;
-                buttons.First(b => new[] { "OK", "Open", "Yes" }.Contains(b.Text)).PerformClick();
+                f.Controls.OfType<TextBox>().First().Text = "Admin";
+                f.Controls.OfType<TextBox>().Last().Text = "admin";
             }
-            catch (InvalidOperationException)
-            {
-            }
+            else if (f.Text == "Open")
+                f.Controls.OfType<ComboBox>().First(c => c.GetType() == typeof(ComboBox) && c.DropDownStyle == ComboBoxStyle.DropDown).Text = BrowseFile;
+            f.Controls.OfType<Button>().First(b => new[] { "OK", "Open", "Yes" }.Contains(b.Text)).PerformClick();
         }
 
         public T Get<T>(string field) => (T)typeof(frmMain).GetField(field, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(_form);
 
-        /// <summary>Runs f on the UI thread; fails after 60 s, e.g. on a dialog left open.</summary>
-        public T Ui<T>(Func<T> f)
-        {
-            IAsyncResult result = _form.BeginInvoke(f);
-            Assert.True(result.AsyncWaitHandle.WaitOne(60000), "UI thread blocked");
-            return (T)_form.EndInvoke(result);
-        }
-
-        public string Text(string control) => Ui(() => Get<Control>(control).Text);
+        public string Text(string control) => UiThread.Run(() => Get<Control>(control).Text);
 
         /// <summary>Clicks as a user does, so a disabled button does nothing.</summary>
-        public void Click(string button) => Ui(() => { Get<Button>(button).PerformClick(); return 0; });
+        public void Click(string button) => UiThread.Run(() => Get<Button>(button).PerformClick());
 
-        public void Choose(string combo, string item) => Ui(() => Get<ComboBox>(combo).SelectedItem =
+        public void Choose(string combo, string item) => UiThread.Run(() => Get<ComboBox>(combo).SelectedItem =
             Get<ComboBox>(combo).Items.Cast<object>().First(x => x.ToString() == item));
 
         /// <summary>Waits until the info box holds the text, at most 60 s.</summary>
@@ -177,9 +126,8 @@ namespace CsTests
 
         public void Dispose()
         {
-            Ui(() => { _form.Close(); return 0; });
-            _thread.Join(10000);
-            mono_runtime_set_main_args(_args.Length, _args);
+            UiThread.Run(() => _form.Close());
+            UiThread.SetProgram(null);
         }
     }
 
@@ -369,16 +317,8 @@ namespace CsTests
         }
     }
 
-    [CollectionDefinition("DratarelWindow", DisableParallelization = true)]
-    public class DratarelWindowCollection
-    {
-    }
-
-    /// <summary>
-    /// The window's jobs. They run alone, as each sets the process's arguments and Mono's
-    /// synchronization context for its window.
-    /// </summary>
-    [Collection("DratarelWindow")]
+    /// <summary>The window's jobs.</summary>
+    [Collection("UI")]
     public class DratarelWindowTests : IDisposable
     {
         public void Dispose() => Directory.Delete(s_folder, true);
@@ -398,10 +338,10 @@ namespace CsTests
                 window.Click("cmdSelect");
                 Assert.Equal("2.05.0013", window.Text("lblVersion"));
                 Assert.Equal(window.BrowseFile, window.Text("txtFileName"));
-                window.Ui(() => window.Get<ComboBox>("cboComPorts").Text = device.Port);
+                UiThread.Run(() => window.Get<ComboBox>("cboComPorts").Text = device.Port);
                 window.Click("cmdConnect");
                 Assert.Equal("1.00.0001", window.Text("lblVersionAct"));
-                Assert.Equal(new[] { "Direct", "Indirect" }, window.Ui(() => window.Get<ComboBox>("cboTypeOfUpdate").Items.Cast<string>().ToArray()));
+                Assert.Equal(new[] { "Direct", "Indirect" }, UiThread.Run(() => window.Get<ComboBox>("cboTypeOfUpdate").Items.Cast<string>().ToArray()));
                 Assert.Equal("Disconnect", window.Text("cmdConnect"));
                 window.Click("cmdConnect");
                 Assert.Equal("(N/A)", window.Text("lblVersionAct"));
@@ -409,7 +349,7 @@ namespace CsTests
                 // Another component drops the file; Connect waits for the next browse.
                 window.Choose("cboDevice", "BDM Update");
                 Assert.Equal("", window.Text("txtFileName"));
-                Assert.False(window.Ui(() => window.Get<Button>("cmdConnect").Enabled));
+                Assert.False(UiThread.Run(() => window.Get<Button>("cmdConnect").Enabled));
             }
         }
 
@@ -417,7 +357,7 @@ namespace CsTests
         {
             window.Choose("cboDevice", component);
             window.Click("cmdSelect");
-            window.Ui(() => window.Get<ComboBox>("cboComPorts").Text = device.Port);
+            UiThread.Run(() => window.Get<ComboBox>("cboComPorts").Text = device.Port);
             window.Click("cmdConnect");
             window.Choose("cboTypeOfUpdate", type);
             window.Click("cmdUpdateDirect");

@@ -4,7 +4,6 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Reflection;
-using System.Runtime.InteropServices;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 using CsTests;
@@ -14,30 +13,23 @@ using SafetyGUI;
 using Xunit;
 
 /// <summary>
-/// Drives the real MainForm in this process (under Xvfb), on the test's thread. Mono takes the
+/// Drives the real MainForm in this process (under Xvfb), on the UI thread. Mono takes the
 /// program's path, beside which MainForm finds the catalog, from the process's first argument, so
 /// that is pointed at SafetyGUI's build for each test and restored after it. Modal dialogs are
-/// answered in order by a timer that ticks inside their message loops; a dialog with no answer
-/// left, or any dialog after the deadline, is cancelled and fails the test, so no test hangs.
+/// answered in order; a dialog with no answer left is cancelled and fails the test.
 /// </summary>
+[Collection("UI")]
 public class SafetyGUITests : IDisposable
 {
     const string Password = "1234";
     readonly string _tmp = Path.Combine(Path.GetTempPath(), "SafetyGUITests-" + Guid.NewGuid().ToString("N"));
     readonly Queue<(string Type, Action<Form> Act)> _answers = new Queue<(string, Action<Form>)>();
     readonly List<string> _unexpected = new List<string>();
-    readonly HashSet<Form> _answered = new HashSet<Form>();
     readonly List<string> _boxes = new List<string>();
-    readonly Stopwatch _clock = Stopwatch.StartNew();
-    readonly Timer _timer = new Timer { Interval = 50 };
     KFlashDevice _device;
     MainForm _form;
 
-    readonly string[] _args = Environment.GetCommandLineArgs();
     readonly string _exe;
-
-    [DllImport("__Internal")]
-    static extern int mono_runtime_set_main_args(int argc, string[] argv);
 
     public SafetyGUITests()
     {
@@ -46,36 +38,26 @@ public class SafetyGUITests : IDisposable
         while (!File.Exists(Path.Combine(dir, "DriveTools.slnx")))
             dir = Path.GetDirectoryName(dir);
         _exe = Path.Combine(dir, "001_SafetyGUI/src/bin", config, "net48/SafetyGUI.exe");
-        mono_runtime_set_main_args(_args.Length, new[] { _exe }.Concat(_args.Skip(1)).ToArray());
+        UiThread.SetProgram(_exe);
         Directory.CreateDirectory(_tmp);
-        _timer.Tick += (s, e) => AnswerDialog();
-        _timer.Start();
+        UiThread.Answer = AnswerDialog;
     }
 
     public void Dispose()
     {
-        _timer.Dispose();
-        _form?.Dispose();
+        UiThread.Run(() => _form?.Dispose());
         _device?.Dispose();
-        mono_runtime_set_main_args(_args.Length, _args);
+        UiThread.SetProgram(null);
         Directory.Delete(_tmp, true);
     }
 
-    void AnswerDialog()
+    void AnswerDialog(Form dlg)
     {
-        Form dlg = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Modal && f.Visible && !(f is ProgressForm));
-        bool late = _clock.Elapsed.TotalSeconds > 60;
-        if (dlg == null || (_answered.Contains(dlg) && !late))
-            return;
-        _answered.Add(dlg);
         string type = dlg.GetType().Name;
-        if (_answers.Count > 0 && _answers.Peek().Type == type && !late)
-        {
-            // Run after this tick: Mono does not tick a timer again while its handler runs, and
-            // the answer may open another dialog.
-            Action<Form> act = _answers.Dequeue().Act;
-            dlg.BeginInvoke((Action)(() => act(dlg)));
-        }
+        if (dlg is ProgressForm)
+            return;
+        if (_answers.Count > 0 && _answers.Peek().Type == type)
+            _answers.Dequeue().Act(dlg);
         else
         {
             _unexpected.Add(type + " " + dlg.Text);
@@ -194,7 +176,7 @@ public class SafetyGUITests : IDisposable
     }
 
     [Fact]
-    public void StartsWithModuleCommStringAndConnect()
+    public void StartsWithModuleCommStringAndConnect() => UiThread.Run(() =>
     {
         StartConnected();
 
@@ -203,10 +185,10 @@ public class SafetyGUITests : IDisposable
         Assert.True(Get<ControlData.ControlData>(_form, "_ctrlData").IsConnected);
         Assert.Equal("SM100 1.2", Status("deviceTypeTgtLabel"));
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void StartsWithAFile()
+    public void StartsWithAFile() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
         string file = SaveAs("start.scf");
@@ -217,10 +199,10 @@ public class SafetyGUITests : IDisposable
         Assert.Equal(file, Path.GetFullPath(Prj.Filename));
         Assert.Contains($"Project {Prj.Filename} loaded", Log);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void StartsWithTheChooser()
+    public void StartsWithTheChooser() => UiThread.Run(() =>
     {
         Answer<ChooserForm>(f => Choose(f, "SM200 2.0"));
 
@@ -228,10 +210,10 @@ public class SafetyGUITests : IDisposable
 
         Assert.Equal("SM200", Prj.preConfigFile.name);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void UnknownModuleVersionOffersOnlyThatModuleAndKeepsTheMessage()
+    public void UnknownModuleVersionOffersOnlyThatModuleAndKeepsTheMessage() => UiThread.Run(() =>
     {
         string[] offered = null;
         Answer<ChooserForm>(f =>
@@ -245,10 +227,10 @@ public class SafetyGUITests : IDisposable
         Assert.All(offered, t => Assert.Contains("SM200", t));
         Assert.Contains("Module not found: code = 3EA  version = 9.9", Log);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void NewCreatesAProjectFromTheChosenModule()
+    public void NewCreatesAProjectFromTheChosenModule() => UiThread.Run(() =>
     {
         Answer<ChooserForm>(f => Choose(f, "SM100"));
         Start();
@@ -259,10 +241,10 @@ public class SafetyGUITests : IDisposable
         Assert.Equal("SM200", Prj.preConfigFile.name);
         Assert.Null(Prj.Filename);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void OpenLoadsTheChosenFile()
+    public void OpenLoadsTheChosenFile() => UiThread.Run(() =>
     {
         Answer<ChooserForm>(f => Choose(f, "SM100"));
         Start();
@@ -276,10 +258,10 @@ public class SafetyGUITests : IDisposable
         Assert.Equal(file, Prj.Filename);
         Assert.Equal("SM100", Prj.preConfigFile.name);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void SaveAsWritesTheFileUnderTheNewName()
+    public void SaveAsWritesTheFileUnderTheNewName() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
 
@@ -290,10 +272,10 @@ public class SafetyGUITests : IDisposable
         Assert.Contains(file, _form.Text);
         Assert.Contains("Project saved to " + file, Log);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void SaveWritesTheChangesToTheSameFile()
+    public void SaveWritesTheChangesToTheSameFile() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
         string file = SaveAs("save.scf");
@@ -306,10 +288,10 @@ public class SafetyGUITests : IDisposable
         StartWith(file);
         Assert.Equal("200", Value("STO delay").Value);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void PrintWritesTheReportAndNamesItWhenNoViewerStarts()
+    public void PrintWritesTheReportAndNamesItWhenNoViewerStarts() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
         var before = new HashSet<string>(Directory.GetFiles(Path.GetTempPath(), "*.htm"));
@@ -323,10 +305,10 @@ public class SafetyGUITests : IDisposable
         File.Delete(report.Substring(0, report.Length - 4));
         Assert.Contains("Safe Torque Off", html);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void PropertiesShowTheProject()
+    public void PropertiesShowTheProject() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2", "/commstring:3000,1,admin,admin,COM,/dev/ttyS0");
         string info = null;
@@ -341,10 +323,10 @@ public class SafetyGUITests : IDisposable
         Assert.Contains("SM100 1.2 (code 1001)", info);
         Assert.Contains("3000,1,admin,admin,COM,/dev/ttyS0", info);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void ChangeLanguageKeepsTheChoiceForTheNextStart()
+    public void ChangeLanguageKeepsTheChoiceForTheNextStart() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
         object old = Registry.CurrentUser.OpenSubKey(Resources.strRegistryRootKey)?.GetValue(LanguageForm.LANGUAGE_VALUE) ?? "";
@@ -362,10 +344,10 @@ public class SafetyGUITests : IDisposable
             key.SetValue(LanguageForm.LANGUAGE_VALUE, old);
         }
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void ExitAsksToSaveAndCancelKeepsTheProgramOpen()
+    public void ExitAsksToSaveAndCancelKeepsTheProgramOpen() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
         Value("STO delay").Value = "200";
@@ -378,10 +360,10 @@ public class SafetyGUITests : IDisposable
         Item("exitToolStripMenuItem").PerformClick();
         Assert.True(_form.IsDisposed);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void ValidateShowsTheCrcOrLogsTheInvalidValue()
+    public void ValidateShowsTheCrcOrLogsTheInvalidValue() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
         Value("STO delay").Value = "101";
@@ -394,10 +376,10 @@ public class SafetyGUITests : IDisposable
         Assert.NotEqual(0u, Prj.GetCRC());
         Assert.Equal(Prj.GetCRC().ToString("X8"), Status("crcPrjLabel"));
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void SetSelectedValuesToDefault()
+    public void SetSelectedValuesToDefault() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
         ShowFunction("Safe Torque Off");
@@ -411,10 +393,10 @@ public class SafetyGUITests : IDisposable
         Assert.Equal("100", Value("STO delay").Value);
         Assert.Equal("Automatic", Value("STO restart").Value);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void ShowsASafetyFunctionWithItsPicture()
+    public void ShowsASafetyFunctionWithItsPicture() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
 
@@ -427,10 +409,10 @@ public class SafetyGUITests : IDisposable
         ShowFunction("Safe Brake Control");
         Assert.True(Get<SplitContainer>(_form, "gridPicureSplitContainer").Panel2Collapsed);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void EditsAndConfirmsValuesInTheGrid()
+    public void EditsAndConfirmsValuesInTheGrid() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
         ShowFunction("Safe Torque Off");
@@ -449,10 +431,10 @@ public class SafetyGUITests : IDisposable
         Assert.Equal("Disabled", Value("STO restart").ConfirmedValue);
         Assert.True(Prj.ModifiedFlag);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void DoubleClickOnALogLineShowsItsParameter()
+    public void DoubleClickOnALogLineShowsItsParameter() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
         Value("SLS filter").Value = "4";
@@ -465,10 +447,10 @@ public class SafetyGUITests : IDisposable
         Assert.Equal("Safely Limited Speed", Get<Label>(_form, "titleLabel").Text);
         Assert.Same(Value("SLS filter"), Grid.CurrentRow.DataBoundItem);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void ConfiguresTheConnection()
+    public void ConfiguresTheConnection() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
         Answer<ConnConfigForm>(f =>
@@ -496,10 +478,10 @@ public class SafetyGUITests : IDisposable
         Assert.Equal("3000,1,admin,secret,TCPIP,127.0.0.5,2000,SSL", shown);
         Assert.Equal("3000,1,admin,secret,COM,/dev/ttyUSB0", Prj.CommString);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void ConnectsAndDisconnectsWithStatusBarAndPingIndicator()
+    public void ConnectsAndDisconnectsWithStatusBarAndPingIndicator() => UiThread.Run(() =>
     {
         StartConnected();
         Assert.True(Shows("connectedLabel"));
@@ -516,10 +498,10 @@ public class SafetyGUITests : IDisposable
         Assert.True(Shows("errorLabel"));
         Assert.False(Shows("connectedLabel"));
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void DownloadStoresTheValidatedValuesAndWritesTheReport()
+    public void DownloadStoresTheValidatedValuesAndWritesTheReport() => UiThread.Run(() =>
     {
         StartConnected();
         SaveAs("download.scf");
@@ -533,10 +515,10 @@ public class SafetyGUITests : IDisposable
         Assert.Equal(Prj.GetCRC().ToString("X8"), Status("crcTgtLabel"));
         Assert.NotEqual("???", Status("timestampTgtLabel"));
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void UploadLoadsTheValuesOfTheTarget()
+    public void UploadLoadsTheValuesOfTheTarget() => UiThread.Run(() =>
     {
         StartConnected();
         Download();
@@ -550,10 +532,10 @@ public class SafetyGUITests : IDisposable
         Assert.Equal(ChangeLogAction.Upload, Prj.ChangeLog.Last().Action);
         Assert.Equal(Prj.GetCRC().ToString("X8"), Status("crcTgtLabel"));
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void AboutShowsTheProduct()
+    public void AboutShowsTheProduct() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
         string product = null;
@@ -567,7 +549,7 @@ public class SafetyGUITests : IDisposable
 
         Assert.Equal("Dratarel Safety Manager", product);
         AssertDialogs();
-    }
+    });
 
     [Fact]
     public void ProgramStartsConnectedFromItsCommandLine()
@@ -595,7 +577,7 @@ public class SafetyGUITests : IDisposable
     }
 
     [Fact]
-    public void StartWithAnUnreadableFileReportsItAndEnds()
+    public void StartWithAnUnreadableFileReportsItAndEnds() => UiThread.Run(() =>
     {
         string file = Path.Combine(_tmp, "broken.scf");
         File.WriteAllText(file, "no project");
@@ -606,10 +588,10 @@ public class SafetyGUITests : IDisposable
         Assert.Equal(Resources.msgOpenError, _boxes.Single());
         Assert.True(_form.IsDisposed);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void ConnectWithoutADeviceReportsTheError()
+    public void ConnectWithoutADeviceReportsTheError() => UiThread.Run(() =>
     {
         AnswerBox(DialogResult.OK);
 
@@ -618,10 +600,10 @@ public class SafetyGUITests : IDisposable
         Assert.Equal(Resources.msgConnectError, _boxes.Single());
         Assert.True(Shows("disconnectedLabel"));
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void ConnectToADeviceOfAnotherModuleDisconnects()
+    public void ConnectToADeviceOfAnotherModuleDisconnects() => UiThread.Run(() =>
     {
         _device = new KFlashDevice("--hw-code 1002 --fw-version 2.0");
         AnswerBox(DialogResult.OK);
@@ -632,10 +614,10 @@ public class SafetyGUITests : IDisposable
         Assert.Contains("Found module: SM200 2.0", Log);
         Assert.False(Get<ControlData.ControlData>(_form, "_ctrlData").IsConnected);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void ConfigurationWithASeparatorInAFieldIsRefused()
+    public void ConfigurationWithASeparatorInAFieldIsRefused() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
         Answer<ConnConfigForm>(f =>
@@ -653,10 +635,10 @@ public class SafetyGUITests : IDisposable
         Assert.Equal(string.Format(Resources.msgInvalidCommConfig, Resources.strAppName), _boxes.Single());
         Assert.Null(Prj.CommString);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void DownloadRefusesUnconfirmedValues()
+    public void DownloadRefusesUnconfirmedValues() => UiThread.Run(() =>
     {
         StartConnected();
 
@@ -665,10 +647,10 @@ public class SafetyGUITests : IDisposable
         Assert.Contains("Safety parameter STO enable is not confirmed. The software may not work correctly.", Log);
         Assert.DoesNotContain("SafeFileStore OK", Log);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void DownloadWithANewPasswordStoresItAsTheSessionPassword()
+    public void DownloadWithANewPasswordStoresItAsTheSessionPassword() => UiThread.Run(() =>
     {
         StartConnected();
         Download("4321");
@@ -683,10 +665,10 @@ public class SafetyGUITests : IDisposable
         Item("uploadFromTargetToolStripMenuItem").PerformClick();
         Assert.Contains("UploadSafeFile OK", Log);
         AssertDialogs();
-    }
+    });
 
     [Fact]
-    public void PasswordMustBeANumber()
+    public void PasswordMustBeANumber() => UiThread.Run(() =>
     {
         StartConnected();
         Answer<PasswordForm>(f =>
@@ -702,5 +684,5 @@ public class SafetyGUITests : IDisposable
         Assert.Equal(Resources.msgWrongPassword, _boxes.Single());
         Assert.DoesNotContain("InitiateSession OK", Log);
         AssertDialogs();
-    }
+    });
 }
