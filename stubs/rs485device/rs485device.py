@@ -25,18 +25,14 @@ After a programming start for a device in --erase-dev it sends flash-erased (0x0
 0.5 s until the next request. Uploaded files and flash images (Intel HEX, flash<dev>.hex) are
 written to --store. It ends by itself after --time-limit seconds.
 """
-import argparse, os, select, signal, sys, time, tty
+import argparse, binascii, os, select, signal, sys, time, tty
 
 E_PENDING, E_GENERAL = 0x08000022, 0x7FFFFFFF
 E_WRONGLOGIN, E_LOGINFIRST, E_OBJUNKNOWN = 0x15000001, 0x15000002, 0x06020000
 
 
 def crc16(data, crc=0xFFFF):
-    for b in data:
-        crc ^= b << 8
-        for _ in range(8):
-            crc = ((crc << 1) ^ 0x1021) & 0xFFFF if crc & 0x8000 else (crc << 1) & 0xFFFF
-    return crc
+    return binascii.crc_hqx(data, crc)
 
 
 def u16(v):
