@@ -25,18 +25,13 @@ namespace CsTests
         /// <summary>options: kflash.py's device options (serial number, identity, password).</summary>
         internal KFlashDevice(string options)
         {
-            string dir = AppDomain.CurrentDomain.BaseDirectory;
-            while (!File.Exists(Path.Combine(dir, "stubs/kflash/kflash.py")))
-                dir = Path.GetDirectoryName(dir.TrimEnd('/'));
             _folder = Path.Combine(Path.GetTempPath(), "kflash" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(_folder);
             for (int attempt = 0; _process == null; attempt++)
             {
                 lock (s_random)
                     Host = $"127.{s_random.Next(1, 255)}.{s_random.Next(1, 255)}.{s_random.Next(1, 255)}";
-                var p = Process.Start(new ProcessStartInfo("python3",
-                    $"{dir}/stubs/kflash/kflash.py --host {Host} --serial {_folder}/COM1 {options} --time-limit 300")
-                { UseShellExecute = false, RedirectStandardOutput = true });
+                var p = StandIn.Start("kflash/kflash.py", $"--host {Host} --serial {_folder}/COM1 {options} --time-limit 300");
                 if (p.StandardOutput.ReadLine() == "kflash ready " + Host)
                     _process = p;
                 else if (attempt == 4)

@@ -30,12 +30,7 @@ namespace CsTests
         public DratarelDevice(string options)
         {
             Directory.CreateDirectory(Folder);
-            string dir = AppDomain.CurrentDomain.BaseDirectory;
-            while (!File.Exists(Path.Combine(dir, "stubs/rs485device/rs485device.py")))
-                dir = Path.GetDirectoryName(dir.TrimEnd('/'));
-            _process = Process.Start(new ProcessStartInfo("python3",
-                $"{dir}/stubs/rs485device/rs485device.py --link {Path.GetFullPath(Port)} --store {Folder} --time-limit 300 {options}")
-            { UseShellExecute = false, RedirectStandardOutput = true });
+            _process = StandIn.Start("rs485device/rs485device.py", $"--link {Path.GetFullPath(Port)} --store {Folder} --time-limit 300 {options}");
             _process.StandardOutput.ReadLine();
         }
 

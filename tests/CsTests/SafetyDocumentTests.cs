@@ -7,8 +7,10 @@ using Xunit;
 
 public class SafetyDocumentTests : IDisposable
 {
-    // bin/<Configuration>/Catalog of SafetyGUI's build: the folder MainForm finds at <exe folder>/../Catalog.
-    static readonly string CatalogDir = FindCatalog();
+    // bin/<Configuration> of SafetyGUI's build, this build's configuration; MainForm finds the catalog at <exe folder>/../Catalog.
+    internal static readonly string BinDir = Path.Combine(CsTests.StandIn.Root, "001_SafetyGUI", "src", "bin",
+        Path.GetFileName(Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar))));
+    static readonly string CatalogDir = Path.Combine(BinDir, "Catalog");
     readonly string _tmp = Path.Combine(Path.GetTempPath(), "SafetyDocumentTests-" + Guid.NewGuid().ToString("N"));
     readonly FakeMainForm _form = new FakeMainForm();
     readonly Catalog _catalog;
@@ -22,14 +24,6 @@ public class SafetyDocumentTests : IDisposable
     }
 
     public void Dispose() => Directory.Delete(_tmp, true);
-
-    static string FindCatalog()
-    {
-        string dir = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar);
-        string config = Path.GetFileName(Path.GetDirectoryName(dir));
-        while (!File.Exists(Path.Combine(dir, "DriveTools.slnx"))) dir = Path.GetDirectoryName(dir);
-        return Path.Combine(dir, "001_SafetyGUI", "src", "bin", config, "Catalog");
-    }
 
     class FakeMainForm : IMainForm
     {

@@ -33,11 +33,7 @@ public class SafetyGUITests : IDisposable
 
     public SafetyGUITests()
     {
-        string dir = AppDomain.CurrentDomain.BaseDirectory.TrimEnd('/');
-        string config = Path.GetFileName(Path.GetDirectoryName(dir));
-        while (!File.Exists(Path.Combine(dir, "DriveTools.slnx")))
-            dir = Path.GetDirectoryName(dir);
-        _exe = Path.Combine(dir, "001_SafetyGUI/src/bin", config, "net48/SafetyGUI.exe");
+        _exe = Path.Combine(SafetyDocumentTests.BinDir, "net48/SafetyGUI.exe");
         UiThread.SetProgram(_exe);
         Directory.CreateDirectory(_tmp);
         UiThread.Answer = AnswerDialog;
