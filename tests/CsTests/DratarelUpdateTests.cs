@@ -296,6 +296,18 @@ namespace CsTests
         }
 
         [Fact]
+        public void CommandLineErrorWithThePortOpenEndsWithCodeOne()
+        {
+            string file = HexFile(true, false);
+            using (var device = new DratarelDevice("--bad-crc 0x0703"))
+            {
+                var (code, output) = Run($"--com {device.Port} --device CBO --file {file}");
+                Assert.Equal(1, code);
+                Assert.Contains("Operation Failed", output);
+            }
+        }
+
+        [Fact]
         public void CommandLineRefusesAnIncompatibleDevice()
         {
             string file = HexFile(true, false);

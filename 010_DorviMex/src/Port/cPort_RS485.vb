@@ -1,7 +1,8 @@
 Namespace Port
 ''' <summary>
 ''' A serial (RS485) port. Received bytes are read by a background thread, since Mono never
-''' raises SerialPort.DataReceived; the thread ends when the port is closed.
+''' raises SerialPort.DataReceived; the thread ends when the port is closed. The port is also
+''' closed at process exit, since Mono's Environment.Exit waits forever for a thread in a read.
 ''' </summary>
 Public Class cPort_RS485
 	Inherits cPort
@@ -30,6 +31,7 @@ Public Class cPort_RS485
 			Return False
 		End Try
 
+		AddHandler AppDomain.CurrentDomain.ProcessExit, AddressOf vProcessExit
 		b1StopReader = False
 		tReader = New Threading.Thread(AddressOf vReadLoop)
 		tReader.IsBackground = True
@@ -60,12 +62,17 @@ Public Class cPort_RS485
 	''' next port opened on the same device.
 	''' </summary>
 	Public Overrides Sub vDisconnect()
+		RemoveHandler AppDomain.CurrentDomain.ProcessExit, AddressOf vProcessExit
 		b1StopReader = True
 		If tReader IsNot Nothing AndAlso tReader IsNot Threading.Thread.CurrentThread Then
 			tReader.Join(1000)
 		End If
 		tReader = Nothing
 		If tPort.IsOpen Then tPort.Close()
+	End Sub
+
+	Private Sub vProcessExit(sender As Object, e As EventArgs)
+		vDisconnect()
 	End Sub
 
 	Public Overrides Function b1IsConnected() As Boolean
