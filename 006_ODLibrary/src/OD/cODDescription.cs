@@ -34,7 +34,7 @@ namespace ODLibrary.OD
                     // The length limit applies only to the string types. With the default of 255,
                     // any string a byte can count is allowed, and a null strValue throws here.
                     if (strValue.Length > ui8Length) { return false; }; break;
-                case OD_EDataType_t.OD_EDataType_Float32: if (HelperFunctions.Conversion.cParseFunctions.bParseFloat32(strValue) == null) { return false; }; break;
+                case OD_EDataType_t.OD_EDataType_Float32: if (HelperFunctions.Conversion.cParseFunctions.bParseFloat32(strValue.TrimEnd('f')) == null) { return false; }; break;
                 case OD_EDataType_t.OD_EDataType_Float64: if (HelperFunctions.Conversion.cParseFunctions.bParseFloat64(strValue) == null) { return false; }; break;
                 // For Enum, only presence is checked. Any non-empty text is accepted without
                 // checking it against the enum's members.
@@ -123,11 +123,9 @@ namespace ODLibrary.OD
 
                 case OD_EDataType_t.OD_EDataType_Float32:
                     {
-                        // Drops the last character before parsing, because Float32 text carries a
-                        // trailing suffix, the same "f" that FvValueToString appends. For example,
-                        // "1.5f" parses as 1.5. An empty string makes Substring throw, and text
-                        // without the suffix loses a real digit, so "15" parses as 1.
-                        string str = strValue.Substring(0, strValue.Length - 1);
+                        // Drops a trailing "f", the suffix that FvValueToString appends, so
+                        // "1.5f" and "1.5" both parse as 1.5.
+                        string str = strValue.TrimEnd('f');
                         float fValue = 0.0F;
 
                         // Parsing always uses en-US, so the decimal separator is "." on any
