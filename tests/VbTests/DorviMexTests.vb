@@ -1,11 +1,3 @@
-Imports System.Collections.Concurrent
-Imports System.IO
-Imports DorviMex.Connection
-Imports DorviMex.Port
-Imports DorviMex.Protokoll
-Imports HelperFunctions.CRC
-Imports HelperFunctions.VersionInfo
-
 ''' <summary>
 ''' Runs the RS485 device stand-in (stubs/rs485device) on its own pty, linked as COM5 in a
 ''' folder of its own that also takes its file store, and opens connections to it as

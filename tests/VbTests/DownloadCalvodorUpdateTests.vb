@@ -1,12 +1,3 @@
-Imports System.ComponentModel
-Imports System.Globalization
-Imports System.IO
-Imports System.Reflection
-Imports System.Text.RegularExpressions
-Imports System.Threading
-Imports System.Windows.Forms
-Imports DownloadCalvodorUpdate
-
 ' Each test gets its own folder and its own update server stand-in (Python's http.server on a
 ' free loopback port, serving that folder).
 Public Class DownloadCalvodorUpdateTests

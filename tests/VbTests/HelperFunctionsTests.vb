@@ -1,13 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Net.NetworkInformation
-Imports System.Net.Sockets
-Imports Microsoft.Win32
-Imports HelperFunctions.Conversion
-Imports HelperFunctions.Hex
-Imports HelperFunctions.VersionInfo
-Imports HelperFunctions.Win
-
 Public Class HelperFunctionsTests
 
     ' Segment 0x0800: a 32-byte record at 0x10F0 spills from page 0x08001000 into 0x08001100, a
