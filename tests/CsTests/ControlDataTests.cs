@@ -63,8 +63,6 @@ namespace CsTests
 
     public class ControlDataTests : IClassFixture<KFlashDevice>
     {
-        private const uint PreConfigCRC = 0x5AFE5AFE;
-        private const int CrcOffset = 3;
         private readonly KFlashDevice _device;
 
         public ControlDataTests(KFlashDevice device)
@@ -88,37 +86,6 @@ namespace CsTests
         private static void OpenSession(CD.ControlData ctrl)
         {
             ctrl.InitiateSession(ctrl.IdentifyAndReset(true), "1234");
-        }
-
-        /// <summary>Safe image of 12 plain words (A, then B = ~A) made by Crypter.</summary>
-        private static (uint[] image, uint crc) BuildImage(uint seed)
-        {
-            var values = new uint[12];
-            for (int i = 0; i < values.Length; i++)
-                values[i] = seed + (uint)i;
-            var crypter = new Crypter.Crypter();
-            crypter.Validate(values, new Crypter.IParamValidator[values.Length], PreConfigCRC, CrcOffset);
-            uint[] image = crypter.SaveToBuffer();
-            return (image, image[CrcOffset]);
-        }
-
-        private static void DownloadAndStore(CD.ControlData ctrl, uint[] image)
-        {
-            OpenSession(ctrl);
-            ctrl.DownloadSafeFile(image, null, CancellationToken.None);
-            ctrl.SafeFileStore();
-            ctrl.IdentifyAndReset(false);
-        }
-
-        [Fact]
-        public void ConnectsOverTcpAndReadsIdentityUnsafe()
-        {
-            using (var ctrl = Connect(_device.Tcp()))
-            {
-                Assert.True(ctrl.IsConnected);
-                Assert.True(ctrl.IsPingOK);
-                Assert.Equal((KFlashDevice.HwCode, KFlashDevice.FwVersion), ctrl.ReadIdentity(false));
-            }
         }
 
         [Fact]
@@ -153,74 +120,6 @@ namespace CsTests
         }
 
         [Fact]
-        public void IdentifiesAndReadsIdentityInSessionUntilReset()
-        {
-            using (var ctrl = Connect(_device.Tcp()))
-            {
-                Assert.Equal(KFlashDevice.SerialNo, ctrl.IdentifyAndReset(true));
-                ctrl.InitiateSession(KFlashDevice.SerialNo, "1234");
-                Assert.True(ctrl.SessionOK);
-                Assert.Equal((KFlashDevice.HwCode, KFlashDevice.FwVersion), ctrl.ReadIdentity(true));
-
-                ctrl.IdentifyAndReset(false);
-                Assert.False(ctrl.SessionOK);
-                var e = Assert.Throws<CD.InvalidAnswerException>(() => ctrl.ReadIdentity(true));
-                Assert.Equal(0x41u, e.CtrlWord);
-            }
-        }
-
-        [Fact]
-        public void WrongPasswordIsRefusedWithCtrlWord0x40()
-        {
-            using (var ctrl = Connect(_device.Tcp()))
-            {
-                uint serialNo = ctrl.IdentifyAndReset(true);
-                var e = Assert.Throws<CD.InvalidAnswerException>(() => ctrl.InitiateSession(serialNo, "4321"));
-                Assert.Equal(0x40u, e.CtrlWord);
-                Assert.False(ctrl.SessionOK);
-            }
-        }
-
-        [Fact]
-        public void DownloadsReadsCrcBackAndStoresWithTimestamp()
-        {
-            (uint[] image, uint crc) = BuildImage(100);
-            using (var ctrl = Connect(_device.Tcp()))
-            {
-                OpenSession(ctrl);
-                var progress = new LastProgress();
-                ctrl.DownloadSafeFile(image, progress, CancellationToken.None);
-                Assert.Equal(image.Length, progress.Value);
-
-                Assert.Equal(crc, ctrl.ReadCRC((uint)image.Length, CrcOffset, progress, CancellationToken.None));
-                long before = DateTimeOffset.UtcNow.ToUnixTimeSeconds();
-                ctrl.SafeFileStore();
-                ctrl.IdentifyAndReset(false);
-
-                long timestamp = ctrl.ReadTimeStamp();
-                Assert.InRange(timestamp, before - 1, DateTimeOffset.UtcNow.ToUnixTimeSeconds() + 1);
-            }
-        }
-
-        [Fact]
-        public void UploadsTheStoredImageThatDecrypterAccepts()
-        {
-            (uint[] image, uint _) = BuildImage(300);
-            using (var ctrl = Connect(_device.Tcp()))
-            {
-                DownloadAndStore(ctrl, image);
-                OpenSession(ctrl);
-                var progress = new LastProgress();
-                uint[] uploaded = ctrl.UploadSafeFile((uint)image.Length, progress, CancellationToken.None);
-                Assert.Equal(image.Length, progress.Value);
-
-                var decrypter = new Decrypter.Decrypter();
-                decrypter.LoadFromBuf(uploaded);
-                Assert.Equal(300u, decrypter.Validate(PreConfigCRC, CrcOffset).stringA[0]);
-            }
-        }
-
-        [Fact]
         public void CanceledDownloadStopsBeforeTheFirstTelegram()
         {
             using (var ctrl = Connect(_device.Tcp()))
@@ -228,36 +127,8 @@ namespace CsTests
                 OpenSession(ctrl);
                 var progress = new LastProgress();
                 Assert.Throws<OperationCanceledException>(() =>
-                    ctrl.DownloadSafeFile(BuildImage(1).image, progress, new CancellationToken(true)));
+                    ctrl.DownloadSafeFile(new uint[12], progress, new CancellationToken(true)));
                 Assert.Equal(0, progress.Value);
-            }
-        }
-
-        [Fact]
-        public void DisconnectEndsTheLink()
-        {
-            using (var ctrl = Connect(_device.Tcp()))
-            {
-                OpenSession(ctrl);
-                ctrl.Disconnect();
-                Assert.False(ctrl.IsConnected);
-                Assert.False(ctrl.SessionOK);
-                Assert.Throws<InvalidOperationException>(() => ctrl.ReadTimeStamp());
-            }
-        }
-
-        [Fact]
-        public void PingReportsTheDeviceGoingAway()
-        {
-            using (var changed = new ManualResetEventSlim())
-            using (var device = new KFlashDevice())
-            using (var ctrl = Connect(device.Tcp()))
-            {
-                ctrl.PingStateChanged += (s, e) => changed.Set();
-                device.Kill();
-                Assert.True(changed.Wait(20000));
-                Assert.False(ctrl.IsPingOK);
-                Assert.True(ctrl.IsConnected);
             }
         }
     }

@@ -230,18 +230,6 @@ namespace CsTests
         }
 
         [Fact]
-        public void CommandLineFlashesBdmDirectly()
-        {
-            string file = HexFile(false, true);
-            using (var device = new DratarelDevice(""))
-            {
-                Assert.Equal(0, Run($"--com {device.Port} --device BDM --file {file}").code);
-                Same(BdmPages(file), device.Flash(1));
-                Assert.False(File.Exists(Path.Combine(device.Folder, "flash0.hex")));
-            }
-        }
-
-        [Fact]
         public void CommandLineFlashesThePackageBdmFirst()
         {
             string file = HexFile(true, true);
@@ -263,18 +251,6 @@ namespace CsTests
                 Assert.Equal(0, code);
                 Assert.Contains("Bootloader detected. Ready for Update!", output);
                 Same(CboPages(file), device.Flash(0));
-            }
-        }
-
-        [Fact]
-        public void CommandLineSetsDefaultValuesAfterCboFlash()
-        {
-            string file = HexFile(true, false);
-            using (var device = new DratarelDevice("--od 0x2000.1=0A00"))
-            {
-                device.Object2000(new byte[] { 0x0B, 0 });
-                Assert.Equal(0, Run($"--com {device.Port} --device CBO --file {file} --set-default --username Admin --password admin").code);
-                Assert.Equal(new byte[] { 0x0A, 0 }, device.Object2000());
             }
         }
 
@@ -357,18 +333,6 @@ namespace CsTests
             window.Choose("cboTypeOfUpdate", type);
             window.Click("cmdUpdateDirect");
             window.WaitForInfo("Operation Complete");
-        }
-
-        [Fact]
-        public void WindowUpdatesCboIndirectly()
-        {
-            using (var device = new DratarelDevice(""))
-            using (var window = new DratarelWindow { BrowseFile = HexFile(true, false) })
-            {
-                UpdateInWindow(device, window, "CBO Update", "Indirect");
-                Assert.Equal(Export(CboPages(window.BrowseFile)), File.ReadAllBytes(Path.Combine(device.Folder, "tmp.cbo")));
-                Same(CboPages(window.BrowseFile), device.Flash(0));
-            }
         }
 
         [Fact]

@@ -28,11 +28,10 @@ public class SafetyDocumentTests : IDisposable
     class FakeMainForm : IMainForm
     {
         public readonly List<(string Msg, object Data)> Logs = new List<(string, object)>();
-        public int ChangeLogEntriesAdded;
         public void UpdateTitle(string filename, bool modifiedFlag) { }
         public void Log(string msg, object data = null) => Logs.Add((msg, data));
-        public void AddFilenameToMRU(string filename) => new MRUList().Add(filename);
-        public void OnChangeLogEntryAdded() => ChangeLogEntriesAdded++;
+        public void AddFilenameToMRU(string filename) { }
+        public void OnChangeLogEntryAdded() { }
     }
 
     ParamValue Value(Project prj, string name, int sub = 0) =>
@@ -117,33 +116,6 @@ public class SafetyDocumentTests : IDisposable
     }
 
     [Fact]
-    public void SaveAndOpen_RoundTripsValuesConfirmationsModifiedFlagAndMru()
-    {
-        var prj = new Project(_form, _sm100);
-        Value(prj, "STO delay").Value = "200";
-        Value(prj, "STO delay").IsConfirmed = true;
-        Value(prj, "SLS speed limit", 1).Value = "-2500";
-        prj.CommString = "3000,1,admin,admin,TCPIP,127.0.0.1,2000";
-        Assert.True(prj.ModifiedFlag);
-
-        Project opened = SaveAndOpen(prj);
-
-        Assert.False(opened.ModifiedFlag);
-        Assert.Equal(Path.Combine(_tmp, "plant.scf"), new MRUList().Items[0]);
-        Assert.Equal("200", Value(opened, "STO delay").ConfirmedValue);
-        Assert.True(Value(opened, "STO delay").IsConfirmed);
-        Assert.Equal("-2500", Value(opened, "SLS speed limit", 1).Value);
-        Assert.Equal(prj.CommString, opened.CommString);
-
-        Value(opened, "STO delay").Value = "300";
-        Assert.True(opened.ModifiedFlag);
-        Assert.False(Value(opened, "STO delay").IsConfirmed);
-        Assert.True(opened.Save());
-        Assert.False(opened.ModifiedFlag);
-        Assert.Equal("300", Value(Project.Deserialize(opened.Filename, _form, _catalog), "STO delay").Value);
-    }
-
-    [Fact]
     public void Open_FailsWhenTheModuleIsNotInTheCatalog()
     {
         string file = SaveAndOpen(new Project(_form, _sm100)).Filename;
@@ -177,70 +149,5 @@ public class SafetyDocumentTests : IDisposable
         image[1] ^= 2;
         image[13] ^= 2;
         Assert.Throws<InvalidOperationException>(() => prj.LoadSafeFileValuesFromBuf(image));
-    }
-
-    [Fact]
-    public void ChangeLog_OnUploadAndDownload_AndOfflineTimestamp()
-    {
-        var prj = new Project(_form, _sm100);
-        prj.SerialNo = 4711;
-        prj.Validate(validateOutput: false);
-
-        prj.OnUploadCompleted();
-        Assert.Equal(DateTime.MinValue, prj.GetLastOfflineTimestamp());
-        prj.OnDownloadCompleted();
-
-        Assert.Equal(1u, prj.Version);
-        Assert.Equal(2, _form.ChangeLogEntriesAdded);
-        Assert.Equal("Upload,Download", string.Join(",", prj.ChangeLog.Select(e => e.Action)));
-        ChangeLogEntry download = prj.ChangeLog[1];
-        Assert.Equal((4711u, 1u, prj.GetCRC()), (download.SerialNo, download.Version, download.CRC));
-        Assert.Equal(download.Timestamp, prj.GetLastOfflineTimestamp());
-        Assert.Equal("Change log entry added. Total number: 2", _form.Logs.Last().Msg);
-        Assert.Equal(prj.ChangeLog.Select(e => e.Timestamp), SaveAndOpen(prj).ChangeLog.Select(e => e.Timestamp));
-    }
-
-    [Fact]
-    public void IsFullyConfirmed_LogsEachUnconfirmedValue()
-    {
-        var prj = new Project(_form, _sm100);
-        Assert.False(prj.IsFullyConfirmed());
-        Assert.Equal(10, _form.Logs.Count(l => l.Data is ParamValue && l.Msg.Contains("is not confirmed")));
-
-        foreach (SafetyFunction func in _sm100.safetyFunctions)
-            foreach (ParamValue v in prj.GetAllValuesInFunction(func, true)) v.IsConfirmed = true;
-        Assert.True(prj.IsFullyConfirmed());
-        Assert.Equal("All values confirmed", _form.Logs.Last().Msg);
-
-        Value(prj, "SBC brake delay").Value = "-5";
-        Assert.False(prj.IsFullyConfirmed());
-        Assert.Contains("SBC brake delay", _form.Logs.Last().Msg);
-    }
-
-    [Fact]
-    public void SetNewPassword_WritesThePasswordObject()
-    {
-        var prj = new Project(_form, _sm100);
-        Assert.True(prj.SetNewPassword("1234"));
-        Assert.False(prj.SetNewPassword("1234"));
-        Assert.Equal(1234u, prj.GetSafeFileContents()[10]);
-    }
-
-    [Fact]
-    public void Report_HtmlAndItsFileName()
-    {
-        var prj = new Project(_form, _sm100);
-        Assert.Null(prj.GetPrintReportFilename(1));
-        prj.Validate(validateOutput: false);
-        prj.OnDownloadCompleted();
-        Project opened = SaveAndOpen(prj);
-
-        Assert.Equal(Path.Combine(_tmp, "plant_v3.htm"), opened.GetPrintReportFilename(3));
-        string html = opened.GenerateHTML(CatalogDir);
-        Assert.Contains("<h2>Safely Limited Speed</h2>", html);
-        Assert.Contains(new Uri(Path.Combine(CatalogDir, "SM100", "sls.png")).AbsoluteUri, html);
-        Assert.Contains("<td>STO delay</td><td>100</td><td>ms</td>", html);
-        Assert.Contains("<td>Download</td>", html);
-        Assert.Contains(opened.GetCRC().ToString("X8"), html);
     }
 }

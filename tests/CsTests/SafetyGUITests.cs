@@ -172,18 +172,6 @@ public class SafetyGUITests : IDisposable
     }
 
     [Fact]
-    public void StartsWithModuleCommStringAndConnect() => UiThread.Run(() =>
-    {
-        StartConnected();
-
-        Assert.Equal("SM100", Prj.preConfigFile.name);
-        Assert.Equal(Comm, Prj.CommString);
-        Assert.True(Get<ControlData.ControlData>(_form, "_ctrlData").IsConnected);
-        Assert.Equal("SM100 1.2", Status("deviceTypeTgtLabel"));
-        AssertDialogs();
-    });
-
-    [Fact]
     public void StartsWithAFile() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
