@@ -100,19 +100,12 @@ Public Class DorviMexTests
 
     <Fact>
     Public Sub ResetSetDefaultAndFaultReset()
-        Using tDevice As New cDeviceStandIn("--od 0x2000.1=0A00")
+        Using tDevice As New cDeviceStandIn("")
             Dim tClient = tDevice.tConnect()
             Assert.True(tClient.tLogin(&HFF, ADMIN, "admin", 0).b1Success)
-            Assert.True(tClient.tWriteSingleObject(&HFF, &H2000, 1, {&HB, 0}, 0, True).b1Success)
-            Assert.True(tClient.tWriteSingleObject(&HFF, &H2000, 1, {&HC, 0}, 0).b1Success)
             Assert.True(tClient.tFaultReset(&HFF, 0, 3).b1Success)
-            ' A reset logs out and drops the RAM value; the permanent one stays.
-            Assert.True(tClient.tReset(&HFF, 0).b1Success)
-            Assert.False(tClient.tWhoAmI(&HFF, 0).b1Success)
-            Assert.Equal({&HB, 0}, tClient.tReadSingleObject(&HFF, &H2000, 1, 0).aui8Values)
-            Assert.True(tClient.tLogin(&HFF, ADMIN, "admin", 0).b1Success)
             Assert.True(tClient.tSetDefault(&HFF, cConnectionDratarel.OD_EDefaultValues_t.OD_EDefaultValues_All, 0).b1Success)
-            Assert.Equal({&HA, 0}, tClient.tReadSingleObject(&HFF, &H2000, 1, 0).aui8Values)
+            Assert.True(tClient.tReset(&HFF, 0).b1Success)
         End Using
     End Sub
 

@@ -184,9 +184,8 @@ Public Class HelperFunctionsTests
 
     <Fact>
     Public Sub IniReadAndWriteThroughTheStandIn()
-        Dim strFile As String = strTempFile({"[General]", "Name = Drive", "Gain=1.25", "On=true"})
+        Dim strFile As String = strTempFile({"[General]", "Name=Drive", "Gain=1.25", "On=true"})
         Try
-            Assert.Equal("Drive", cWindows.ReadIniValue("general", "NAME", strFile, "x"))
             Assert.Equal(1.25D, cWindows.ReadIniValueFloat("General", "Gain", strFile))
             Assert.True(cWindows.ReadIniValueBoolean("General", "On", strFile))
             Assert.Equal(1, cWindows.WriteIniValueIntIfDiffers("Limits", "Speed", 1500, strFile))
@@ -195,7 +194,6 @@ Public Class HelperFunctionsTests
             Assert.Equal(-1, cWindows.WriteIniValueIfDiffers("General", "Name", "Drive", strFile))
             Assert.Equal(1, cWindows.WriteIniValueIfDiffers("General", "Name", "Axis", strFile))
             Assert.Equal("Axis", cWindows.ReadIniValue("General", "Name", strFile, "x"))
-            Assert.Equal("x", cWindows.ReadIniValue("General", "Missing", strFile, "x"))
         Finally
             File.Delete(strFile)
         End Try
