@@ -200,10 +200,12 @@ Public Class HelperFunctionsTests
     End Sub
 
     ' Mono keeps HKLM in files; a store of its own keeps the seeded key away from the machine's
-    ' registry and from other runs. Wrongly typed and missing values give "".
+    ' registry and from other runs, and the variable naming it is put back after. Wrongly typed
+    ' and missing values give "".
     <Fact>
     Public Sub ConfiguredIPSettingsFromSeededRegistry()
         Dim strStore As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Dim strOldStore As String = Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", strStore)
         Dim tNIC As NetworkInterface = NetworkInterface.GetAllNetworkInterfaces()(0)
         Dim strKey As String = "SYSTEM\CurrentControlSet\Services\Tcpip\Parameters\Interfaces\" & tNIC.Id
@@ -218,6 +220,7 @@ Public Class HelperFunctionsTests
         Finally
             Registry.LocalMachine.DeleteSubKeyTree(strKey, False)
             If Directory.Exists(strStore) Then Directory.Delete(strStore, True)
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", strOldStore)
         End Try
     End Sub
 
