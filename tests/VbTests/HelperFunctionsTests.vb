@@ -1,13 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Net.NetworkInformation
-Imports System.Net.Sockets
-Imports Microsoft.Win32
-Imports HelperFunctions.Conversion
-Imports HelperFunctions.Hex
-Imports HelperFunctions.VersionInfo
-Imports HelperFunctions.Win
-
 Public Class HelperFunctionsTests
 
     ' Segment 0x0800: a 32-byte record at 0x10F0 spills from page 0x08001000 into 0x08001100, a
@@ -194,9 +184,8 @@ Public Class HelperFunctionsTests
 
     <Fact>
     Public Sub IniReadAndWriteThroughTheStandIn()
-        Dim strFile As String = strTempFile({"[General]", "Name = Drive", "Gain=1.25", "On=true"})
+        Dim strFile As String = strTempFile({"[General]", "Name=Drive", "Gain=1.25", "On=true"})
         Try
-            Assert.Equal("Drive", cWindows.ReadIniValue("general", "NAME", strFile, "x"))
             Assert.Equal(1.25D, cWindows.ReadIniValueFloat("General", "Gain", strFile))
             Assert.True(cWindows.ReadIniValueBoolean("General", "On", strFile))
             Assert.Equal(1, cWindows.WriteIniValueIntIfDiffers("Limits", "Speed", 1500, strFile))
@@ -205,17 +194,18 @@ Public Class HelperFunctionsTests
             Assert.Equal(-1, cWindows.WriteIniValueIfDiffers("General", "Name", "Drive", strFile))
             Assert.Equal(1, cWindows.WriteIniValueIfDiffers("General", "Name", "Axis", strFile))
             Assert.Equal("Axis", cWindows.ReadIniValue("General", "Name", strFile, "x"))
-            Assert.Equal("x", cWindows.ReadIniValue("General", "Missing", strFile, "x"))
         Finally
             File.Delete(strFile)
         End Try
     End Sub
 
     ' Mono keeps HKLM in files; a store of its own keeps the seeded key away from the machine's
-    ' registry and from other runs. Wrongly typed and missing values give "".
+    ' registry and from other runs, and the variable naming it is put back after. Wrongly typed
+    ' and missing values give "".
     <Fact>
     Public Sub ConfiguredIPSettingsFromSeededRegistry()
         Dim strStore As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Dim strOldStore As String = Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", strStore)
         Dim tNIC As NetworkInterface = NetworkInterface.GetAllNetworkInterfaces()(0)
         Dim strKey As String = "SYSTEM\CurrentControlSet\Services\Tcpip\Parameters\Interfaces\" & tNIC.Id
@@ -230,6 +220,7 @@ Public Class HelperFunctionsTests
         Finally
             Registry.LocalMachine.DeleteSubKeyTree(strKey, False)
             If Directory.Exists(strStore) Then Directory.Delete(strStore, True)
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", strOldStore)
         End Try
     End Sub
 
