@@ -1,12 +1,14 @@
 using System;
+using System.ComponentModel;
 using SafetyGUI.Properties;
 
 namespace SafetyGUI
 {
 	/// <summary>
-	/// The value of one parameter subindex: one slot of the safe file and one row of the parameter grid.
+	/// The value of one parameter subindex: one slot of the safe file and one row of the parameter grid,
+	/// which a changed value repaints.
 	/// </summary>
-	public class ParamValue
+	public class ParamValue : INotifyPropertyChanged
 	{
 		private readonly Project _project;
 
@@ -17,6 +19,8 @@ namespace SafetyGUI
 			Subindex = subindex;
 			RawValue = rawValue;
 		}
+
+		public event PropertyChangedEventHandler PropertyChanged;
 
 		public ParamDefinition ParamDef { get; }
 
@@ -65,6 +69,7 @@ namespace SafetyGUI
 				{
 					RawValue = rawValue;
 					_project.ModifiedFlag = true;
+					PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(nameof(Value)));
 				}
 			}
 		}

@@ -375,7 +375,7 @@ public class SafetyGUITests : IDisposable
     });
 
     [Fact]
-    public void SetSelectedValuesToDefault() => UiThread.Run(() =>
+    public void SetSelectedValuesToDefaultShowsTheDefaultsAtOnce() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
         ShowFunction("Safe Torque Off");
@@ -383,10 +383,15 @@ public class SafetyGUITests : IDisposable
         Value("STO restart").Value = "Automatic";
         Grid.ClearSelection();
         Grid.Rows[1].Selected = true;
+        var painted = new List<object>();
+        Grid.CellPainting += (s, e) => painted.Add(e.FormattedValue);
+        Pump(() => painted.Contains("200"));
+        painted.Clear();
 
         Item("setSelectedValuesToDefaultToolStripMenuItem").PerformClick();
 
-        Assert.Equal("100", Value("STO delay").Value);
+        Pump(() => painted.Contains("100"));
+        Assert.Contains("100", painted);
         Assert.Equal("Automatic", Value("STO restart").Value);
         AssertDialogs();
     });
