@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -339,6 +340,26 @@ public class SafetyGUITests : IDisposable
             Assert.Equal("it", key.GetValue(LanguageForm.LANGUAGE_VALUE));
             key.SetValue(LanguageForm.LANGUAGE_VALUE, old);
         }
+        AssertDialogs();
+    });
+
+    /// <summary>The culture Program sets from the language value, here set on the UI thread while the form is made.</summary>
+    [Fact]
+    public void ItalianShowsItalianMenusAndMessages() => UiThread.Run(() =>
+    {
+        CultureInfo culture = CultureInfo.CurrentUICulture;
+        CultureInfo.CurrentUICulture = new CultureInfo("it");
+        try
+        {
+            Start("/module:1001,1.2");
+        }
+        finally
+        {
+            CultureInfo.CurrentUICulture = culture;
+        }
+
+        Assert.Equal("&Esci", Item("exitToolStripMenuItem").Text);
+        Assert.Contains("Progetto SM100/SM100_1.2.pcf.xml creato", Log);
         AssertDialogs();
     });
 
