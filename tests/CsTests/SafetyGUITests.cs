@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -330,6 +331,26 @@ public class SafetyGUITests : IDisposable
         AssertDialogs();
     });
 
+    /// <summary>The culture Program sets from the language value, here set on the UI thread while the form is made.</summary>
+    [Fact]
+    public void ItalianShowsItalianMenusAndMessages() => UiThread.Run(() =>
+    {
+        CultureInfo culture = CultureInfo.CurrentUICulture;
+        CultureInfo.CurrentUICulture = new CultureInfo("it");
+        try
+        {
+            Start("/module:1001,1.2");
+        }
+        finally
+        {
+            CultureInfo.CurrentUICulture = culture;
+        }
+
+        Assert.Equal("&Esci", Item("exitToolStripMenuItem").Text);
+        Assert.Contains("Progetto SM100/SM100_1.2.pcf.xml creato", Log);
+        AssertDialogs();
+    });
+
     [Fact]
     public void ExitAsksToSaveAndCancelKeepsTheProgramOpen() => UiThread.Run(() =>
     {
@@ -363,7 +384,7 @@ public class SafetyGUITests : IDisposable
     });
 
     [Fact]
-    public void SetSelectedValuesToDefault() => UiThread.Run(() =>
+    public void SetSelectedValuesToDefaultShowsTheDefaultsAtOnce() => UiThread.Run(() =>
     {
         Start("/module:1001,1.2");
         ShowFunction("Safe Torque Off");
@@ -371,10 +392,15 @@ public class SafetyGUITests : IDisposable
         Value("STO restart").Value = "Automatic";
         Grid.ClearSelection();
         Grid.Rows[1].Selected = true;
+        var painted = new List<object>();
+        Grid.CellPainting += (s, e) => painted.Add(e.FormattedValue);
+        Pump(() => painted.Contains("200"));
+        painted.Clear();
 
         Item("setSelectedValuesToDefaultToolStripMenuItem").PerformClick();
 
-        Assert.Equal("100", Value("STO delay").Value);
+        Pump(() => painted.Contains("100"));
+        Assert.Contains("100", painted);
         Assert.Equal("Automatic", Value("STO restart").Value);
         AssertDialogs();
     });
