@@ -258,20 +258,27 @@ namespace FileHandling
 
             var frameInData = new ReadSafeObjectAnswer();
             var frameInBuf = new byte[Marshal.SizeOf(frameInData)];
-            ReadData(frameInBuf);
+            // The header comes first: an error answer holds only the header and the error footer.
+            var frameInHeader = new byte[Marshal.SizeOf(typeof(BaseFrame))];
+            ReadData(frameInHeader);
+            frameInHeader.CopyTo(frameInBuf, 0);
 
             frameInData = FromBytes<ReadSafeObjectAnswer>(frameInBuf);
 
             if (frameInData.frameCount != frameAns.frameCount)
                 throw new InvalidDataException($"ObjectRead_Unsafe: wrong frameCount received: {frameInData.frameCount}, frameCount sent: {frameAns.frameCount}");
 
-            if (_useSerial) crc16calc = CRC16_CCITT(frameInBuf, crc16calc);
+            if (_useSerial) crc16calc = CRC16_CCITT(frameInHeader, crc16calc);
 
             UInt32 responseData = 0;
             switch (frameInData.frameType)
             {
                 case FrameType.ReadSafeObject_Resp:
-                    if (_useSerial) VerifyCRC(crc16calc);
+                    var frameInRest = new byte[frameInBuf.Length - frameInHeader.Length];
+                    ReadData(frameInRest);
+                    frameInRest.CopyTo(frameInBuf, frameInHeader.Length);
+                    frameInData = FromBytes<ReadSafeObjectAnswer>(frameInBuf);
+                    if (_useSerial) VerifyCRC(CRC16_CCITT(frameInRest, crc16calc));
                     responseData = frameInData.data;
                     break;
                 case FrameType.ReadSafeObject_Err:
@@ -403,7 +410,7 @@ namespace FileHandling
 
         private UInt16 BuildFullSerialFrame(List<byte> frame)
         {
-            frame.Insert(0, SERIALADDR_BROADCAST);
+            frame.Insert(0, _UAbusAddr);
             UInt16 crc16calc = CRC16_CCITT(frame.ToArray(), 0xFFFF);
             frame.AddRange(BitConverter.GetBytes(crc16calc));
             return crc16calc;

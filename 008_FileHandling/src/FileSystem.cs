@@ -48,24 +48,34 @@ namespace FileHandling
             using (var fileStream = File.OpenRead(fileName))
             {
                 var id = new byte[hash.HashSize / 8];
-                fileStream.Read(id, 0, id.Length);
+                ReadAll(fileStream, id);
 
                 var IV = new byte[symAlg.BlockSize / 8];
-                fileStream.Read(IV, 0, IV.Length);
+                ReadAll(fileStream, IV);
 
                 var len = new byte[4];
-                fileStream.Read(len, 0, len.Length);
+                ReadAll(fileStream, len);
 
                 readBuf = new byte[BitConverter.ToInt32(len, 0)];
 
                 using (var cryptoStream = new CryptoStream(fileStream, symAlg.CreateDecryptor(key, IV), CryptoStreamMode.Read))
-                    cryptoStream.Read(readBuf, 0, readBuf.Length);
+                    ReadAll(cryptoStream, readBuf);
 
                 var id2 = hash.ComputeHash(readBuf, 0, readBuf.Length);
                 if (!id.SequenceEqual(id2))
                     throw new InvalidDataException();
             }
             return readBuf;
+        }
+
+        /// <summary>
+        /// Fills buf, or stops where the stream ends: one Read may give fewer bytes than asked.
+        /// </summary>
+        private static void ReadAll(Stream stream, byte[] buf)
+        {
+            int done = 0, read;
+            while (done < buf.Length && (read = stream.Read(buf, done, buf.Length - done)) > 0)
+                done += read;
         }
 
         public static byte[] ReadCryptedFile(string fileName)

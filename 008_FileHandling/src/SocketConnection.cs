@@ -106,13 +106,13 @@ namespace FileHandling
             if (sslPolicyErrors == SslPolicyErrors.None)
                 return true;
 
-            if (sslPolicyErrors == SslPolicyErrors.RemoteCertificateNameMismatch || sslPolicyErrors == SslPolicyErrors.RemoteCertificateNotAvailable)
+            if ((sslPolicyErrors & (SslPolicyErrors.RemoteCertificateNameMismatch | SslPolicyErrors.RemoteCertificateNotAvailable)) != 0)
                 return false;
 
             bool retVal;
             using (var ch = new X509Chain())
             {
-                ch.ChainPolicy.VerificationFlags = X509VerificationFlags.AllowUnknownCertificateAuthority;
+                ch.ChainPolicy.VerificationFlags = X509VerificationFlags.NoFlag;
                 retVal = ch.Build(chain.ChainElements[0].Certificate);
                 ch.Reset();
             }

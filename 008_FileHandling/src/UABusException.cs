@@ -9,6 +9,6 @@ namespace FileHandling
             ErrCode = errCode;
         }
 
-        private UABusErrCode ErrCode { get; }
+        public UABusErrCode ErrCode { get; }
     }
 }

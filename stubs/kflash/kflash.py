@@ -4,8 +4,9 @@ it, for 001_SafetyGUI's ControlData (through 008_FileHandling's connections). It
 device; it serves loopback and a pseudo-terminal only and ends by itself after --time-limit.
 
 Transports: TCP on <host>:17221, TLS on <host>:17222 (a self-signed certificate for <host> is
-made with the openssl CLI at start), and with --serial PATH the serial framing on a
-pseudo-terminal whose slave is linked at PATH (name it COM..., clients need the ptyshim).
+made with the openssl CLI at start; --cert PATH writes it out for the client to trust), and
+with --serial PATH the serial framing on a pseudo-terminal whose slave is linked at PATH (name
+it COM..., clients need the ptyshim).
 The client's ports are fixed, so parallel runs use different loopback hosts (--host 127.x.y.z).
 Prints "kflash ready <host>" when it listens.
 
@@ -30,7 +31,7 @@ echoes the control word (+0x80 when refused), w1 = the device's serial number, w
        the timestamp is set, and the password word is taken from it at --password-offset.
 Commands other than 0x10 and 0x40 need a session and w1 = the serial number.
 """
-import argparse, atexit, binascii, os, signal, socket, ssl, struct, subprocess
+import argparse, atexit, binascii, os, shutil, signal, socket, ssl, struct, subprocess
 import sys, tempfile, threading, time, tty, zlib
 
 LOGIN_REQ, LOGIN_RESP, LOGIN_ERR = 0x3001, 0x3010, 0x3011
@@ -116,8 +117,8 @@ class Link:
         def answer(t, payload=b""):
             return struct.pack("<BHBH", can, count, 2 + len(payload), t) + payload
 
-        def error(t, code, pad=0):
-            return answer(t, bytes(pad) + struct.pack("<BI", 4, code))
+        def error(t, code):
+            return answer(t, struct.pack("<BI", 4, code))
 
         if ftype == LOGIN_REQ:
             ulen = body[0]
@@ -133,7 +134,7 @@ class Link:
             index, sub = struct.unpack_from("<HB", body)
             value = self.device.objects().get((index, sub))
             if not self.logged or value is None:
-                return error(OBJ_ERR, NO_OBJECT if self.logged else LOGIN_FIRST, pad=8)
+                return error(OBJ_ERR, NO_OBJECT if self.logged else LOGIN_FIRST)
             return answer(OBJ_RESP, struct.pack("<HBBI", index, sub, 4, value))
         if ftype == WRITE_REQ:
             if not self.logged:
@@ -193,7 +194,7 @@ def listen(device, host, port, ctx):
     threading.Thread(target=loop, daemon=True).start()
 
 
-def tls_context(host):
+def tls_context(host, cert_out):
     ctx = ssl.SSLContext(ssl.PROTOCOL_TLS_SERVER)
     with tempfile.TemporaryDirectory(prefix="kflash") as folder:
         cert, key = os.path.join(folder, "cert.pem"), os.path.join(folder, "key.pem")
@@ -202,6 +203,8 @@ def tls_context(host):
                         "-addext", "subjectAltName=DNS:%s,IP:%s" % (host, host)],
                        check=True, capture_output=True)
         ctx.load_cert_chain(cert, key)
+        if cert_out:
+            shutil.copyfile(cert, cert_out)
     return ctx
 
 
@@ -252,12 +255,13 @@ def main():
     p.add_argument("--password", type=int, default=0, help="session password word")
     p.add_argument("--password-offset", type=int, help="word offset of the password in a stored image")
     p.add_argument("--time-limit", type=float, default=600, help="seconds until it ends")
+    p.add_argument("--cert", metavar="PATH", help="write the TLS certificate (PEM) to PATH")
     a = p.parse_args()
     if not a.host.startswith("127."):
         sys.exit("kflash: loopback hosts only")
     device = Device(a)
     listen(device, a.host, 17221, None)
-    listen(device, a.host, 17222, tls_context(a.host))
+    listen(device, a.host, 17222, tls_context(a.host, a.cert))
     if a.serial:
         serve_serial(device, a.serial)
     signal.signal(signal.SIGTERM, lambda *_: sys.exit(0))

@@ -1,7 +1,10 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Security.Authentication;
+using System.Security.Cryptography.X509Certificates;
 using System.Threading;
+using FileHandling;
 using Xunit;
 using CD = ControlData;
 
@@ -31,7 +34,7 @@ namespace CsTests
             {
                 lock (s_random)
                     Host = $"127.{s_random.Next(1, 255)}.{s_random.Next(1, 255)}.{s_random.Next(1, 255)}";
-                var p = StandIn.Start("kflash/kflash.py", $"--host {Host} --serial {_folder}/COM1 {options} --time-limit 300");
+                var p = StandIn.Start("kflash/kflash.py", $"--host {Host} --serial {_folder}/COM1 --cert {Certificate} {options} --time-limit 300");
                 if (p.StandardOutput.ReadLine() == "kflash ready " + Host)
                     _process = p;
                 else if (attempt == 4)
@@ -40,6 +43,9 @@ namespace CsTests
         }
 
         public string Host { get; private set; }
+
+        /// <summary>The stand-in's self-signed TLS certificate.</summary>
+        public string Certificate => Path.Combine(_folder, "kflash.crt");
 
         public string Tcp(string password = "admin") => $"3000,1,admin,{password},TCPIP,{Host},3000";
 
@@ -88,11 +94,40 @@ namespace CsTests
             ctrl.InitiateSession(ctrl.IdentifyAndReset(true), "1234");
         }
 
+        // A certificate that no trusted root vouches for is refused; trusted (in Mono's user store,
+        // as certmgr -add -c Trust puts it), the same one is taken.
         [Fact]
-        public void ConnectsOverTls()
+        public void ConnectsOverTlsOnceTheCertificateIsTrusted()
         {
-            using (var ctrl = Connect(_device.Tls))
-                Assert.Equal((KFlashDevice.HwCode, KFlashDevice.FwVersion), ctrl.ReadIdentity(false));
+            Assert.Throws<AuthenticationException>(() => Connect(_device.Tls));
+            var cert = new X509Certificate2(_device.Certificate);
+            var store = new X509Store(StoreName.Root, StoreLocation.CurrentUser);
+            store.Open(OpenFlags.ReadWrite);
+            store.Add(cert);
+            try
+            {
+                using (var ctrl = Connect(_device.Tls))
+                    Assert.Equal((KFlashDevice.HwCode, KFlashDevice.FwVersion), ctrl.ReadIdentity(false));
+            }
+            finally
+            {
+                store.Remove(cert);
+                store.Close();
+            }
+        }
+
+        // An error answer to an object read is the header and the error footer alone; the next
+        // read still gets its own answer.
+        [Fact]
+        public void RefusedObjectReadKeepsTheLinkInStep()
+        {
+            foreach (var conn in new IUABusConnection[] { new SocketConnection(), new SerialConnection() })
+                using (conn)
+                {
+                    conn.Connect(conn is SerialConnection ? _device.Serial : _device.Tcp());
+                    Assert.Throws<UABusException>(() => conn.ObjectRead_Unsafe(0x2000, 0));
+                    Assert.Equal(KFlashDevice.HwCode, conn.ObjectRead_Unsafe(0x1000, 0));
+                }
         }
 
         [Fact]
