@@ -62,6 +62,7 @@ public class ODLibraryTests
     [InlineData(OD.OD_EDataType_Uint16, "0x12345")]
     [InlineData(OD.OD_EDataType_Int32, "abc")]
     [InlineData(OD.OD_EDataType_Float32, "1,5f")]
+    [InlineData(OD.OD_EDataType_Float32, "")]
     [InlineData(OD.OD_EDataType_Float64, "x")]
     [InlineData(OD.OD_EDataType_Enum, "1")]
     public void InvalidTextGivesNoValue(OD type, string text)
