@@ -96,6 +96,7 @@ Public Class HelperFunctionsTests
         Assert.Equal(-1, cConvert.F_UI2SI(&HFFFFFFFFUI))
         Assert.Equal(1.0F, cConvert.f32BitsToFloat(&H3F800000UI))
         Assert.Equal("AB", cConvert.strBytesToAscii(New Byte() {&H41, &H42, 0, &H43}))
+        Assert.Equal(New String("A"c, 300), cConvert.strBytesToAscii(Enumerable.Repeat(CByte(&H41), 300).ToArray()))
     End Sub
 
     <Fact>
@@ -141,6 +142,7 @@ Public Class HelperFunctionsTests
         Assert.Equal(513US, tBack.ui16BuildNr)
         Assert.Equal(&HBEEFUS, tBack.ui16Revision)
         Assert.Equal(&H89ABCDEFUI, tBack.ui32ProgramCrc)
+        Assert.Equal(aui8, tBack.ToByteArray())
     End Sub
 
     ' Name, kind, state and first IPv4 address of each adapter, as NetworkInterface reports them.

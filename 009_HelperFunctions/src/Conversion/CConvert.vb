@@ -374,15 +374,15 @@ Public Class cConvert
         ' Empty input returns "" before the count is computed.
         If aui8Bytes.Count < 1 Then Return ""
 
-        ' A count of 0 means all bytes from the start index. Start index and count are Bytes, so
-        ' this remainder must be at most 255 or CByte throws an OverflowException.
-        If i32Count = 0 Then i32Count = CByte(aui8Bytes.Count - i32StartIndex)
+        ' A count of 0 means all bytes from the start index, which may be more than a Byte holds.
+        Dim i32Length As Integer = i32Count
+        If i32Count = 0 Then i32Length = aui8Bytes.Count - i32StartIndex
 
         ' The buffer always spans everything from the start index, even when a smaller count is
         ' given. The uncopied tail stays 0, so the zero search below also ends the text after the
         ' requested count.
         Dim aui8Temp(aui8Bytes.Count - i32StartIndex - 1) As Byte
-        Array.Copy(aui8Bytes, i32StartIndex, aui8Temp, 0, i32Count)
+        Array.Copy(aui8Bytes, i32StartIndex, aui8Temp, 0, i32Length)
 
         ' The text ends before the first 0x00, which is dropped. A 0x00 at the first position
         ' gives an empty string.

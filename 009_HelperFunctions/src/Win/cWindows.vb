@@ -285,6 +285,7 @@ Public Class cWindows
                 If Not b1Temp Then
                     tSIPSettings.strDNS = ""
                 End If
+                tRegistryKey.Close()
             End If
         Catch
             tSIPSettings.b1DHCP = False
