@@ -37,7 +37,13 @@ Public Class CPriviZa_t
             ' arrives for i32Timeout ms, so steady traffic extends it.
             tClient.Client.ReceiveTimeout = i32Timeout
             tClient.MulticastLoopback = False
-            vSearch_SendDataDratarel(tClient)
+            Try
+                vSearch_SendDataDratarel(tClient)
+            Catch
+                ' A send that throws leaves before the Close below, so the port is freed here.
+                tClient.Close()
+                Throw
+            End Try
             ' This loop ends only through the exception thrown when Receive times out or fails.
             Do
                 Dim tRemote As IPEndPoint = Nothing
@@ -246,7 +252,13 @@ Public Class CPriviZa_t
             tClient.EnableBroadcast = True
             tClient.Client.ReceiveTimeout = i32Timeout
             tClient.MulticastLoopback = False
-            vWink_SendDataDratarel(tClient, tDratarel)
+            Try
+                vWink_SendDataDratarel(tClient, tDratarel)
+            Catch
+                ' A send that throws leaves before the Close below, so the port is freed here.
+                tClient.Close()
+                Throw
+            End Try
             Do
                 Dim tAnswer As CDratarelDevice_t
                 Dim tRemote As IPEndPoint = Nothing
@@ -326,7 +338,13 @@ Public Class CPriviZa_t
             tClient.EnableBroadcast = True
             tClient.Client.ReceiveTimeout = i32Timeout
             tClient.MulticastLoopback = False
-            vSetIP_SendDataDratarel(tClient, tDratarel)
+            Try
+                vSetIP_SendDataDratarel(tClient, tDratarel)
+            Catch
+                ' A send that throws leaves before the Close below, so the port is freed here.
+                tClient.Close()
+                Throw
+            End Try
             Do
                 Dim tAnswer As CDratarelDevice_t
                 Dim tRemote As IPEndPoint = Nothing

@@ -95,6 +95,9 @@ Public Class DorviMexTests
             Assert.True(tClient.tWriteSingleObjectAllSubIndex(&HFF, &H2100, {1, 0, 2, 0}, 0).b1Success)
             Assert.True(tClient.tWriteSingleObjectAllSubIndex(&HFF, &H2100, {5, 0, 6, 0}, 0, True).b1Success)
             Assert.Equal({6, 0}, tClient.tReadSingleObject(&HFF, &H2100, 2, 0).aui8Values)
+            ' Too many values for one frame throw, and the next command still runs.
+            Assert.Throws(Of OverflowException)(Function() tClient.tWriteSingleObject(&HFF, &H2000, 1, New Byte(249) {}, 0))
+            Assert.Equal({&H34, &H12}, tClient.tReadSingleObject(&HFF, &H2000, 1, 0).aui8Values)
         End Using
     End Sub
 
@@ -204,7 +207,7 @@ Public Class DorviMexTests
 
     <Fact>
     Public Sub TimeoutBadChecksumAndClosedPortFailTheCommand()
-        Using tDevice As New cDeviceStandIn("--address 1 --bad-crc 0x0101")
+        Using tDevice As New cDeviceStandIn("--address 1 --bad-crc 0x0101 --bad-crc 0x0408")
             Dim tClient = tDevice.tConnect()
             ' Nothing answers address 2.
             Assert.Equal(cDratarelMessage.EErrorTypes.Glbl_EErrors_GUI_Timeout, tClient.tGetVersionInfo(2, 0, 0, 2, 200).tError)
@@ -212,6 +215,11 @@ Public Class DorviMexTests
             Dim tMessage = tClient.tPing(&HFF, 0, 0)
             Assert.Equal(cDratarelMessage.EDratarelMessageType.rInvalidChecksum, tMessage.tMessageType)
             Assert.Equal(cDratarelMessage.EErrorTypes.Glbl_EErrors_GUI_InvalidChecksum, tMessage.tError)
+            ' A file write (&H408) answered with a bad checksum fails the upload, though the close is
+            ' acknowledged.
+            Assert.True(tClient.tLogin(&HFF, ADMIN, "admin", 0).b1Success)
+            File.WriteAllBytes(tDevice.strFolder & "/up.bin", New Byte(99) {})
+            Assert.Equal(cDratarelMessage.EErrorTypes.Glbl_EErrors_GUI_InvalidChecksum, tClient.tDownloadFile(tDevice.strFolder & "/up.bin").tError)
             tClient.tPort.vDisconnect()
             Assert.Equal(cDratarelMessage.EErrorTypes.Glbl_EErrors_GUI_NoConnection, tClient.tPing(&HFF, 0, 0).tError)
         End Using

@@ -455,7 +455,8 @@ Namespace Connection
 
             tReturn = tFileClose(&HFF, ui16CRC, 0, 1, 1000)
 
-            If Not tReturn.b1Success Then
+            ' A failed chunk write is the result even when the close is acknowledged.
+            If Not tReturn.b1Success OrElse tFinalError IsNot Nothing Then
                 If tFinalError IsNot Nothing Then
                     Return tFinalError
                 Else
@@ -599,7 +600,13 @@ Namespace Connection
 
                 ' i64Ticks is stored in 100 ns units. For example, 10 000 000 ticks is one second.
                 Dim i64Ticks As Long = Now.Ticks
-                tReply = tCommand(tParameters)
+                Try
+                    tReply = tCommand(tParameters)
+                Catch
+                    ' A command that throws must not keep the lock from every later one.
+                    Me._SCommunication.Release()
+                    Throw
+                End Try
                 tReply.i64Ticks = Now.Ticks - i64Ticks
 
                 ' An error value of 6 ends the retries. The 1 s pause here happens before the lock

@@ -260,8 +260,8 @@ Namespace Protokoll
 
             ' Byte 5 of a reply is the request's function code shifted up one nibble, with low
             ' nibble 0 for ACK and 1 for NAK. The OD read request &H1 is answered with &H10 or
-            ' &H11, the write &H2 with &H20 or &H21, the write of all subindexes &HA with &HA0 or
-            ' &HA1.
+            ' &H11, the write &H2 with &H20 or &H21, the read of all subindexes &H5 with &H50 or
+            ' &H51, the write of all subindexes &HA with &HA0 or &HA1.
             Dim ui8Function As Byte = aui8Telegramm(5)
             Select Case ui8Function
                 Case &H10   'OD Single ReadACK
@@ -270,10 +270,12 @@ Namespace Protokoll
                     Me.vUABusSingleObjectWrite_ACK(aui8Telegramm)
                 Case &HA0   'OD Single Write all subindexes
                     Me.vUABusSingleObjectWriteAllSubIndex_ACK(aui8Telegramm)
+                Case &H50   'OD Read all subindexes ACK
+                    Me.vUABusSingleObjectAllSubIndexRead_Answer(aui8Telegramm)
 
                 ' OD NAKs carry their error data at byte 10 instead of byte 7, so they use their
                 ' own handler.
-                Case &H11, &H21, &HA1   'NAK
+                Case &H11, &H21, &H51, &HA1   'NAK
                     Me.vUABusODGeneral_NAK(aui8Telegramm)
 
                 Case Else '(&H12, &H13, &H14, &H15, &H16, &H17, &H18, &H19, &H1A, &H1B, &H1C, &H1D, &H1E, &H1F)
@@ -929,8 +931,9 @@ Namespace Protokoll
             Dim i As Integer
             Try
                 Me._tReceivedMessage.tMessageType = EUABusMessageType.rValid
-                'get the Length
-                ui8Length = Telegramm(4)
+                ' The values fill the frame from byte 9 to the CRC: the length byte less function,
+                ' group and the two index bytes.
+                ui8Length = Telegramm(4) - 4
                 ReDim aui8Values(ui8Length - 1)
                 For i = 0 To ui8Length - 1
                     aui8Values(i) = Telegramm(9 + i)
