@@ -127,20 +127,25 @@ Public Class PriviZa
         Dim tDratarelDevice As CPriviZa_t.CDratarelDevice_t = lstAxias.SelectedItem
         If tDratarelDevice Is Nothing Then Exit Sub
 
-        If chkDHCP.Checked Then
-            ' With DHCP on, the static fields are ignored and all-zero addresses are written for
-            ' IP, mask and gateway.
-            tDratarelDevice.IP = System.Net.IPAddress.Parse("0.0.0.0")
-            tDratarelDevice.SubnetMask = System.Net.IPAddress.Parse("0.0.0.0")
-            tDratarelDevice.Gateway = System.Net.IPAddress.Parse("0.0.0.0")
-        Else
-            tDratarelDevice.IP = System.Net.IPAddress.Parse(txtIPAddress.Text)
-            tDratarelDevice.SubnetMask = System.Net.IPAddress.Parse(txtSubnetmask.Text)
-            tDratarelDevice.Gateway = System.Net.IPAddress.Parse(txtGateway.Text)
-        End If
-        ' DNS is parsed even with DHCP on. An empty or malformed field makes Parse throw before
-        ' anything is sent to the device.
-        tDratarelDevice.DNS = System.Net.IPAddress.Parse(txtDNSServer.Text)
+        Try
+            If chkDHCP.Checked Then
+                ' With DHCP on, the static fields are ignored and all-zero addresses are written for
+                ' IP, mask and gateway.
+                tDratarelDevice.IP = System.Net.IPAddress.Parse("0.0.0.0")
+                tDratarelDevice.SubnetMask = System.Net.IPAddress.Parse("0.0.0.0")
+                tDratarelDevice.Gateway = System.Net.IPAddress.Parse("0.0.0.0")
+            Else
+                tDratarelDevice.IP = System.Net.IPAddress.Parse(txtIPAddress.Text)
+                tDratarelDevice.SubnetMask = System.Net.IPAddress.Parse(txtSubnetmask.Text)
+                tDratarelDevice.Gateway = System.Net.IPAddress.Parse(txtGateway.Text)
+            End If
+            ' DNS is parsed even with DHCP on. An empty or malformed field shows Parse's message,
+            ' and nothing is sent to the device.
+            tDratarelDevice.DNS = System.Net.IPAddress.Parse(txtDNSServer.Text)
+        Catch ex As FormatException
+            MessageBox.Show(ex.Message)
+            Exit Sub
+        End Try
         tDratarelDevice.Hostname = txtHostname.Text
         tDratarelDevice.DHCP = chkDHCP.Checked
 
