@@ -1058,7 +1058,7 @@ namespace DratarelUpdate
             // of ProgrammingStartFailed.
             if (tMessage.tError == cDratarelMessage.EErrorTypes.eErrorInfoLine) //CCA-BL Error 
             {
-                tBGWIndirect.ReportProgress(100, "Powercycle is required!");
+                tBGWDirect.ReportProgress(100, "Powercycle is required!");
                 ui32BlockLength = 0;
                 return cErrors.EErrors.PowerCycleRequired;
             }

@@ -168,6 +168,8 @@ class Device:
             handler = self.handlers.get((fn, grp))
             if handler is None:
                 raise Nak(E_GENERAL, generic=True)
+            if (fn | grp << 8) in self.a.nak:
+                raise Nak(self.a.nak[fn | grp << 8])
             self.send(fn << 4, grp, handler(f), count, bad)
         except Nak as e:
             if e.generic:
@@ -392,8 +394,11 @@ def main():
     p.add_argument('--erase-dev', type=int, action='append', default=None, help='device ids with an erase indication (default 0)')
     p.add_argument('--bad-crc', type=lambda s: int(s, 0), action='append', default=[],
                    help='request frame type (function | group << 8, e.g. 0x0101 ping) whose answers get a wrong CRC')
+    p.add_argument('--nak', action='append', default=[],
+                   help='TYPE=CODE: requests of frame type TYPE (as --bad-crc) get a NAK with CODE')
     p.add_argument('--store', help='folder for uploaded files and flash<dev>.hex images')
     a = p.parse_args()
+    a.nak = {int(t, 0): int(c, 0) for t, _, c in (n.partition('=') for n in a.nak)}
     a.erase_dev = [0] if a.erase_dev is None else a.erase_dev
     signal.signal(signal.SIGTERM, lambda *_: sys.exit(0))
     Device(a).run()

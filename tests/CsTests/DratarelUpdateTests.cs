@@ -336,7 +336,7 @@ namespace CsTests
             }
         }
 
-        private static void UpdateInWindow(DratarelDevice device, DratarelWindow window, string component, string type)
+        private static void UpdateInWindow(DratarelDevice device, DratarelWindow window, string component, string type, string done = "Operation Complete")
         {
             window.Choose("cboDevice", component);
             window.Click("cmdSelect");
@@ -344,7 +344,7 @@ namespace CsTests
             window.Click("cmdConnect");
             window.Choose("cboTypeOfUpdate", type);
             window.Click("cmdUpdateDirect");
-            window.WaitForInfo("Operation Complete");
+            window.WaitForInfo(done);
         }
 
         [Fact]
@@ -358,6 +358,20 @@ namespace CsTests
                 Assert.Equal(Export(CboPages(window.BrowseFile)), File.ReadAllBytes(Path.Combine(device.Folder, "tmp.cbo")));
                 // The restart after the CBO part flashes the file uploaded last.
                 Same(CboPages(window.BrowseFile), device.Flash(0));
+            }
+        }
+
+        // A programming start (&H701) answered with the info-line error asks for a power cycle: the
+        // indirect update still succeeds; a direct one after it in the same window fails.
+        [Fact]
+        public void WindowAsksForAPowerCycleWhenTheStartSaysSo()
+        {
+            using (var device = new DratarelDevice("--nak 0x0701=0x01000001"))
+            using (var window = new DratarelWindow { BrowseFile = HexFile(true, false) })
+            {
+                UpdateInWindow(device, window, "CBO Update", "Indirect");
+                UpdateInWindow(device, window, "CBO Update", "Direct", "Operation Failed");
+                Assert.Contains("Powercycle is required!", window.Text("txtInfo"));
             }
         }
 
