@@ -810,9 +810,11 @@ namespace SafetyGUI {
 
         private void printToolStripMenuItem_Click(object sender, EventArgs e) {
             string html = _prj.GenerateHTML(GetCatalogPath());
-            // GetTempFileName creates a file, and the appended ".htm" names a second file whose
-            // extension lets Process.Start open it with the associated viewer.
-            var filename= Path.GetTempFileName() + ".htm";
+            // GetTempFileName creates an empty file; it is renamed with ".htm", the extension that
+            // lets Process.Start open it with the associated viewer, which reads it afterwards.
+            var tempName = Path.GetTempFileName();
+            var filename= tempName + ".htm";
+            File.Move(tempName, filename);
             File.WriteAllText(filename, html);
             try {
                 System.Diagnostics.Process.Start(filename);
