@@ -155,9 +155,9 @@ namespace SafetyGUI {
             // Zero for either value means the identity was not read, shown as "???". The returned
             // text is logged by CheckIdentity on a mismatch.
             if (hwCode != 0 && fwVersion != 0) {
-                PreConfigFile prjFile = _catalog.FindByCodeAndVersion(hwCode, fwVersion);
-                if (prjFile != null) {
-                    devTypeTgt = prjFile.name + " " + prjFile.version;
+                PreConfigFile preConfigFileTgt = _catalog.FindByCodeAndVersion(hwCode, fwVersion);
+                if (preConfigFileTgt != null) {
+                    devTypeTgt = preConfigFileTgt.name + " " + preConfigFileTgt.version;
                 }
                 else {
                     devTypeTgt = Resources.strUnknownTarget;
@@ -240,12 +240,12 @@ namespace SafetyGUI {
                     if (dlgForm.ShowDialog() == DialogResult.OK) {                    
                         switch (dlgForm.Result) {                        
                             case ChooserForm.ChooserFormResult.createNew: {
-                                PreConfigFile prjFilename = dlgForm.SelectedPreConfigFile;
+                                PreConfigFile preConfigFile = dlgForm.SelectedPreConfigFile;
 
-                                Project prj = new Project(this,prjFilename);
+                                Project prj = new Project(this,preConfigFile);
                                 SetProject(prj);
 
-                                Log(string.Format(Resources.msgPrjCreated, prjFilename.Filename));
+                                Log(string.Format(Resources.msgPrjCreated, preConfigFile.Filename));
                                 ret = true;
                             }
                             break;
