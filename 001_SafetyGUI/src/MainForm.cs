@@ -707,7 +707,7 @@ namespace SafetyGUI {
             catch (InvalidAnswerException ie) {
                 Log(ie.Message);
                 string strUploadError = Resources.msgUploadError;
-                if (ie.CtrlWord == 0x40) {
+                if (ie.CtrlWord == ControlData.ControlData.CTRL_INIT_SESSION) {
                     strUploadError = Resources.msgInitSessionError;
                 }
             
@@ -755,7 +755,7 @@ namespace SafetyGUI {
             catch (InvalidAnswerException ie) {
                 Log(ie.Message);
                 string strDownloadError = Resources.msgDownloadError;
-                if(ie.CtrlWord==0x40) {
+                if(ie.CtrlWord==ControlData.ControlData.CTRL_INIT_SESSION) {
                     strDownloadError = Resources.msgInitSessionError;
                 }
                 

@@ -29,7 +29,7 @@ namespace ControlData {
     /// </summary>
     public class ControlData : IDisposable {
         private const byte CTRL_IDENTIFY_RESET = 0x10;
-        private const byte CTRL_INIT_SESSION = 0x40;
+        internal const byte CTRL_INIT_SESSION = 0x40;
         private const byte CTRL_READ_IDENTITY = 0x41;
         private const byte CTRL_WRITE_BLOCK = 0x42;
         private const byte CTRL_READ_BLOCK = 0x43;
