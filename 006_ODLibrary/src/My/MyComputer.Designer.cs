@@ -1,11 +1,3 @@
-using System;
-using System.Diagnostics;
-using System.Resources;
-using Version = System.Version;
-using HelperFunctions;
-using HelperFunctions.Conversion;
-
-
 namespace ODLibrary.My
 {
     [System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)]

@@ -1,11 +1,3 @@
-using System;
-using System.Diagnostics;
-using System.Resources;
-using Version = System.Version;
-using HelperFunctions;
-using HelperFunctions.Conversion;
-
-
 namespace ODLibrary.My
 {
     [Microsoft.VisualBasic.CompilerServices.StandardModule()]
