@@ -11,7 +11,7 @@ namespace ODLibrary.My
         {
             get
             {
-                return ((MySettings)(MySettings.Default));
+                return MySettings.Default;
             }
         }
     }

@@ -141,12 +141,11 @@ namespace ODLibrary.OD
 
                 case OD_EDataType_t.OD_EDataType_Float64:
                     {
-                        string str = strValue;
-                        // Both float branches use the same invariant culture, so text written with
+                        // Both float branches use the same en-US culture, so text written with
                         // "," as the decimal separator is rejected.
                         double dValue = 0.0F;
 
-                        if (double.TryParse(str, NumberStyles.Float, tCultureEN, out dValue))
+                        if (double.TryParse(strValue, NumberStyles.Float, tCultureEN, out dValue))
                         {
                             aui8Value = cConvert.aui8DoubleToByteArray(dValue);
                         }
