@@ -438,7 +438,7 @@ Public Class cConvert
 		' bytes.
 		ReDim aui8((str.Length - 2) / 2 - 1)
 		For i32x = 0 To aui8.Length - 1
-			aui8(i32x) = CByte(Byte.Parse(str.Substring(2 + (i32x * 2), 2), Globalization.NumberStyles.AllowHexSpecifier))
+			aui8(i32x) = Byte.Parse(str.Substring(2 + (i32x * 2), 2), Globalization.NumberStyles.AllowHexSpecifier)
 		Next
 
 		Return aui8

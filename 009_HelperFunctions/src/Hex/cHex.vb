@@ -161,8 +161,8 @@ Public Class cHex
                         tBlock1 = ltBlocks.Find(Function(tOrder) (tOrder.ui32Address = (ui32CurrentBase + ui16BaseAddressMask)) And (tOrder.eBlocktype = EBlockType.eProgram))
 
                         If tBlock1 Is Nothing Then
-                            tBlock1 = New cHexBlock With {.ui32Address = CUInt(ui32CurrentBase + ui16BaseAddressMask),
-                                                          .aui8Data = Enumerable.Repeat(Convert.ToByte(ui8Null), 256).ToArray,
+                            tBlock1 = New cHexBlock With {.ui32Address = ui32CurrentBase + ui16BaseAddressMask,
+                                                          .aui8Data = Enumerable.Repeat(ui8Null, 256).ToArray,
                                                           .eBlocktype = EBlockType.eProgram}
                             ltBlocks.Add(tBlock1)
                         End If
@@ -183,8 +183,8 @@ Public Class cHex
 
                             tBlock2 = ltBlocks.Find(Function(tOrder) (tOrder.ui32Address = (ui32CurrentBase + ui16EndAddressMask)) And (tOrder.eBlocktype = EBlockType.eProgram))
                             If tBlock2 Is Nothing Then
-                                tBlock2 = New cHexBlock With {.ui32Address = CUInt(ui32CurrentBase + ui16EndAddressMask),
-                                                              .aui8Data = Enumerable.Repeat(Convert.ToByte(ui8Null), 256).ToArray,
+                                tBlock2 = New cHexBlock With {.ui32Address = ui32CurrentBase + ui16EndAddressMask,
+                                                              .aui8Data = Enumerable.Repeat(ui8Null, 256).ToArray,
                                                               .eBlocktype = EBlockType.eProgram}
                                 ltBlocks.Add(tBlock2)
                             End If
@@ -199,7 +199,7 @@ Public Class cHex
                         For i32Count As Integer = 0 To ui16ByteSize1 - 1
                             ' A later record overwrites earlier bytes at the same address without
                             ' error.
-                            tBlock1.aui8Data(CUShort(ui16BaseAddress - ui16BaseAddressMask) + i32Count) = aui8Bytes(i32Count + 4)
+                            tBlock1.aui8Data((ui16BaseAddress - ui16BaseAddressMask) + i32Count) = aui8Bytes(i32Count + 4)
                         Next
 
                     Case ERecordLineType.eEndOfFileRecord

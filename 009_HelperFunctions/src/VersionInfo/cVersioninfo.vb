@@ -106,7 +106,7 @@ Public Class cVersioninfo
         If strPartNo.Length > 20 Then
             ui8Buildstrlen = 20
         Else
-            ui8Buildstrlen = CByte(strPartNo.Length)
+            ui8Buildstrlen = strPartNo.Length
         End If
 
         For i = 0 To ui8Buildstrlen - 1
@@ -185,7 +185,7 @@ Public Class cVersioninfo
             Dim ret As New cVersion
 
             ' Product Build
-            ret.ui16Build = CUShort(aui8Bytes(i32StartIndex + 2))
+            ret.ui16Build = aui8Bytes(i32StartIndex + 2)
 
             ' Product Major, Minor
             ret.ui8Minor = aui8Bytes(i32StartIndex + 1)

@@ -54,7 +54,7 @@ Public Class cWindows
         strTemp = ReadIniValue(strSection, strKey, strFilename, i32DefaultValue.ToString, i32BufferSize)
 
         If Integer.TryParse(strTemp, i32Temp) Then
-            Return CInt(i32Temp)
+            Return i32Temp
         Else
             Return i32DefaultValue
         End If
@@ -74,7 +74,7 @@ Public Class cWindows
         ' Boolean.TryParse accepts only "True" or "False", ignoring case and surrounding blanks;
         ' "1" or "yes" give the default.
         If Boolean.TryParse(strTemp, b1Temp) Then
-            Return CBool(b1Temp)
+            Return b1Temp
         Else
             Return b1DefaultValue
         End If
@@ -101,7 +101,7 @@ Public Class cWindows
         ' NumberStyles.Number also accepts "," as a thousands separator, so a stored "1,5" reads
         ' as 15, not 1.5.
         If Decimal.TryParse(strTemp, System.Globalization.NumberStyles.Number, krz, dTemp) Then
-            Return CDec(dTemp)
+            Return dTemp
         Else
             Return dDefaultValue
         End If
