@@ -591,16 +591,14 @@ Public Class cConvert
         ' The bytes are built little-endian and read back by BitConverter, so on a little-endian
         ' machine the bits carry over unchanged: &H3F800000 gives 1.0.
         Dim aui8 As Byte() = aui8UInt32ToByteArray(x)
-        Dim flt As Single = BitConverter.ToSingle(aui8, 0)
-        Return flt
+        Return BitConverter.ToSingle(aui8, 0)
     End Function
 
 
     Shared Function f64BitsToDouble(ByVal x As UInt64) As Double
         ' On a little-endian machine &H3FF0000000000000 gives 1.0.
         Dim aui8 As Byte() = aui8UInt64ToByteArray(x)
-        Dim flt As Double = BitConverter.ToDouble(aui8, 0)
-        Return flt
+        Return BitConverter.ToDouble(aui8, 0)
     End Function
 
 

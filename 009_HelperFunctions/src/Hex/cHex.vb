@@ -356,8 +356,7 @@ Public Class cHex
     ''' </summary>
     Public ReadOnly Property GetBlock(ByVal ui32Address As UInt32) As cHexBlock
         Get
-            Dim tBlock As cHexBlock = ltBlocks.Find(Function(block As cHexBlock) block.ui32Address = ui32Address)
-            Return tBlock
+            Return ltBlocks.Find(Function(block As cHexBlock) block.ui32Address = ui32Address)
         End Get
     End Property
 

@@ -219,9 +219,7 @@ Public Class cVersioninfo
             Get
                 ' Packs Major into bits 24-31, Minor into 16-23 and Build into 0-15, so the values
                 ' compare in version order; 2.05.0013 gives 0x0205000D.
-                Dim ui32Value As UInt32 = (CUInt(ui8Major) << 24) + (CUInt(ui8Minor) << 16) + ui16Build
-
-                Return ui32Value
+                Return (CUInt(ui8Major) << 24) + (CUInt(ui8Minor) << 16) + ui16Build
             End Get
         End Property
 

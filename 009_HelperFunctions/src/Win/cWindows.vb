@@ -277,9 +277,7 @@ Public Class cWindows
                 ' NameServer is read as one plain string and kept whole, including any separators
                 ' between servers.
                 If oObjectArray.GetType Is GetType(String) Then
-                    Dim strTemp2 As String
-                    strTemp2 = CStr(oObjectArray)
-                    tSIPSettings.strDNS = strTemp2
+                    tSIPSettings.strDNS = CStr(oObjectArray)
                     b1Temp = True
                 End If
                 If Not b1Temp Then
