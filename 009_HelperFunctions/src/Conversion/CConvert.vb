@@ -613,8 +613,8 @@ Public Class cConvert
     Shared Function i32FloatToBits(ByVal x As Single) As Int32
         ' The float bytes are read last-first into hex, so on a little-endian machine 1.0 is
         ' passed on as "0x3F800000".
-        Dim bytez As Byte() = BitConverter.GetBytes(x)
-        Return i32BytesToInt(bytez, 0)
+        Dim aui8 As Byte() = BitConverter.GetBytes(x)
+        Return i32BytesToInt(aui8, 0)
     End Function
 
     Shared Function F_UI2SI(ByVal ui32 As UInt32) As Int32

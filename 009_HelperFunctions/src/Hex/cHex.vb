@@ -297,14 +297,14 @@ Public Class cHex
                 tSW.WriteLine("static const uint8_t " & strVariableName & "[" & ui32MaxSize.ToString & "] = ")
                 tSW.WriteLine("{")
             End If
-            For i32Addr16 As UInt32 = 0 To aui8Dataview.Length - 1 Step 16
+            For ui32Addr16 As UInt32 = 0 To aui8Dataview.Length - 1 Step 16
 
                 Dim strPrint As String
                 strPrint = strStartoffset
 
-                Dim ui32CntDataBytes As UInt32 = Math.Min(aui8Dataview.Length - i32Addr16, 16)
-                For t32DataByte As UInt32 = 0 To ui32CntDataBytes - 1
-                    strPrint &= "0x" & aui8Dataview(i32Addr16 + t32DataByte).ToString("X2") & ", "
+                Dim ui32CntDataBytes As UInt32 = Math.Min(aui8Dataview.Length - ui32Addr16, 16)
+                For ui32DataByte As UInt32 = 0 To ui32CntDataBytes - 1
+                    strPrint &= "0x" & aui8Dataview(ui32Addr16 + ui32DataByte).ToString("X2") & ", "
                 Next
 
                 tSW.WriteLine(strPrint)

@@ -101,20 +101,20 @@ Public Class cVersioninfo
         aui8Array(10) = tCustomerVersion.ui8Minor
         aui8Array(11) = tCustomerVersion.ui8Major
 
-        Dim ui8Buildstrlen As Integer
+        Dim i32PartNoLength As Integer
         ' The part number field holds 20 bytes, so longer text is cut to its first 20 characters.
         If strPartNo.Length > 20 Then
-            ui8Buildstrlen = 20
+            i32PartNoLength = 20
         Else
-            ui8Buildstrlen = strPartNo.Length
+            i32PartNoLength = strPartNo.Length
         End If
 
-        For i = 0 To ui8Buildstrlen - 1
+        For i = 0 To i32PartNoLength - 1
             aui8Array(12 + i) = CByte(Asc(strPartNo(i)))
         Next
 
         ' The rest of the 20-byte field is zero-padded.
-        For i = ui8Buildstrlen To 19
+        For i = i32PartNoLength To 19
             aui8Array(12 + i) = 0
         Next
 

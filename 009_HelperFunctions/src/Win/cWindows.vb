@@ -92,15 +92,15 @@ Public Class cWindows
         Dim dTemp As Decimal
         ' A fixed en-US culture makes "." the decimal separator whatever the machine locale, for
         ' both the default and the stored text.
-        Dim krz As System.Globalization.CultureInfo = _
+        Dim tCultureEN As System.Globalization.CultureInfo = _
         System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
 
 
-        strTemp = ReadIniValue(strSection, strKey, strFilename, dDefaultValue.ToString(krz), i32BufferSize)
+        strTemp = ReadIniValue(strSection, strKey, strFilename, dDefaultValue.ToString(tCultureEN), i32BufferSize)
 
         ' NumberStyles.Number also accepts "," as a thousands separator, so a stored "1,5" reads
         ' as 15, not 1.5.
-        If Decimal.TryParse(strTemp, System.Globalization.NumberStyles.Number, krz, dTemp) Then
+        If Decimal.TryParse(strTemp, System.Globalization.NumberStyles.Number, tCultureEN, dTemp) Then
             Return dTemp
         Else
             Return dDefaultValue
