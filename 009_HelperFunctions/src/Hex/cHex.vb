@@ -80,7 +80,7 @@ Public Class cHex
                 aui8Bytes(0) = 2
                 aui8Bytes(1) = &H0
                 aui8Bytes(2) = &H0 ' Address
-                aui8Bytes(3) = 4   ' Record Type
+                aui8Bytes(3) = ERecordLineType.eExtendedLinearAddressRecord   ' Record Type
                 aui8Bytes(4) = Convert.ToByte((ui32Address >> 24) And 255)
                 aui8Bytes(5) = Convert.ToByte((ui32Address >> 16) And 255)
                 FvSetChecksum(aui8Bytes)
@@ -95,7 +95,7 @@ Public Class cHex
                     ' the rest.
                     aui8Bytes(1) = Convert.ToByte((ui32Address >> 8) And 255)
                     aui8Bytes(2) = Convert.ToByte((ui32Address >> 0) And 255)
-                    aui8Bytes(3) = &H0
+                    aui8Bytes(3) = ERecordLineType.eDataRecord
                     ' aui8DataBytes must hold 256 bytes, or Array.Copy throws on the last record.
                     Array.Copy(aui8DataBytes, 32 * i32Line, aui8Bytes, 4, 32)
                     FvSetChecksum(aui8Bytes)
