@@ -1611,43 +1611,43 @@ namespace DratarelUpdate
                 }
             }
 
-            Control ctrl1;
-            Control ctrl2;
-            Control ctrl3;
-            Control ctrl4;
+            Control ctrlVersion;
+            Control ctrlCustomer;
+            Control ctrlBuild;
+            Control ctrlDevice;
             if (eType == EVersionType.eFile)
             {
-                ctrl1 = lblVersion;
-                ctrl2 = lblCustomer;
-                ctrl3 = lblBuild;
-                ctrl4 = lblDev;
+                ctrlVersion = lblVersion;
+                ctrlCustomer = lblCustomer;
+                ctrlBuild = lblBuild;
+                ctrlDevice = lblDev;
             }
             else if (eType == EVersionType.eFile2)
             {
-                ctrl1 = lblVersion2;
-                ctrl2 = lblCustomer2;
-                ctrl3 = lblBuild2;
-                ctrl4 = lblDev2;
+                ctrlVersion = lblVersion2;
+                ctrlCustomer = lblCustomer2;
+                ctrlBuild = lblBuild2;
+                ctrlDevice = lblDev2;
             }
             else if (eType == EVersionType.eDevice)
             {
-                ctrl1 = lblVersionAct;
-                ctrl2 = lblCustomerAct;
-                ctrl3 = lblBuildAct;
-                ctrl4 = lblDevAct;
+                ctrlVersion = lblVersionAct;
+                ctrlCustomer = lblCustomerAct;
+                ctrlBuild = lblBuildAct;
+                ctrlDevice = lblDevAct;
             }
             else
             {
-                ctrl1 = lblVersion2Act;
-                ctrl2 = lblCustomer2Act;
-                ctrl3 = lblBuildAct2;
-                ctrl4 = lblDev2Act;
+                ctrlVersion = lblVersion2Act;
+                ctrlCustomer = lblCustomer2Act;
+                ctrlBuild = lblBuildAct2;
+                ctrlDevice = lblDev2Act;
             }
 
-            ctrl1.Text = strVersion;
-            ctrl2.Text = strCustomer + strCustomerVersion;
-            ctrl3.Text = strBuildInfo;
-            ctrl4.Text = strDevice;
+            ctrlVersion.Text = strVersion;
+            ctrlCustomer.Text = strCustomer + strCustomerVersion;
+            ctrlBuild.Text = strBuildInfo;
+            ctrlDevice.Text = strDevice;
 
             if (strVersion != "(N/A)")
             {
