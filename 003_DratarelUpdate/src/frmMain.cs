@@ -1379,7 +1379,7 @@ namespace DratarelUpdate
             {
                 case cProtokollUABus.EAPIServiceIndication.BL_INDBL_READY:
                     {
-                        byte b1ObjectNr = tMessage.aui8Values[0];
+                        byte ui8ObjectNr = tMessage.aui8Values[0];
                         // bConnectedCBO is false only while FeConnect waits for a bootloader. Both
                         // branches below set it, so any later READY indication only refreshes the
                         // shown version.
@@ -1387,7 +1387,7 @@ namespace DratarelUpdate
                         {
                             // waehrend initialem Flashvorgang wird auch dieser Code
                             // durchlaufen, deshalb hier den Ueberblick bewahren
-                            tConnectionUABusServer.b1SendOrder(0xFF, tMessage.ui16FrameCount, b1ObjectNr, 0x11223344);
+                            tConnectionUABusServer.b1SendOrder(0xFF, tMessage.ui16FrameCount, ui8ObjectNr, 0x11223344);
 
                             // Version data starts at payload offset 2. Byte 0 is the object number
                             // echoed in the reply above.
