@@ -1145,18 +1145,18 @@ namespace DratarelUpdate
         }
 
         /// <summary>
-        /// Packs hex records into aligned blocks of ui32bL bytes, each pre-filled with 0xFF, and
+        /// Packs hex records into aligned blocks of ui32BlockLength bytes, each pre-filled with 0xFF, and
         /// sends a block once the records have moved past it. Records must arrive in ascending
-        /// address order, and ui32bL must be a power of two for the alignment mask below. Every
+        /// address order, and ui32BlockLength must be a power of two for the alignment mask below. Every
         /// sent block, filler bytes included, is chained into ui16DownloadCRC, so the CRC covers
         /// exactly the bytes the device received.
         /// </summary>
-        private cErrors.EErrors FeUpdateDirectBlocksExt(CFileInfo cDevice, uint ui32bL, List<cHex.cHexBlock> ltBlocks, ref ushort ui16DownloadCRC)
+        private cErrors.EErrors FeUpdateDirectBlocksExt(CFileInfo cDevice, uint ui32BlockLength, List<cHex.cHexBlock> ltBlocks, ref ushort ui16DownloadCRC)
         {
             cErrors.EErrors eError = cErrors.EErrors.NoError;
             cDratarelMessage tMessage;
 
-            byte[] ui8BlockTotal = new byte[ui32bL]; //holds always the last ui32Blocksize bytes
+            byte[] ui8BlockTotal = new byte[ui32BlockLength]; //holds always the last ui32BlockLength bytes
             uint ui32LastAddress = uint.MaxValue;
             uint ui32FillerByteIndex = 0;
             bool bFirstExecution = true;
@@ -1171,10 +1171,10 @@ namespace DratarelUpdate
                         uint u32DataBlockSize = (uint)tBlock.aui8Data.Count();
 
                         // A new block starts with the first record, or when a record begins at or
-                        // past the end of the held block. With ui32bL 0x2000 and the held block at
+                        // past the end of the held block. With ui32BlockLength 0x2000 and the held block at
                         // 0x8000_2000, a record at 0x8000_4010 sends the held block and opens a
                         // new one at 0x8000_4000.
-                        if ((bFirstExecution == true) || ((tBlock.ui32Address >= (ui32LastAddress + ui32bL))))
+                        if ((bFirstExecution == true) || ((tBlock.ui32Address >= (ui32LastAddress + ui32BlockLength))))
                         {
                             if (bFirstExecution == false)
                             {
@@ -1192,15 +1192,15 @@ namespace DratarelUpdate
                                 ui32FillerByteIndex = 0; //reset filler bytes to zero
                             }
                             bFirstExecution = false;
-                            ui8BlockTotal = Enumerable.Repeat(Convert.ToByte(255), (int)ui32bL).ToArray(); //Befülle mit FF (Flash Empty)
+                            ui8BlockTotal = Enumerable.Repeat(Convert.ToByte(255), (int)ui32BlockLength).ToArray(); //Befülle mit FF (Flash Empty)
                             // Rounds down to the block boundary: 0x8000_2345 & ~0x1FFF gives
                             // 0x8000_2000.
-                            ui32LastAddress = tBlock.ui32Address & ~(ui32bL - 1);
+                            ui32LastAddress = tBlock.ui32Address & ~(ui32BlockLength - 1);
                         }
 
                         // This is the record's offset inside the held block, e.g. 0x8000_2345 -
                         // 0x8000_2000 = 0x345. The record has to end within the block, since the
-                        // array holds only ui32bL bytes.
+                        // array holds only ui32BlockLength bytes.
                         ui32FillerByteIndex = tBlock.ui32Address - ui32LastAddress; //es wird mindestens 1 byte vom File reingeschrieben
                         for (uint i = 0; i < tBlock.aui8Data.Count(); i++)
                         {
