@@ -893,7 +893,7 @@ namespace DratarelUpdate
         private void FvBGWDirect_DoWork(object sender, DoWorkEventArgs e)
         {
             cErrors.EErrors result;
-            string str = strUpdateFile;
+            string strFilename = strUpdateFile;
             if (cDeviceChoosed.eDevice == EFile_t.EFileCBO_BDM_Package)
             {
                 //BDM
@@ -901,7 +901,7 @@ namespace DratarelUpdate
                     // The sub-device entries come from lcDeviceInfos, so their address ranges pick
                     // each part out of the package file.
                     CFileInfo tDevice = lcDeviceInfos.Find(x => x.eDevice == EFile_t.EFileBDM);
-                    result = FeUpdateDirect(tDevice, str, true);
+                    result = FeUpdateDirect(tDevice, strFilename, true);
                 }
 
                 if (result == cErrors.EErrors.NoError)
@@ -916,12 +916,12 @@ namespace DratarelUpdate
                     }
                     //CBO
                     CFileInfo tDevice = lcDeviceInfos.Find(x => x.eDevice == EFile_t.EFileCBO);
-                    result = FeUpdateDirect(tDevice, str, bKeypadCompatible);
+                    result = FeUpdateDirect(tDevice, strFilename, bKeypadCompatible);
                 }
             }
             else
             {
-                result = FeUpdateDirect(cDeviceChoosed, str, bKeypadCompatible);
+                result = FeUpdateDirect(cDeviceChoosed, strFilename, bKeypadCompatible);
             }
             e.Result = result;
         }
@@ -1500,16 +1500,16 @@ namespace DratarelUpdate
         }
 
         /// <summary>
-        /// An empty str leaves the text unchanged.
+        /// An empty strText leaves the text unchanged.
         /// </summary>
-        private void FvUpdateControlHandler(Control ctrl, bool enabled, string str)
+        private void FvUpdateControlHandler(Control ctrl, bool enabled, string strText)
         {
             ctrl.Enabled = enabled;
-            if (str != "")
+            if (strText != "")
             {
                 if (ctrl.GetType() == typeof(TextBox))
                 {
-                    ctrl.Text = str;
+                    ctrl.Text = strText;
                     ((TextBox)ctrl).SelectionStart = ((TextBox)ctrl).TextLength;
                     ((TextBox)ctrl).ScrollToCaret();
                 }
@@ -1517,34 +1517,34 @@ namespace DratarelUpdate
                 {
                     // The text is added as an item first, because a drop-down list combo only
                     // shows text that is one of its items.
-                    if (!((ComboBox)ctrl).Items.Contains(str))
+                    if (!((ComboBox)ctrl).Items.Contains(strText))
                     {
-                        ((ComboBox)ctrl).Items.Add(str);
+                        ((ComboBox)ctrl).Items.Add(strText);
                     }
-                    ctrl.Text = str;
+                    ctrl.Text = strText;
                 }
                 else
                 {
-                    ctrl.Text = str;
+                    ctrl.Text = strText;
                 }
             }
         }
 
-        private void FvUpdateControl(Control ctrl, bool enabled, string str = "")
+        private void FvUpdateControl(Control ctrl, bool enabled, string strText = "")
         {
             // Calls from the worker and receive threads are queued to the UI thread and return
             // before the change is made.
             if (ctrl.InvokeRequired)
             {
-                ctrl.BeginInvoke(new UpdateButtonHandler(FvUpdateControlHandler), ctrl, enabled, str);
+                ctrl.BeginInvoke(new UpdateButtonHandler(FvUpdateControlHandler), ctrl, enabled, strText);
             }
             else
             {
-                FvUpdateControlHandler(ctrl, enabled, str);
+                FvUpdateControlHandler(ctrl, enabled, strText);
             }
         }
 
-        private delegate void UpdateButtonHandler(Control ctrl, bool enabled, string str);
+        private delegate void UpdateButtonHandler(Control ctrl, bool enabled, string strText);
 
         /// <summary>
         /// null shows "(N/A)" with empty fields.
