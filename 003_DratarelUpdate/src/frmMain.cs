@@ -219,7 +219,7 @@ namespace DratarelUpdate
             lcDeviceInfos.Add(new CFileInfo(EFile_t.EFileCBO, "CBO Update", "hex", "cbo", 0, 0, 0x0000_0000, 0x8000_0000, 0xAF67_0FFF));
             lcDeviceInfos.Add(new CFileInfo(EFile_t.EFileBDM, "BDM Update", "hex", "bdm", 1, 0, 0x0000_0001, 0x0000_0000, 0x0FFF_FFFF));
 
-            tsVersion.Text = Application.ProductVersion.ToString();
+            tsVersion.Text = Application.ProductVersion;
 
             //Init Update Worker
             tCommandLineEvent = new EventWaitHandle(false, EventResetMode.AutoReset);
@@ -599,7 +599,7 @@ namespace DratarelUpdate
                     cDratarelMessage tMessage = tConnectionUABusClient.tLogin(255, strUsername, strPassword, 0, 1, 100);
 
                     bLoginSuccess = tMessage.b1Success;
-                    bLoginPending = ((cDratarelMessage.EErrorTypes)tMessage.tError == cDratarelMessage.EErrorTypes.eODOperationPending || tMessage.ui16FrameType == 0xFFFF); // indicates BL
+                    bLoginPending = (tMessage.tError == cDratarelMessage.EErrorTypes.eODOperationPending || tMessage.ui16FrameType == 0xFFFF); // indicates BL
                 }
 
                 cboTypeOfUpdate.Items.Clear();
