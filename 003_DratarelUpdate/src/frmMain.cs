@@ -2012,7 +2012,7 @@ namespace DratarelUpdate
         }
 
         /// <summary>
-        /// AddInfoText is opened, appended and closed per line, so every line is on disk even if
+        /// The log file is opened, appended and closed per line, so every line is on disk even if
         /// the process exits right after.
         /// </summary>
         private void LogText(string strText)
