@@ -1392,10 +1392,8 @@ namespace DratarelUpdate
                             // Version data starts at payload offset 2. Byte 0 is the object number
                             // echoed in the reply above.
                             cVersioninfo tVI = cVersioninfo.Parse(tMessage.aui8Values, 2);
-                            UpdateVersionC FvShowBootloader = new UpdateVersionC(FvShowVersion);
-                            BeginInvoke(FvShowBootloader, new object[] { tVI, EVersionType.eDevice, "BL" });
-                            UpdateVersionC FvShowDev2 = new UpdateVersionC(FvShowVersion);
-                            BeginInvoke(FvShowDev2, new object[] { null, EVersionType.eDevice2, "" });
+                            BeginInvoke(new UpdateVersionC(FvShowVersion), new object[] { tVI, EVersionType.eDevice, "BL" });
+                            BeginInvoke(new UpdateVersionC(FvShowVersion), new object[] { null, EVersionType.eDevice2, "" });
 
                             // The two bootloader type bits are cleared on both sides before
                             // comparing, so a bootloader matches a file whose type differs only in
@@ -1422,8 +1420,7 @@ namespace DratarelUpdate
                         {                            
                             cVersioninfo tVI = cVersioninfo.Parse(tMessage.aui8Values, 2);
                             //Doppelt, wegen Ladezeitpunkt => deshalb auch hier anzeigen
-                            UpdateVersionC FvDev1 = new UpdateVersionC(FvShowVersion);
-                            BeginInvoke(FvDev1, new object[] { tVI, EVersionType.eDevice, "BL" });
+                            BeginInvoke(new UpdateVersionC(FvShowVersion), new object[] { tVI, EVersionType.eDevice, "BL" });
 
                             break;
                         }
