@@ -10,7 +10,7 @@ Imports System.Net.Sockets
 ''' </summary>
 Public Class CPriviZa_t
     Private tClient As UdpClient
-    Private IP As IPEndPoint
+    Private tTargetEndPoint As IPEndPoint
     ''' <summary>
     ''' Incremented before every send. Replies are compared with its latest value, so answers to an
     ''' earlier request are ignored.
@@ -18,7 +18,7 @@ Public Class CPriviZa_t
     Private ui32TransactionID_Send As UInteger
 
     Public Sub New(ByVal strTargetAddress As String)
-        IP = New IPEndPoint(IPAddress.Parse(strTargetAddress), 17220)
+        tTargetEndPoint = New IPEndPoint(IPAddress.Parse(strTargetAddress), 17220)
     End Sub
 
     ''' <summary>
@@ -87,7 +87,7 @@ Public Class CPriviZa_t
         aui8Send(9) = Protokoll.cProtokoll.ui8LowByte(Protokoll.cProtokoll.ui16HighWord(ui32TransactionID_Send))
         aui8Send(10) = Protokoll.cProtokoll.ui8HighByte(Protokoll.cProtokoll.ui16LowWord(ui32TransactionID_Send))
         aui8Send(11) = Protokoll.cProtokoll.ui8LowByte(Protokoll.cProtokoll.ui16LowWord(ui32TransactionID_Send))
-        tClient.Send(aui8Send, 12, IP)
+        tClient.Send(aui8Send, 12, tTargetEndPoint)
     End Sub
 
     ''' <summary>
@@ -100,7 +100,7 @@ Public Class CPriviZa_t
         Dim strValue As String = ""
         Dim ui8Length As Byte
         Dim ui8Count As Byte
-        Dim ui8Index As Integer
+        Dim i32Index As Integer
         Dim ui8StringIndex As Byte = 0
         Dim ui8Type As Byte
 
@@ -109,16 +109,16 @@ Public Class CPriviZa_t
             Return
         End If
         ui8Count = aui8Data(1)
-        ui8Index = 4
-        For l As Integer = 0 To ui8Count - 1
+        i32Index = 4
+        For i32Field As Integer = 0 To ui8Count - 1
             ' A truncated packet stops parsing at the last complete field. Fields already read are
             ' kept.
-            If ui8Index + 4 > aui8Data.Length Then
+            If i32Index + 4 > aui8Data.Length Then
                 Exit For
             End If
-            ui8Type = aui8Data(ui8Index + 1)
-            ui8Length = aui8Data(ui8Index + 3)
-            If ui8Index + 4 + ui8Length > aui8Data.Length Then
+            ui8Type = aui8Data(i32Index + 1)
+            ui8Length = aui8Data(i32Index + 3)
+            If i32Index + 4 + ui8Length > aui8Data.Length Then
                 Exit For
             End If
             ' Once an IP has been read, a later type-1 field of six bytes is treated as the MAC.
@@ -133,8 +133,8 @@ Public Class CPriviZa_t
             strValue = ""
             Select Case ui8Type
                 Case 7
-                    For m As Integer = 0 To ui8Length - 1
-                        strValue &= Chr(aui8Data(ui8Index + 4 + m))
+                    For i As Integer = 0 To ui8Length - 1
+                        strValue &= Chr(aui8Data(i32Index + 4 + i))
                     Next
                     ' Type-7 strings are positional: the first goes to Username, the second to
                     ' DeviceClass, and any further ones are dropped.
@@ -146,80 +146,80 @@ Public Class CPriviZa_t
                     End Select
                     ui8StringIndex = CByte(ui8StringIndex + 1)
                 Case 1
-                    For n As Integer = 0 To 3
-                        strValue &= aui8Data(ui8Index + 4 + n).ToString()
-                        If n <> 3 Then
+                    For i As Integer = 0 To 3
+                        strValue &= aui8Data(i32Index + 4 + i).ToString()
+                        If i <> 3 Then
                             strValue &= "."
                         End If
                     Next
                     tDratarel.IP = IPAddress.Parse(strValue)
                     b1IPFound = True
                 Case 2
-                    For o As Integer = 0 To 3
-                        strValue &= aui8Data(ui8Index + 4 + o).ToString()
-                        If o <> 3 Then
+                    For i As Integer = 0 To 3
+                        strValue &= aui8Data(i32Index + 4 + i).ToString()
+                        If i <> 3 Then
                             strValue &= "."
                         End If
                     Next
                     tDratarel.SubnetMask = IPAddress.Parse(strValue)
                 Case 3
-                    For p As Integer = 0 To 3
-                        strValue &= aui8Data(ui8Index + 4 + p).ToString()
-                        If p <> 3 Then
+                    For i As Integer = 0 To 3
+                        strValue &= aui8Data(i32Index + 4 + i).ToString()
+                        If i <> 3 Then
                             strValue &= "."
                         End If
                     Next
                     tDratarel.DNS = IPAddress.Parse(strValue)
                 Case 4
-                    For q As Integer = 0 To 3
-                        strValue &= aui8Data(ui8Index + 4 + q).ToString()
-                        If q <> 3 Then
+                    For i As Integer = 0 To 3
+                        strValue &= aui8Data(i32Index + 4 + i).ToString()
+                        If i <> 3 Then
                             strValue &= "."
                         End If
                     Next
                     tDratarel.Gateway = IPAddress.Parse(strValue)
                 Case 9
-                    For r As Integer = 0 To 5
-                        strValue &= aui8Data(ui8Index + 4 + r).ToString("X2")
-                        If r <> 5 Then
+                    For i As Integer = 0 To 5
+                        strValue &= aui8Data(i32Index + 4 + i).ToString("X2")
+                        If i <> 5 Then
                             strValue &= ":"
                         End If
                     Next
                     tDratarel.MAC = strValue
                 Case 8
                     Dim ui32ModuleType As UInteger = 0UI
-                    For t As Integer = 0 To 3
+                    For i As Integer = 0 To 3
                         ' Four bytes, most significant first: 00 00 00 65 gives 101.
-                        ui32ModuleType += Convert.ToUInt32(aui8Data(ui8Index + 4 + t)) << (3 - t) * 8
+                        ui32ModuleType += Convert.ToUInt32(aui8Data(i32Index + 4 + i)) << (3 - i) * 8
                     Next
                     tDratarel.ModuleType = ui32ModuleType
                 Case 10
                     Dim ui32TransID As UInteger = 0UI
-                    For v As Integer = 0 To 3
-                        ui32TransID += Convert.ToUInt32(aui8Data(ui8Index + 4 + v)) << (3 - v) * 8
+                    For i As Integer = 0 To 3
+                        ui32TransID += Convert.ToUInt32(aui8Data(i32Index + 4 + i)) << (3 - i) * 8
                     Next
                     tDratarel.TransID = ui32TransID
                 Case 6
-                    For w As Integer = 0 To ui8Length - 1
-                        strValue &= Chr(aui8Data(ui8Index + 4 + w))
+                    For i As Integer = 0 To ui8Length - 1
+                        strValue &= Chr(aui8Data(i32Index + 4 + i))
                     Next
                     tDratarel.Hostname = strValue
                 Case 5
                     ' Any non-zero byte means DHCP is on.
-                    If aui8Data(ui8Index + 4) = 0 Then
+                    If aui8Data(i32Index + 4) = 0 Then
                         tDratarel.DHCP = False
                     Else
                         tDratarel.DHCP = True
                     End If
                 Case 12
-                    For x As Integer = 0 To ui8Length - 1
-                        strValue &= Chr(aui8Data(ui8Index + 4 + x))
+                    For i As Integer = 0 To ui8Length - 1
+                        strValue &= Chr(aui8Data(i32Index + 4 + i))
                     Next
                     tDratarel.Serialnumber = strValue
             End Select
             ' The next field starts after the 4-byte header and the data. For example, offset 4
             ' with length 4 moves to 12.
-            ui8Index = ui8Index + 4 + ui8Length
+            i32Index = i32Index + 4 + ui8Length
         Next
     End Sub
 
@@ -306,8 +306,8 @@ Public Class CPriviZa_t
         aui8Send(14) = 0
         aui8Send(15) = 6
         Dim ui32Value As UInteger
-        For g As Integer = 0 To 5
-            aui8Send(16 + g) = tDratarel.MACAddress(g)
+        For i As Integer = 0 To 5
+            aui8Send(16 + i) = tDratarel.MACAddress(i)
         Next
         ui32Value = 10UI
         aui8Send(22) = 0
@@ -318,7 +318,7 @@ Public Class CPriviZa_t
         aui8Send(27) = Protokoll.cProtokoll.ui8LowByte(Protokoll.cProtokoll.ui16HighWord(ui32Value))
         aui8Send(28) = Protokoll.cProtokoll.ui8HighByte(Protokoll.cProtokoll.ui16LowWord(ui32Value))
         aui8Send(29) = Protokoll.cProtokoll.ui8LowByte(Protokoll.cProtokoll.ui16LowWord(ui32Value))
-        tClient.Send(aui8Send, 30, IP)
+        tClient.Send(aui8Send, 30, tTargetEndPoint)
     End Sub
 
     Private Sub vWink_ParseData(ByVal tDratarel As CDratarelDevice_t, ByVal aui8Data As Byte())
@@ -384,8 +384,8 @@ Public Class CPriviZa_t
         aui8Send(6) = 0
         aui8Send(7) = 6
         Dim ui8Index As Byte
-        For h As Integer = 0 To 5
-            aui8Send(8 + h) = tDratarel.MACAddress(h)
+        For i As Integer = 0 To 5
+            aui8Send(8 + i) = tDratarel.MACAddress(i)
         Next
         ui32TransactionID_Send += 1UI
         aui8Send(14) = 0
@@ -461,7 +461,7 @@ Public Class CPriviZa_t
         aui8Send(ui8Index + 3) = 1
         ' 1 for DHCP on, 0 for off.
         aui8Send(ui8Index + 4) = CByte(IIf(tDratarel.DHCP, 1, 0))
-        tClient.Send(aui8Send, 63 + tDratarel.Hostname.Length, IP)
+        tClient.Send(aui8Send, 63 + tDratarel.Hostname.Length, tTargetEndPoint)
         Threading.Thread.Sleep(50)
     End Sub
 
