@@ -369,9 +369,9 @@ Namespace Connection
             If strFilename.ToUpper().EndsWith(".COD") Then
                 ' The first 334 bytes are dropped. A file of exactly 334 bytes gives an empty
                 ' array. A shorter one makes the size negative and throws.
-                Dim aui8Dummy As Byte() = New [Byte](aui8File.Length - 334 - 1) {}
-                Array.Copy(aui8File, 334, aui8Dummy, 0, aui8Dummy.Length)
-                aui8File = aui8Dummy
+                Dim aui8PLC As Byte() = New [Byte](aui8File.Length - 334 - 1) {}
+                Array.Copy(aui8File, 334, aui8PLC, 0, aui8PLC.Length)
+                aui8File = aui8PLC
             End If
 
             Dim strRemoteName As String = fInfo.Name
@@ -402,38 +402,38 @@ Namespace Connection
             End If
 
             ' Write data to device
-            Dim ui32Address As Integer
+            Dim i32Address As Integer
             Dim tFinalError As cDratarelMessage = Nothing
             Dim aui8Data As Byte()
-            Dim ui16Size As Integer
+            Dim i32Size As Integer
             Dim aui8CRC() As Byte
             Dim ui16CRC As UInt16
 
             ' The file is sent in chunks of at most ui16MaxSize bytes, with the last chunk
             ' shorter. For example, 300 bytes at 128 gives chunks of 128, 128 and 44 at addresses
             ' 0, 128 and 256. An empty file skips the loop and goes straight to close.
-            While ui32Address < aui8File.Length
-                ui16Size = aui8File.Length - ui32Address
-                If ui16Size > ui16MaxSize Then ui16Size = ui16MaxSize
+            While i32Address < aui8File.Length
+                i32Size = aui8File.Length - i32Address
+                If i32Size > ui16MaxSize Then i32Size = ui16MaxSize
 
-                ReDim aui8Data(ui16Size - 1)
+                ReDim aui8Data(i32Size - 1)
 
-                For i = 0 To ui16Size - 1
-                    aui8Data(i) = aui8File(ui32Address + i)
+                For i = 0 To i32Size - 1
+                    aui8Data(i) = aui8File(i32Address + i)
                 Next
 
                 ' Chunks larger than 240 bytes use the extended write. Both write variants expect
                 ' the same ACK, &H480.
                 If ui16MaxSize > 240 Then
-                    tReturn = tFileWriteExt(&HFF, Convert.ToUInt32(ui32Address), aui8Data, 0, 1, 1000)
+                    tReturn = tFileWriteExt(&HFF, Convert.ToUInt32(i32Address), aui8Data, 0, 1, 1000)
                 Else
-                    tReturn = tFileWrite(&HFF, Convert.ToUInt32(ui32Address), aui8Data, 0, 1, 1000)
+                    tReturn = tFileWrite(&HFF, Convert.ToUInt32(i32Address), aui8Data, 0, 1, 1000)
                 End If
 
                 ' The address advances only after an ACK. On SerF_Busy the same chunk is resent at
                 ' once with no pause, for as long as the device keeps reporting busy.
                 If tReturn.b1Success Then
-                    ui32Address += ui16Size
+                    i32Address += i32Size
                 ElseIf tReturn.tError <> EErrors.Glbl_EErrors_SerF_Busy Then
                     tFinalError = tReturn
                     Exit While
@@ -442,7 +442,7 @@ Namespace Connection
                 If pFvUpdate IsNot Nothing Then
                     ' Progress runs from 2 to 100 across the write phase. Halfway through, 2 + 98
                     ' × 0.5 = 51 is reported.
-                    pFvUpdate("", Convert.ToInt32(2.0 + (98 * ui32Address / aui8File.Length)))
+                    pFvUpdate("", Convert.ToInt32(2.0 + (98 * i32Address / aui8File.Length)))
                 End If
             End While
 
@@ -477,7 +477,7 @@ Namespace Connection
         ''' through DataIncoming.
         ''' </summary>
         Private Sub vDataServerIncoming() Handles _tProtokoll.ServerDataIncoming
-            Dim tReply As cDratarelMessage = vParseData_UABUS(Nothing)
+            Dim tReply As cDratarelMessage = tParseData_UABUS(Nothing)
             RaiseEvent DataIncoming(tReply)
         End Sub
 
@@ -505,7 +505,7 @@ Namespace Connection
         ''' Turns the protocol's last received frame into a cDratarelMessage. aui8RequestTelegram is
         ''' only copied into the reply. It is Nothing for frames that arrive without a request.
         ''' </summary>
-        Private Function vParseData_UABUS(ByVal aui8RequestTelegram() As Byte) As cDratarelMessage
+        Private Function tParseData_UABUS(ByVal aui8RequestTelegram() As Byte) As cDratarelMessage
             Dim tProt As cProtokollUABus
             tProt = CType(_tProtokoll, cProtokollUABus)
             Dim tReply As New cDratarelMessage()
@@ -673,7 +673,7 @@ Namespace Connection
                     Return tReply
                 End If
 
-                tReply = vParseData_UABUS(aui8RequestMessage)
+                tReply = tParseData_UABUS(aui8RequestMessage)
 
                 Select Case tReply.tMessageType
                     Case cDratarelMessage.EDratarelMessageType.rACK
