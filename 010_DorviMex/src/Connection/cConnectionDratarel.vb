@@ -528,8 +528,7 @@ Namespace Connection
                             ' few bytes or no values makes the conversion throw.
                             tReply.tError = cConvert.ui32BytesToUInt(tProt.tReceivedMessage.aui8Values, 0)
                         Catch
-                            ' This value is &H7FFFFFFF, the same as Glbl_EErrors_GeneralError.
-                            tReply.tError = 2147483647
+                            tReply.tError = EErrors.Glbl_EErrors_GeneralError
                         End Try
                     Else
                         ' A frame type with bits 4 to 7 clear is treated as a request from the
