@@ -299,7 +299,7 @@ Namespace Protokoll
             ui8Commander = aui8Telegramm(6)
             ui8Function = aui8Telegramm(5)
 
-            If ui8Commander = &H4 Then 'Commander Basic
+            If ui8Commander = MsgRouter_EFrameTypeGrp_t.CMD Then 'Commander Basic
                 Select Case ui8Function
                     Case &H10   'Reset ACK
                         Me.vUABusReset_ACK(aui8Telegramm)
@@ -321,7 +321,7 @@ Namespace Protokoll
                         Me.vUABusGeneral_Invalid(aui8Telegramm)
                 End Select
 
-            ElseIf ui8Commander = &H8 Then 'Commander Advanced
+            ElseIf ui8Commander = MsgRouter_EFrameTypeGrp_t.CMD2 Then 'Commander Advanced
                 Select Case ui8Function
                     Case &H10   'Simulate model ACK
                         Me.vUABusSimulateModel_ACK(aui8Telegramm)
@@ -544,7 +544,7 @@ Namespace Protokoll
             aui8Telegramm(3) = ui8HighByte(ui16FrameCount)
             aui8Telegramm(4) = 8            'length
             aui8Telegramm(5) = &H60         'SW Command, Type 7
-            aui8Telegramm(6) = 7
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.SwProg
             aui8Telegramm(7) = ui8Device            '7
 
             aui8Telegramm(8) = &H4
@@ -704,7 +704,7 @@ Namespace Protokoll
             ' Length counts indices 5..9, so the frame has 5 + 5 + 2 = 12 bytes.
             aui8Telegramm(4) = 5            'length
             aui8Telegramm(5) = &H1          'OD Read Request
-            aui8Telegramm(6) = &H3          'OD Read with index
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.OD_RAM          'OD Read with index
             ' The index goes low byte first, like the frame count in bytes 2 and 3.
             aui8Telegramm(7) = ui8LowByte(ui16Index)
             aui8Telegramm(8) = ui8HighByte(ui16Index)
@@ -785,9 +785,9 @@ Namespace Protokoll
             aui8Telegramm(5) = &H2                  ' Commandtype &H2 = OD Write
             ' Group &H2 selects the permanent write (OD_EEPROM), &H3 the volatile one (OD_RAM).
             If bPermanent Then
-                aui8Telegramm(6) = &H2              'OD Write with index permanent
+                aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.OD_EEPROM              'OD Write with index permanent
             Else
-                aui8Telegramm(6) = &H3              'OD Write with index with index
+                aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.OD_RAM              'OD Write with index with index
             End If
             aui8Telegramm(7) = ui8LowByte(ui16Index)
             aui8Telegramm(8) = ui8HighByte(ui16Index)
@@ -852,9 +852,9 @@ Namespace Protokoll
             aui8Telegramm(4) = CByte(5 + aui8Values.Count)          'length
             aui8Telegramm(5) = &HA                  ' Commandtype &HA = OD Write All Subindex
             If bPermanent Then
-                aui8Telegramm(6) = &H2              'OD Write all subindex permanent
+                aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.OD_EEPROM              'OD Write all subindex permanent
             Else
-                aui8Telegramm(6) = &H3              'OD Write all subindex with index
+                aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.OD_RAM              'OD Write all subindex with index
             End If
             aui8Telegramm(7) = ui8LowByte(ui16Index)
             aui8Telegramm(8) = ui8HighByte(ui16Index)
@@ -910,7 +910,7 @@ Namespace Protokoll
             ' Length 4 covers function, group and the two index bytes, giving an 11-byte frame.
             aui8Telegramm(4) = 4            'length
             aui8Telegramm(5) = &H5          'OD All Subindex Read Request
-            aui8Telegramm(6) = &H3          'OD Read with index
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.OD_RAM          'OD Read with index
             aui8Telegramm(7) = ui8LowByte(ui16Index)
             aui8Telegramm(8) = ui8HighByte(ui16Index)
 
@@ -972,7 +972,7 @@ Namespace Protokoll
             ' decoded in the CMD group.
             aui8Telegramm(4) = 2            'length
             aui8Telegramm(5) = &H1          ' Commandtype 1 = Commander basic, 9 = Commander Advanced
-            aui8Telegramm(6) = &H4          ': Reset
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.CMD          ': Reset
 
             ' Calculate CRC
             aui8CheckSum = cCRC.ai8CalcChecksum(aui8Telegramm, 65535, True)
@@ -1024,7 +1024,7 @@ Namespace Protokoll
             ' dispatcher takes reply function &H20 as the Default ACK.
             aui8Telegramm(4) = 4            'length
             aui8Telegramm(5) = &H2          ' Commandtype 2 = Commander Medium
-            aui8Telegramm(6) = &H4          ': Default
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.CMD          ': Default
             aui8Telegramm(7) = ui8LowByte(ui16ObjectType)
             aui8Telegramm(8) = ui8HighByte(ui16ObjectType)
 
@@ -1078,7 +1078,7 @@ Namespace Protokoll
             ' reply is &HC0.
             aui8Telegramm(4) = 3            'length
             aui8Telegramm(5) = &HC          ': FaultReset
-            aui8Telegramm(6) = &H4          ': Write (no subindex)
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.CMD          ': Write (no subindex)
 
             aui8Telegramm(7) = ui8Axis      'LSB = axis 1, MSB = axis 2
 
@@ -1132,7 +1132,7 @@ Namespace Protokoll
             ' giving an 11-byte frame. The reply &H10 goes to vUABusPing_ACK.
             aui8Telegramm(4) = 4            'length
             aui8Telegramm(5) = &H1          ': Ping
-            aui8Telegramm(6) = 1            ':
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.PingModule            ':
             aui8Telegramm(7) = ui8LowByte(ui16Blinktime)
             aui8Telegramm(8) = ui8HighByte(ui16Blinktime)
 
@@ -1423,7 +1423,7 @@ Namespace Protokoll
             ' giving a 13-byte frame. The reply &H20 goes to vUABusGetVersionInfo_Answer.
             aui8Telegramm(4) = 6            'length
             aui8Telegramm(5) = &H2          ': GetInfo
-            aui8Telegramm(6) = 1            ':
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.PingModule            ':
             aui8Telegramm(7) = ui8LowByte(ui16LowWord(ui32DeviceType))
             aui8Telegramm(8) = ui8HighByte(ui16LowWord(ui32DeviceType))
             aui8Telegramm(9) = ui8LowByte(ui16HighWord(ui32DeviceType))
@@ -1499,7 +1499,7 @@ Namespace Protokoll
             ' advanced.
             aui8Telegramm(4) = CByte(7 + strFilename.Length)        'Length
             aui8Telegramm(5) = &H7          'File manager
-            aui8Telegramm(6) = &H4          ': File Open
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.CMD          ': File Open
             aui8Telegramm(7) = CByte(strFilename.Length)
             For i = 0 To strFilename.Length - 1
                 ' Each character is written as its Asc code in one byte; CByte throws for any code
@@ -1561,7 +1561,7 @@ Namespace Protokoll
             ' throws above 248 data bytes.
             aui8Telegramm(4) = CByte(6 + 1 + aui8Data.Length)           'Length
             aui8Telegramm(5) = &H8              'File manager
-            aui8Telegramm(6) = &H4          ': File Write
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.CMD          ': File Write
             aui8Telegramm(7) = ui8LowByte(ui16LowWord(ui32Filepos))
             aui8Telegramm(8) = ui8HighByte(ui16LowWord(ui32Filepos))
             aui8Telegramm(9) = ui8LowByte(ui16HighWord(ui32Filepos))
@@ -1613,7 +1613,7 @@ Namespace Protokoll
             aui8Telegramm(4) = ui8LowByte(ui16Length)
 
             aui8Telegramm(5) = &H8      ' "file manager"
-            aui8Telegramm(6) = &H4      ' "file write"
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.CMD      ' "file write"
             aui8Telegramm(7) = ui8LowByte(ui16LowWord(ui32Filepos))
             aui8Telegramm(8) = ui8HighByte(ui16LowWord(ui32Filepos))
             aui8Telegramm(9) = ui8LowByte(ui16HighWord(ui32Filepos))
@@ -1672,7 +1672,7 @@ Namespace Protokoll
 
             aui8Telegramm(4) = 4            'length
             aui8Telegramm(5) = &H9          'File manager
-            aui8Telegramm(6) = &H4          ': File Close
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.CMD          ': File Close
             ' Length 4: function &H9, group &H4 and the caller's 16-bit file CRC low byte first,
             ' giving an 11-byte frame. This value is payload, separate from the frame CRC.
             aui8Telegramm(7) = ui8LowByte(ui16CRC)
@@ -1732,7 +1732,7 @@ Namespace Protokoll
             ' CByte throws once the two together exceed 251 characters.
             aui8Telegramm(4) = CByte(4 + strUsername.Length + strPassword.Length)         'length
             aui8Telegramm(5) = &H1          'UserManagement
-            aui8Telegramm(6) = &H30         ': Login
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.UserMgmt         ': Login
             aui8Telegramm(7) = CByte(strUsername.Length)
             For i = 0 To strUsername.Length - 1
                 aui8Telegramm(8 + i) = CByte(Asc(strUsername.Chars(i)))
@@ -1772,7 +1772,7 @@ Namespace Protokoll
             aui8Telegramm(3) = ui8HighByte(ui16FrameCount)
             aui8Telegramm(4) = CByte(4 + strUsername.Length + aui8PW.Length)         'length
             aui8Telegramm(5) = &H1          'UserManagement
-            aui8Telegramm(6) = &H30         ': Login
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.UserMgmt         ': Login
             aui8Telegramm(7) = CByte(strUsername.Length)
             For i = 0 To strUsername.Length - 1
                 aui8Telegramm(8 + i) = CByte(Asc(strUsername.Chars(i)))
@@ -1828,7 +1828,7 @@ Namespace Protokoll
             aui8Telegramm(3) = ui8HighByte(ui16FrameCount)
             aui8Telegramm(4) = 2            'length
             aui8Telegramm(5) = &H9          'Local Management
-            aui8Telegramm(6) = &H30         ': UserManagement
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.UserMgmt         ': UserManagement
 
             ' Calculate CRC
             aui8CheckSum = cCRC.ai8CalcChecksum(aui8Telegramm, 65535, True)
@@ -1885,7 +1885,7 @@ Namespace Protokoll
             aui8Telegramm(3) = ui8HighByte(ui16FrameCount)
             aui8Telegramm(4) = CByte(IIf(bFirstRequest, 2, 3))         ' Length
             aui8Telegramm(5) = &HB          ' UserManagement ssh key request
-            aui8Telegramm(6) = &H30
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.UserMgmt
 
             If bFirstRequest Then ' First Request
                 aui8CheckSum = cCRC.ai8CalcChecksum(aui8Telegramm, 65535, True)
@@ -1960,7 +1960,7 @@ Namespace Protokoll
             ' hashes longer than 252 bytes.
             aui8Telegramm(4) = CByte(aui8SignedHash.Length + 3)         ' Length
             aui8Telegramm(5) = &HC          ' UserManagement
-            aui8Telegramm(6) = &H30         ' Login
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.UserMgmt         ' Login
             aui8Telegramm(7) = CByte(aui8SignedHash.Length)
 
             For i = 0 To aui8SignedHash.Length - 1
@@ -2014,7 +2014,7 @@ Namespace Protokoll
             ' Length 2: function &H8 and group &H30, giving a 9-byte frame.
             aui8Telegramm(4) = 2            ' Length
             aui8Telegramm(5) = &H8          ': UserManagement
-            aui8Telegramm(6) = &H30         ': Login
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.UserMgmt         ': Login
 
             aui8CheckSum = cCRC.ai8CalcChecksum(aui8Telegramm, 65535, True)
             aui8Telegramm(7) = aui8CheckSum(0)
@@ -2107,7 +2107,7 @@ Namespace Protokoll
             ' Length 8 covers indices 5..12, giving a 15-byte frame.
             aui8Telegramm(4) = 8            'Length
             aui8Telegramm(5) = &H1          'Commander
-            aui8Telegramm(6) = &H7          'Programming
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.SwProg          'Programming
             aui8Telegramm(7) = ui8DeviceID            '7 = BDM (see table 9)
             'Attach additional JTAG commands (see JTAG instruction register, table 10)
             'Reset AVR
@@ -2193,7 +2193,7 @@ Namespace Protokoll
             aui8Telegramm(4) = CByte(ui16Length And &HFF)          'length
             aui8Telegramm(5) = &H8                  'Start
 
-            aui8Telegramm(6) = &H7                  ': Programming
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.SwProg                  ': Programming
             aui8Telegramm(7) = ui8DeviceID            '7 = BDM (see table 9)
             aui8Telegramm(8) = ui8LowByte(ui16LowWord(ui32ByteAddress))
             aui8Telegramm(9) = ui8HighByte(ui16LowWord(ui32ByteAddress))
@@ -2245,7 +2245,7 @@ Namespace Protokoll
             aui8Telegramm(4) = CByte(8 + aui8Data.Count)          'length
             aui8Telegramm(5) = &H2          ' Commandtype &H2 = Send block
 
-            aui8Telegramm(6) = &H7          ': Programming
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.SwProg          ': Programming
             aui8Telegramm(7) = ui8DeviceID            '7 = BDM (see table 9)
             aui8Telegramm(8) = ui8LowByte(ui16LowWord(ui32ByteAddress))
             aui8Telegramm(9) = ui8HighByte(ui16LowWord(ui32ByteAddress))
@@ -2309,7 +2309,7 @@ Namespace Protokoll
             aui8Telegramm(4) = 8            'length
             aui8Telegramm(5) = &H3          'Finish programming
 
-            aui8Telegramm(6) = &H7          ': Programming
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.SwProg          ': Programming
             aui8Telegramm(7) = ui8DeviceID            '7 = BDM (see table 9)
             'Reset AVR
             aui8Telegramm(8) = &H4
@@ -2369,7 +2369,7 @@ Namespace Protokoll
             ' 30-byte frame.
             aui8Telegramm(4) = 23                       'length
             aui8Telegramm(5) = &H1                      'Commander Advanced
-            aui8Telegramm(6) = &H8                      ': Simuate model
+            aui8Telegramm(6) = MsgRouter_EFrameTypeGrp_t.CMD2                      ': Simuate model
             Dim aui8Data() As Byte
 
             ' Exactly 4 bytes are copied from each converter result, so each must hold at least 4
