@@ -770,7 +770,7 @@ Namespace Protokoll
                                                  ByVal ui8SysbusAdr As Byte, Optional ByVal bPermanent As Boolean = False) As Byte()
             Dim aui8CheckSum() As Byte
             'define the size of the Telegramm, dependent of the size of the values
-            Dim aui8Telegramm((12 + aui8Values.Count) + 1 - 1) As Byte
+            Dim aui8Telegramm(12 + aui8Values.Count) As Byte
             'Increase FrameCount
             Dim ui16FrameCount As UInt16 = Me.ui16GetNextFrameCount()
             'Fill in the values
@@ -839,7 +839,7 @@ Namespace Protokoll
                                                             ByVal ui8SysbusAdr As Byte, Optional ByVal bPermanent As Boolean = False) As Byte()
             Dim aui8CheckSum() As Byte
             'define the size of the Telegramm, dependent of the size of the values
-            Dim aui8Telegramm((11 + aui8Values.Count) + 1 - 1) As Byte
+            Dim aui8Telegramm(11 + aui8Values.Count) As Byte
             'Increase FrameCount
             Dim ui16FrameCount As UInt16 = Me.ui16GetNextFrameCount()
             'Fill in the values
@@ -1486,7 +1486,7 @@ Namespace Protokoll
                                         ByVal ui32Filesize As UInt32, _
                                         ByVal ui8SysbusAdr As Byte) As Byte()
             Dim aui8CheckSum() As Byte
-            Dim aui8Telegramm(13 + strFilename.Length + 1 - 1) As Byte
+            Dim aui8Telegramm(13 + strFilename.Length) As Byte
             'Increase FrameCount
             Dim ui16FrameCount As UInt16 = Me.ui16GetNextFrameCount()
             'Fill in the values
@@ -1549,7 +1549,7 @@ Namespace Protokoll
                                                 ByVal aui8Data() As Byte, _
                                                 ByVal ui8SysbusAdr As Byte) As Byte()
             Dim aui8CheckSum() As Byte
-            Dim aui8Telegramm(13 + aui8Data.Length + 1 - 1) As Byte
+            Dim aui8Telegramm(13 + aui8Data.Length) As Byte
             'Increase FrameCount
             Dim ui16FrameCount As UInt16 = Me.ui16GetNextFrameCount()
             'Fill in the values
@@ -1595,7 +1595,7 @@ Namespace Protokoll
             ' high byte in index 1, where other frames carry the sysbus address, and its low byte
             ' in index 4.
             Dim aui8CheckSum() As Byte
-            Dim aui8Telegramm(15 + aui8Data.Length + 1 - 1) As Byte
+            Dim aui8Telegramm(15 + aui8Data.Length) As Byte
 
             Dim ui16FrameCount As UInt16 = Me.ui16GetNextFrameCount()
             ' CType throws OverflowException for more than 65535 data bytes.
@@ -1719,7 +1719,7 @@ Namespace Protokoll
                                     ByVal strPassword As String, _
                                     ByVal ui8SysbusAdr As Byte) As Byte()
             Dim aui8CheckSum() As Byte
-            Dim aui8Telegramm(10 + strUsername.Length + strPassword.Length + 1 - 1) As Byte
+            Dim aui8Telegramm(10 + strUsername.Length + strPassword.Length) As Byte
             'Increase FrameCount
             Dim ui16FrameCount As UInt16 = Me.ui16GetNextFrameCount()
             'Fill in the values
@@ -1762,7 +1762,7 @@ Namespace Protokoll
                                     ByVal aui8PW() As Byte, _
                                     ByVal ui8SysbusAdr As Byte) As Byte()
             Dim aui8CheckSum() As Byte
-            Dim aui8Telegramm(10 + strUsername.Length + aui8PW.Length + 1 - 1) As Byte
+            Dim aui8Telegramm(10 + strUsername.Length + aui8PW.Length) As Byte
             'Increase FrameCount
             Dim ui16FrameCount As UInt16 = Me.ui16GetNextFrameCount()
             'Fill in the values
@@ -1875,7 +1875,7 @@ Namespace Protokoll
             ' follow-up (length 3).
             Dim ui8Length As Byte = CByte(IIf(bFirstRequest, 8, 9))
 
-            Dim aui8Telegramm((ui8Length + 1) - 1) As Byte
+            Dim aui8Telegramm(ui8Length) As Byte
 
             Dim ui16FrameCount As UInt16 = Me.ui16GetNextFrameCount()
 
@@ -1949,7 +1949,7 @@ Namespace Protokoll
                                             ByVal aui8SignedHash() As Byte, _
                                             ByVal ui8SysbusAdr As Byte) As Byte()
             Dim aui8CheckSum() As Byte
-            Dim aui8Telegramm(9 + aui8SignedHash.Length + 1 - 1) As Byte
+            Dim aui8Telegramm(9 + aui8SignedHash.Length) As Byte
             Dim ui16FrameCount As UInt16 = Me.ui16GetNextFrameCount()
 
             aui8Telegramm(0) = ui8Adress
@@ -2174,7 +2174,7 @@ Namespace Protokoll
                                             ByVal ui32ByteAddress As UInt32, _
                                             ByVal aui8Data() As Byte) As Byte()
             Dim aui8CheckSum() As Byte
-            Dim aui8Telegramm(15 + aui8Data.Count + 1 - 1) As Byte
+            Dim aui8Telegramm(15 + aui8Data.Count) As Byte
             'Increase FrameCount
             Dim ui16FrameCount As UInt16 = Me.ui16GetNextFrameCount()
             ' Uses the same extended layout as b1UABusFileWriteExt, with the 16-bit length split
@@ -2232,7 +2232,7 @@ Namespace Protokoll
                                             ByVal ui32ByteAddress As UInt32, _
                                             ByVal aui8Data() As Byte) As Byte()
             Dim aui8CheckSum() As Byte
-            Dim aui8Telegramm(14 + aui8Data.Count + 1 - 1) As Byte
+            Dim aui8Telegramm(14 + aui8Data.Count) As Byte
             'Increase FrameCount
             Dim ui16FrameCount As UInt16 = Me.ui16GetNextFrameCount()
             'Fill in the values
