@@ -1293,8 +1293,8 @@ Namespace Protokoll
 
                 ' Telegramm(4) bytes are copied from index 7. Bytes 5 and 6 are skipped, so the
                 ' copy runs two bytes past the payload and aui8Values ends with the two CRC bytes.
-                For ui8Counter As Integer = 0 To ui8Length - 1
-                    aui8Values(ui8Counter) = Telegramm(7 + ui8Counter)
+                For i32Counter As Integer = 0 To ui8Length - 1
+                    aui8Values(i32Counter) = Telegramm(7 + i32Counter)
                 Next
 
                 ' aui8Values(0) is the number of ping blocks; the first block starts at index 1.
@@ -1910,17 +1910,17 @@ Namespace Protokoll
         Private Sub vUABusGetKey_Answer(ByVal Telegramm() As Byte)
             Dim bCreateOK As Boolean = False
             Dim aui8Values() As Byte
-            Dim ui8Length As Integer
+            Dim i32Length As Integer
             Dim i As Integer
             Try
                 Me._tReceivedMessage.tMessageType = EUABusMessageType.rValid
                 'get the Length
-                ui8Length = CInt(Telegramm(4) - 2)
+                i32Length = CInt(Telegramm(4) - 2)
                 ' Telegramm(4) minus the function and group bytes, copied from index 7, is exactly
                 ' the payload, without the CRC. A length byte of 2 gives an empty array; a smaller
                 ' one fails and is reported as rInvalid.
-                ReDim aui8Values(ui8Length - 1)
-                For i = 0 To ui8Length - 1
+                ReDim aui8Values(i32Length - 1)
+                For i = 0 To i32Length - 1
                     aui8Values(i) = Telegramm(7 + i)
                 Next
                 'write values internally
