@@ -1915,7 +1915,7 @@ Namespace Protokoll
             Try
                 Me._tReceivedMessage.tMessageType = EUABusMessageType.rValid
                 'get the Length
-                i32Length = CInt(Telegramm(4) - 2)
+                i32Length = Telegramm(4) - 2
                 ' Telegramm(4) minus the function and group bytes, copied from index 7, is exactly
                 ' the payload, without the CRC. A length byte of 2 gives an empty array; a smaller
                 ' one fails and is reported as rInvalid.
