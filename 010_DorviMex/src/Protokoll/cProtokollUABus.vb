@@ -159,7 +159,7 @@ Namespace Protokoll
 
             ' When the CRC fails but no answer is awaited or the connection is not a client, the
             ' empty Else lets the frame fall through to the dispatch below.
-            If Me.b1CheckCRC(aui8Telegramm) = False Then 'checksum is wrong
+            If b1CheckCRC(aui8Telegramm) = False Then 'checksum is wrong
                 If Me.b1AnswerExpected = True And Me._tProtokollConnectionType = EProtokollConnectionType.Client Then
                     'discard message and restart listener
                     Me._tReceivedMessage.tMessageType = EUABusMessageType.rInvalidChecksum
