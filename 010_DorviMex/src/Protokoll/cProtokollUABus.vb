@@ -34,7 +34,7 @@ Namespace Protokoll
         ''' </summary>
         Private ui16SendFrameCount As UInt16
         Private bTestFrame As Boolean = False
-        Private i16ReceviedNumberOfBytes As UInt16
+        Private ui16ReceivedNumberOfBytes As UInt16
 
         Sub New(ByVal tProtokollType As EProtokollConnectionType, ByVal b1IsModbusTCP As Boolean)
             MyBase.New(tProtokollType) 'Call parent constructor
@@ -42,7 +42,7 @@ Namespace Protokoll
             Me.b1WaitforEOF = True
             Me._tProtokollType = EProtokollType.UABus
             Me.ui16SendFrameCount = 0
-            Me.i16ReceviedNumberOfBytes = 0
+            Me.ui16ReceivedNumberOfBytes = 0
         End Sub
 
         ''' <summary>
