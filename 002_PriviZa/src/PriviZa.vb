@@ -123,7 +123,7 @@ Public Class PriviZa
         End If
     End Sub
 
-    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSetData.Click
+    Private Sub cmdSetData_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSetData.Click
         Dim tDratarelDevice As CPriviZa_t.CDratarelDevice_t = lstAxias.SelectedItem
         If tDratarelDevice Is Nothing Then Exit Sub
 
