@@ -239,17 +239,17 @@ namespace FileHandling
 
             Trace.WriteLine($"BaseUABusConnection.ObjectRead_Unsafe {index:X} {subindex}");
 
-            var frameAns = new ReadSafeObjectRequest();
-            int structLen = Marshal.SizeOf(frameAns);
-            frameAns.CANSubAdr = _CANAddr;
-            frameAns.frameCount = FrameCount;
-            frameAns.numBytes = (byte)(structLen - NUMBYTES_OFS);
-            frameAns.frameType = FrameType.ReadSafeObject_Req;
-            frameAns.index = index;
-            frameAns.subindex = subindex;
+            var frame = new ReadSafeObjectRequest();
+            int structLen = Marshal.SizeOf(frame);
+            frame.CANSubAdr = _CANAddr;
+            frame.frameCount = FrameCount;
+            frame.numBytes = (byte)(structLen - NUMBYTES_OFS);
+            frame.frameType = FrameType.ReadSafeObject_Req;
+            frame.index = index;
+            frame.subindex = subindex;
 
             var frameOut = new List<byte>(structLen);
-            frameOut.AddRange(GetBytes(frameAns));
+            frameOut.AddRange(GetBytes(frame));
             if (_useSerial) BuildFullSerialFrame(frameOut);
             SendData(frameOut.ToArray());
 
@@ -265,8 +265,8 @@ namespace FileHandling
 
             frameInData = FromBytes<ReadSafeObjectAnswer>(frameInBuf);
 
-            if (frameInData.frameCount != frameAns.frameCount)
-                throw new InvalidDataException($"ObjectRead_Unsafe: wrong frameCount received: {frameInData.frameCount}, frameCount sent: {frameAns.frameCount}");
+            if (frameInData.frameCount != frame.frameCount)
+                throw new InvalidDataException($"ObjectRead_Unsafe: wrong frameCount received: {frameInData.frameCount}, frameCount sent: {frame.frameCount}");
 
             if (_useSerial) crc16calc = CRC16_CCITT(frameInHeader, crc16calc);
 
