@@ -23,8 +23,8 @@ namespace FileHandling
             using (var symAlg = new AesCryptoServiceProvider())
             using (var fileStream = File.Create(fileName))
             {
-                var id = hash.ComputeHash(buf, 0, buf.Length);
-                fileStream.Write(id, 0, id.Length);
+                var bufHash = hash.ComputeHash(buf, 0, buf.Length);
+                fileStream.Write(bufHash, 0, bufHash.Length);
 
                 fileStream.Write(symAlg.IV, 0, symAlg.IV.Length);
 
@@ -47,8 +47,8 @@ namespace FileHandling
             using (var symAlg = new AesCryptoServiceProvider())
             using (var fileStream = File.OpenRead(fileName))
             {
-                var id = new byte[hash.HashSize / 8];
-                ReadAll(fileStream, id);
+                var bufHash = new byte[hash.HashSize / 8];
+                ReadAll(fileStream, bufHash);
 
                 var IV = new byte[symAlg.BlockSize / 8];
                 ReadAll(fileStream, IV);
@@ -61,8 +61,8 @@ namespace FileHandling
                 using (var cryptoStream = new CryptoStream(fileStream, symAlg.CreateDecryptor(key, IV), CryptoStreamMode.Read))
                     ReadAll(cryptoStream, readBuf);
 
-                var id2 = hash.ComputeHash(readBuf, 0, readBuf.Length);
-                if (!id.SequenceEqual(id2))
+                var readBufHash = hash.ComputeHash(readBuf, 0, readBuf.Length);
+                if (!bufHash.SequenceEqual(readBufHash))
                     throw new InvalidDataException();
             }
             return readBuf;
