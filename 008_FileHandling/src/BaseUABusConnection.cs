@@ -185,7 +185,7 @@ namespace FileHandling
             {
                 CANSubAdr = _CANAddr,
                 frameCount = FrameCount,
-                numBytes = (byte)(2),
+                numBytes = 2,
                 frameType = FrameType.Logout_Req
             };
 
