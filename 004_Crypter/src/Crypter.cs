@@ -54,9 +54,9 @@ namespace Crypter
             // Feeding the CRC back in byte-reversed (so crc32_e takes it low byte first) gives
             // CRC-32's fixed residue for every crc, the same value as crc32_e(0, 0). A mismatch
             // means crc32_e itself misbehaves.
-            uint s2 = crc32_e(ReverseBytes(crc), crc);
+            uint residue = crc32_e(ReverseBytes(crc), crc);
             uint testCRC = crc32_e(0, 0);
-            if (s2 != testCRC)
+            if (residue != testCRC)
                 throw new System.InvalidOperationException("Bad CRC plausibility test");
 
             _stringB = new uint[_stringA.Length];
