@@ -122,13 +122,13 @@ namespace Crypter
 
             int arrayLength = _stringA.Length;
             // Plain values come first, then inverted ones, 2n entries in all.
-            uint[] bytes = new uint[arrayLength * 2];
+            uint[] buf = new uint[arrayLength * 2];
 
             // strings
-            _stringA.CopyTo(bytes, 0);
-            _stringB.CopyTo(bytes, arrayLength);
+            _stringA.CopyTo(buf, 0);
+            _stringB.CopyTo(buf, arrayLength);
 
-            return bytes;
+            return buf;
         }
 
         /// <summary>
