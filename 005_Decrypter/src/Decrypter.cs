@@ -21,8 +21,8 @@ namespace Decrypter
             // sequence A, sequence B, then the payload.
             int stringsLength = BitConverter.ToInt32(bytes, 0);
 
-            int objectLength = bytes.Length - 4 - stringsLength;
-            byte[] obj = new byte[objectLength];
+            int prjBufLength = bytes.Length - 4 - stringsLength;
+            byte[] prjBuf = new byte[prjBufLength];
 
             // Each sequence takes half that byte count; for example 32 gives 16 bytes, or four
             // uint values, per sequence.
@@ -34,9 +34,9 @@ namespace Decrypter
             Buffer.BlockCopy(bytes, 4, _stringA, 0, len);
             Buffer.BlockCopy(bytes, 4 + len, _stringB, 0, len);
 
-            Buffer.BlockCopy(bytes, 4 + len * 2, obj, 0, objectLength);
+            Buffer.BlockCopy(bytes, 4 + len * 2, prjBuf, 0, prjBufLength);
 
-            return obj;
+            return prjBuf;
         }
 
         public void LoadFromBuf(uint[] buf)
