@@ -86,12 +86,12 @@ namespace Decrypter
 
             // Sequence B must store the complement of A; an A value of 0x0000FFFF needs 0xFFFF0000
             // in B.
-            uint[] b = new uint[_stringB.Length];
+            uint[] invertedB = new uint[_stringB.Length];
             for (int i = 0; i < _stringB.Length; i++) {
-                b[i] = ~_stringB[i];
+                invertedB[i] = ~_stringB[i];
             }
 
-            if (!_stringA.SequenceEqual(b)) {
+            if (!_stringA.SequenceEqual(invertedB)) {
                 throw new InvalidOperationException("StringA and StringB do not match");
             }
 
