@@ -73,7 +73,7 @@ Public Class mainForm
         Dim writer As FileStream = New FileStream(whereToSave, FileMode.Create)
         Dim position As Long
         Dim sw As New Stopwatch
-        Dim msec As Double = -1
+        Dim bytesPerSec As Double = -1
 
         Dim lastPercent As Integer = 0
         Dim mustExitForCancelation As Boolean = False
@@ -93,10 +93,10 @@ Public Class mainForm
                 totalLength = position
             End If
             Dim percent As Integer = Math.Round(position * 100 / totalLength)
-            Me.Invoke(cs2, New Object() {totalLength, position, percent, msec})
+            Me.Invoke(cs2, New Object() {totalLength, position, percent, bytesPerSec})
             ' A read of 0 bytes marks the end of the stream, so progress is forced to 100%.
             If readed = 0 Then
-                Me.Invoke(cs2, New Object() {totalLength, position, 100, msec})
+                Me.Invoke(cs2, New Object() {totalLength, position, 100, bytesPerSec})
                 Exit Do
             End If
             writer.Write(buffer, 0, readed)
@@ -105,7 +105,7 @@ Public Class mainForm
             ' 256 reads of up to 4096 bytes are counted as 1 MB; if they took 0.5 s, the speed
             ' shown is 2.00 MB/s.
             If lastPercent >= 256 Then
-                msec = (1024.0 * 1024.0) / (sw.ElapsedMilliseconds / 1000.0)
+                bytesPerSec = (1024.0 * 1024.0) / (sw.ElapsedMilliseconds / 1000.0)
                 sw.Reset()
                 lastPercent = 0
             End If
