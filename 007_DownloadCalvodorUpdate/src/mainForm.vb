@@ -75,7 +75,7 @@ Public Class mainForm
         Dim sw As New Stopwatch
         Dim bytesPerSec As Double = -1
 
-        Dim lastPercent As Integer = 0
+        Dim readCount As Integer = 0
         Dim mustExitForCancelation As Boolean = False
         Do
             If BackgroundWorker1.CancellationPending Then
@@ -101,13 +101,13 @@ Public Class mainForm
             End If
             writer.Write(buffer, 0, readed)
             sw.Stop()
-            lastPercent += 1
+            readCount += 1
             ' 256 reads of up to 4096 bytes are counted as 1 MB; if they took 0.5 s, the speed
             ' shown is 2.00 MB/s.
-            If lastPercent >= 256 Then
+            If readCount >= 256 Then
                 bytesPerSec = (1024.0 * 1024.0) / (sw.ElapsedMilliseconds / 1000.0)
                 sw.Reset()
-                lastPercent = 0
+                readCount = 0
             End If
         Loop
         reader.GetResponseStream().Close()
