@@ -48,8 +48,8 @@ Public Class mainForm
         Catch ex As Exception
             ' A request failure ends the same way as a cancel, with exit code 1.
             MessageBox.Show("An error occurred while downloading file. Possibe causes:" & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-            Dim cs As New DownloadCompleteSafe(AddressOf Me.DownloadComplete)
-            Me.Invoke(cs, New Object() {True})
+            Dim csFailed As New DownloadCompleteSafe(AddressOf Me.DownloadComplete)
+            Me.Invoke(csFailed, New Object() {True})
             Exit Sub
         End Try
         Dim totalLength As Long = reader.ContentLength
@@ -67,8 +67,8 @@ Public Class mainForm
         Me.Invoke(New MethodInvoker(Sub() btnCancel.Enabled = True))
 
         ' Controls are updated only through Invoke, which runs ChangeTexts on the UI thread.
-        Dim cs2 As New ChangeTextsSafe(AddressOf Me.ChangeTexts)
-        Me.Invoke(cs2, New Object() {totalLength, 0, 0, 0})
+        Dim csChangeTexts As New ChangeTextsSafe(AddressOf Me.ChangeTexts)
+        Me.Invoke(csChangeTexts, New Object() {totalLength, 0, 0, 0})
 
         Dim writer As FileStream = New FileStream(whereToSave, FileMode.Create)
         Dim position As Long
@@ -93,10 +93,10 @@ Public Class mainForm
                 totalLength = position
             End If
             Dim percent As Integer = Math.Round(position * 100 / totalLength)
-            Me.Invoke(cs2, New Object() {totalLength, position, percent, bytesPerSec})
+            Me.Invoke(csChangeTexts, New Object() {totalLength, position, percent, bytesPerSec})
             ' A read of 0 bytes marks the end of the stream, so progress is forced to 100%.
             If readed = 0 Then
-                Me.Invoke(cs2, New Object() {totalLength, position, 100, bytesPerSec})
+                Me.Invoke(csChangeTexts, New Object() {totalLength, position, 100, bytesPerSec})
                 Exit Do
             End If
             writer.Write(buffer, 0, readed)
@@ -117,13 +117,13 @@ Public Class mainForm
         If mustExitForCancelation Then
             System.IO.File.Delete(whereToSave)
 
-            Dim cs_ As New DownloadCompleteSafe(AddressOf Me.DownloadComplete)
-            Me.Invoke(cs_, New Object() {True})
+            Dim csCancelled As New DownloadCompleteSafe(AddressOf Me.DownloadComplete)
+            Me.Invoke(csCancelled, New Object() {True})
             Exit Sub
         End If
 
-        Dim cs3 As New DownloadCompleteSafe(AddressOf Me.DownloadComplete)
-        Me.Invoke(cs3, New Object() {False})
+        Dim csCompleted As New DownloadCompleteSafe(AddressOf Me.DownloadComplete)
+        Me.Invoke(csCompleted, New Object() {False})
     End Sub
 
     Private Sub mainForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
