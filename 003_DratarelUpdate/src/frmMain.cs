@@ -207,7 +207,7 @@ namespace DratarelUpdate
             InitializeComponent();
         }
 
-        private void Form1_Load(object sender, EventArgs e)
+        private void frmMain_Load(object sender, EventArgs e)
         {
             LogText("Starting " + Application.ProductVersion);
 
@@ -2567,7 +2567,7 @@ namespace DratarelUpdate
             this.MaximizeBox = false;
             this.Name = "frmMain";
             this.Text = "Dratarel Update Manager (Copyright Example Drives 2024)";
-            this.Load += new System.EventHandler(this.Form1_Load);
+            this.Load += new System.EventHandler(this.frmMain_Load);
             this.grpMain.ResumeLayout(false);
             this.grpMain.PerformLayout();
             ((System.ComponentModel.ISupportInitialize)(this.pictureBox)).EndInit();
